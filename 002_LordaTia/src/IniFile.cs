@@ -19,16 +19,13 @@ namespace LordaTia
 
 
         /// <summary>
-        /// Calls the Win32 profile API. If the path is not a full path, Windows looks for the file
-        /// in its own directory.
+        /// Calls the Win32 profile API, here its managed stand-in in stubs/PrivateProfile.cs.
         /// </summary>
-        [System.Runtime.InteropServices.DllImport("kernel32")]
-        private static extern long WritePrivateProfileString(string section,
-            string key, string val, string filePath);
-        [System.Runtime.InteropServices.DllImport("kernel32")]
-        private static extern int GetPrivateProfileString(string section,
+        private static long WritePrivateProfileString(string section,
+            string key, string val, string filePath) => PrivateProfile.WritePrivateProfileString(section, key, val, filePath);
+        private static int GetPrivateProfileString(string section,
                  string key, string def, System.Text.StringBuilder retVal,
-            int size, string filePath);
+            int size, string filePath) => PrivateProfile.GetPrivateProfileString(section, key, def, retVal, size, filePath);
 
 
         /// <summary>
