@@ -1037,7 +1037,7 @@ Partial Public Class clsTin
 
          For x = 0 To _tList.Count - 1
             'Find all of the triangles that haven't been already assigned to an island
-            If _tList(x).inDA = -1 Then
+            If _tList(x).inDA = 0 Then
                'Set it to the zero poly
                _tList(x).inDA = 0
             Else

@@ -791,6 +791,13 @@ Partial Public Class clsTin
 
             hStart = tmpHEdge1.nextHE.v2
 
+            ' That vertex is one of the corner points 5-8, which touches no data-area triangle;
+            ' the walk starts instead at a data vertex joined to it.
+            tmpHEdge1 = _vList(hStart - 1).he
+            Do While tmpHEdge1.nextHE.v2 < 9
+                tmpHEdge1 = tmpHEdge1.twinHE.nextHE.nextHE
+            Loop
+            hStart = tmpHEdge1.nextHE.v2
 
             hVert0 = hStart
             _hList.Add(hVert0)
@@ -1072,9 +1079,9 @@ Partial Public Class clsTin
                 vertBinReader.Close()
                 fsInput.Close()
 
-                ' Any negative status, not only -1, leads on to finiliseN.
+                ' Any negative status, not only -1, leads on to finiliseN8.
                 If fStatus < 0 Then
-                    fStatus = finiliseN()
+                    fStatus = finiliseN8()
 
                 End If
                 createNBPolys = fStatus
