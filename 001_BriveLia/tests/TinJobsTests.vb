@@ -61,7 +61,8 @@ Public Class TinJobsTests
         For Each tr As Double(,) In tris
             ' Corners are input points with their z, never frame vertices; clockwise.
             For i As Integer = 0 To 2
-                Assert.Contains(Enumerable.Range(0, 9), Function(k) pts(k, 0) = tr(i, 0) And pts(k, 1) = tr(i, 1) And pts(k, 2) = tr(i, 2))
+                Dim c As Integer = i
+                Assert.Contains(Enumerable.Range(0, 9), Function(k) pts(k, 0) = tr(c, 0) And pts(k, 1) = tr(c, 1) And pts(k, 2) = tr(c, 2))
             Next
             Dim a As Double = ((tr(1, 0) - tr(0, 0)) * (tr(2, 1) - tr(0, 1)) - (tr(2, 0) - tr(0, 0)) * (tr(1, 1) - tr(0, 1))) / 2
             Assert.True(a < 0)
