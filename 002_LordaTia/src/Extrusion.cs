@@ -24,61 +24,6 @@ namespace LordaTia
         #region EXTRUSION METHODS
 
         // MESH
-        public static MeshLayer CreateLineExtrusion(LineLayer lineLayer)
-        {
-            // Mesh layer
-            MeshLayer extrudedLayer = new MeshLayer(false, true);
-            extrudedLayer.DXDevice = lineLayer.DXDevice;
-
-            // Go through the original lines
-            for (int i = 0; i < lineLayer.DataList.Count; i++)
-            {
-                // Positions come from workingData, but the loop bound comes from AllVertices. Both
-                // lists must have the same length per record.
-                RawData rd = lineLayer.DataList[i];
-
-                // For each vertex
-                for (int j = 0; j < rd.AllVertices.Count - 1; j++)
-                {
-                    // Two vertices
-                    Vector3 v0 = lineLayer.workingData[i][j].Position;
-                    // Each segment j to j+1 becomes a quad of two triangles, (top j, floor j, top
-                    // j+1) and (floor j+1, floor j, top j+1). Example: tops (0,0,5) and (1,0,7)
-                    // with floor 0 give (0,0,5),(0,0,0),(1,0,7) and (1,0,0),(0,0,0),(1,0,7). A
-                    // line with fewer than two vertices adds nothing.
-                    Vector3 v1 = v0;
-                    v1.Z = ExtrusionFloor;
-                    Vector3 v2 = lineLayer.workingData[i][j + 1].Position;
-                    
-                    // Triangle 1
-                    extrudedLayer.AddTriangle(v0, v1, v2, i);
-
-                    // Next two vertices
-                    v0 = v2;
-                    v0.Z = ExtrusionFloor;
-
-                    // Triangle 2
-                    extrudedLayer.AddTriangle(v0, v1, v2, i);
-                }
-            }
-
-            // Symbology and Prepare
-            extrudedLayer.CreateEnhancedTextureSymbology = false;
-            extrudedLayer.Prepare();
-            // Selection colors after prepare otherwise they'll be overwriten!
-            extrudedLayer.SetDataFromLayer(lineLayer);
-            // The wall layer gets a clone of the source symbology rather than sharing the same
-            // instance.
-            extrudedLayer.SetSymbology(lineLayer.Symbology.Clone());
-            // Extruded Bool
-            extrudedLayer.IsExtrudedLayer = true;
-            // Extruded Layer
-            lineLayer.ExtrudedLayer = extrudedLayer;
-
-            return extrudedLayer;
-        }
-
-        // MESH
         public static MeshLayer CreateLineExtrusion(LineLayer2 lineLayer)
         {
             // Mesh layer
@@ -125,10 +70,10 @@ namespace LordaTia
         }
 
         // LINE
-        public static LineLayer CreatePointExtrusion(PointLayer pointLayer)
+        public static LineLayer2 CreatePointExtrusion(PointLayer pointLayer)
         {
             // Line layer
-            LineLayer extrudedLayer = new LineLayer(false);
+            LineLayer2 extrudedLayer = new LineLayer2(false);
             extrudedLayer.DXDevice = pointLayer.DXDevice;
 
             // Go through the original vertices
@@ -220,10 +165,6 @@ namespace LordaTia
         /// </summary>
         public static BaseLayer CreateExtrusion(BaseLayer aLayer)
         {
-            if (aLayer is LineLayer)
-            {
-                return CreateLineExtrusion((LineLayer)aLayer);
-            }
             if (aLayer is LineLayer2)
             {
                 return CreateLineExtrusion((LineLayer2)aLayer);

@@ -5,7 +5,7 @@ using Microsoft.DirectX.Direct3D;
 using Microsoft.DirectX;
 using System.Drawing;
 using BriveLia;
-using Toolbox;
+using PositionTexturedComparer = LordaTia.Toolbox.PositionTexturedComparer;
 
 namespace LordaTia
 {
@@ -324,9 +324,9 @@ namespace LordaTia
         {
             bool changedAttrib = false;
             // This check reads the previous symbology before base.SetSymbology replaces it.
-            // Leaving texture styling resets every face to attribute 0, because None symbology
+            // Leaving texture styling resets every face to attribute 0, because Color symbology
             // creates exactly one texture.
-            if (this.Symbology != null && layerMesh != null && symbology.Type == SymbologyType.None)
+            if (this.Symbology != null && layerMesh != null && symbology.Type == SymbologyType.Color)
             {
                 if (this.Symbology.Type == SymbologyType.Texture)
                 {
@@ -349,7 +349,7 @@ namespace LordaTia
             }
             Symbology2 symbToLoop = symbology;
             DisposeTextures();
-            if (this.Symbology.Type == SymbologyType.None)
+            if (this.Symbology.Type == SymbologyType.Color)
             {
                 // A single painted ramp: Tu picks the colour along its width and Tv stays 0.
                 SymbologyTextures.Add(new Texture(DXDevice, (Bitmap)this.Symbology.Paint(256,256), Usage.None, Pool.Managed));
@@ -379,7 +379,7 @@ namespace LordaTia
             for (int i = 0; i < PositionTexturedVertices.Count; i++)
             {
                 CustomVertex.PositionTextured textureVertex = PositionTexturedVertices[i];
-                if (this.Symbology.Type == SymbologyType.None)
+                if (this.Symbology.Type == SymbologyType.Color)
                 {
                     if (isElevation)
                     {
@@ -430,7 +430,7 @@ namespace LordaTia
                 PositionTexturedComparer PositionTexturedComparer = new PositionTexturedComparer();
                 for (int i = 0; i < textureVertices.Length; i++)
                 {
-                    if (this.Symbology.Type == SymbologyType.None)
+                    if (this.Symbology.Type == SymbologyType.Color)
                     {
                         textureVertices[i].Tv = 0;
                         if (isElevation)
@@ -608,7 +608,7 @@ namespace LordaTia
             {
                 // Point filtering keeps the ramp's colour bands sharp instead of blending
                 // neighbouring colours.
-                if (this.Symbology.Type == SymbologyType.None)
+                if (this.Symbology.Type == SymbologyType.Color)
                 {
                     DXDevice.SamplerState[0].MinFilter = TextureFilter.None;
                     DXDevice.SamplerState[0].MagFilter = TextureFilter.None;

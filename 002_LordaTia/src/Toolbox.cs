@@ -611,6 +611,21 @@ namespace LordaTia
         }
 
         /// <summary>
+        /// True when both arrays hold equal items in the same order; false when a is null.
+        /// </summary>
+        public static bool CompareArrays<T>(T[] a, T[] b)
+        {
+            if (a == null || b == null || a.Length != b.Length)
+                return false;
+            for (int i = 0; i < a.Length; i++)
+            {
+                if (!EqualityComparer<T>.Default.Equals(a[i], b[i]))
+                    return false;
+            }
+            return true;
+        }
+
+        /// <summary>
         /// Unwraps only one level of InnerException, and out-of-memory gets a short fixed text.
         /// exception must not be null.
         /// </summary>
