@@ -277,9 +277,10 @@ namespace LordaTia
       string filePath = Layer.FileNameFull;
       string hash = cacheHelper.GetCacheHashKey(filePath);
 
-      hash = cacheHelper.CacheFolder + "\\" + hash + "\\";
+      // Native separators: the tiles are written by GDI+, which does not map backslashes.
+      hash = Path.Combine(cacheHelper.CacheFolder, hash) + Path.DirectorySeparatorChar;
 
-      string finalPath = hash + "\\00x00.png";
+      string finalPath = hash + "00x00.png";
       // The presence of the first tile is taken to mean the whole cache is present, and all tile
       // names are reused without checking the others.
       if (File.Exists(finalPath))
