@@ -1,0 +1,177 @@
+using System;
+using System.Collections.Generic;
+using System.Drawing;
+using System.IO;
+using System.Linq;
+using Microsoft.DirectX;
+using Microsoft.DirectX.Direct3D;
+using NetTopologySuite.IO.Esri.Dbf;
+using NetTopologySuite.IO.Esri.Dbf.Fields;
+using LordaTia;
+using Xunit;
+
+namespace LordaTia.Tests
+{
+    public class LayerTests
+    {
+        static T LoadShape<T>(int shapeType, params Action<BinaryWriter>[] records) where T : BaseLayer
+        {
+            return (T)TestEnv.Load(new LoadShapeLayerTask(TestEnv.WriteShp(shapeType, records)));
+        }
+
+        [Fact]
+        public void SymbologyFactoriesStyleLayersAndSurviveSerialization()
+        {
+            Device device = TestEnv.CreateDevice();
+            TerrainLayer terrain = TestEnv.LoadTerrain(device);
+            Symbology2 surface = terrain.Symbology;
+            Assert.Equal(10, surface.ClassCount);
+            Assert.Equal(new[] { 11f, 54f }, new[] { surface.rampRangeFloat[0].ValueFrom, surface.rampRangeFloat[9].ValueTo });
+            // A colour ramp is one texture, the height picking the position along it.
+            float[] tu = terrain.PositionTexturedVertices.Select(v => v.Tu).ToArray();
+            Assert.Equal(0.01f, tu.Min(), 4);
+            Assert.Equal(0.98f, tu.Max(), 4);
+
+            LineLayer2 line = LoadShape<LineLayer2>(3, TestEnv.Parts(false, new[] { 0 }, null, 0, 20, 0, 30, 40, 0));
+            line.DXDevice = device;
+            line.NotifyExtent(terrain.Extent);
+            line.SetSymbology(Symbology2.CreateSingleColorSymbology(Color.Red, line));
+            Assert.Equal(new[] { 1 }, line.Symbology.rampLineWidths);
+
+            PointLayer points = LoadShape<PointLayer>(1, TestEnv.Point(10, 20));
+            points.SetSymbology(Symbology2.CreateSinglePointMarkerSymbology(0, points));
+            Assert.Equal(new[] { Settings.PointMarkerDefaultSize }, points.Symbology.rampPointMarkerSizes);
+
+            // The graphic layer sets its symbology before it has a device or points.
+            GraphPointLayer graphics = GraphPointLayer.CreateForTerrain(terrain);
+            graphics.AddPointMarker(new Vector3(10, 30, 32), 0, 3);
+            Assert.Equal(new[] { "Group" }, graphics.DataParameters);
+            Assert.Equal(new object[] { "2" }, graphics.GetParameterUniqueValues("Group"));
+
+            foreach (Symbology2 s in new[] { surface, line.Symbology, points.Symbology, graphics.Symbology })
+            {
+                string xml = s.SerializeToString();
+                Symbology2 back = Symbology2.CreateFromXML(xml);
+                Assert.Equal(s.Type, back.Type);
+                Assert.Equal(xml, back.SerializeToString());
+            }
+        }
+
+        static void WriteDbf(string shapeFile, params double[] heights)
+        {
+            List<DbfField> fields = new List<DbfField> { new DbfNumericDoubleField("height"), new DbfCharacterField("name", 10) };
+            using (DbfWriter writer = new DbfWriter(Path.ChangeExtension(shapeFile, "dbf"), fields))
+            {
+                foreach (double h in heights)
+                {
+                    fields[0].Value = h;
+                    fields[1].Value = "h" + h;
+                    writer.Write();
+                }
+            }
+        }
+
+        [Fact]
+        public void ZValuesComeFromUserTerrainAttributeOrSource()
+        {
+            TerrainLayer terrain = TestEnv.LoadTerrain(TestEnv.CreateDevice());
+            string file = TestEnv.WriteShp(11, TestEnv.Point(10, 30, 5), TestEnv.Point(20, 40, 7));
+            WriteDbf(file, 100, 200);
+            PointLayer points = (PointLayer)TestEnv.Load(new LoadShapeLayerTask(file));
+            Func<float[]> z = () => points.Points.AllVertices.Select(v => v.Z).ToArray();
+
+            points.AssignZValues(3f);
+            Assert.Equal(new[] { 3f, 3f }, z());
+            Assert.Equal(ZValues.UserDefined, points.ZValues);
+
+            // Draped (the terrain is 61 - y + x / 10), then the offset is set twice as a total.
+            points.AssignZValues(terrain);
+            points.AddZOffset(10);
+            Assert.Equal(new[] { 42f, 33f }, z());
+            points.AddZOffset(15);
+            Assert.Equal(new[] { 47f, 38f }, z());
+            Assert.Same(terrain, points.ZFromLayer);
+
+            // An attribute read as the layer dialog reads it.
+            DBFReader reader = new DBFReader(points.DBFFileNameFull);
+            List<float> values = new List<float>();
+            int field = reader.GetFieldIndex("height");
+            Assert.Equal('N', reader.GetFieldType("height"));
+            while (reader.MoveNext())
+                values.Add(Convert.ToSingle(reader.GetValue(field)));
+            reader.Close();
+            points.AssignZValues("height", values);
+            Assert.Equal(new[] { 100f, 200f }, z());
+            Assert.Equal("height", points.ZValuesFromAttrName);
+            Assert.Equal(0, points.ZOffset);
+
+            points.LoadDbfData();
+            Assert.Equal(new[] { "height", "name" }, points.DataParameters);
+            Assert.Equal(new object[] { 100.0, 200.0 }, points.GetParameterRange("height"));
+            RampRangeDataType type;
+            Assert.True(points.GetParameterType("name", out type));
+            Assert.Equal(RampRangeDataType.String, type);
+
+            points.AssignZValues();
+            Assert.Equal(new[] { 5f, 7f }, z());
+            Assert.Equal(ZValues.FromShapeFile, points.ZValues);
+        }
+
+        [Fact]
+        public void ExtrusionBuildsWallsDownToTheFloor()
+        {
+            Device device = TestEnv.CreateDevice();
+            Extrusion.ExtrusionFloor = 0;
+
+            LineLayer2 line = LoadShape<LineLayer2>(13, TestEnv.Parts(true, new[] { 0 }, null, 0, 0, 5, 10, 0, 6, 10, 10, 7));
+            line.DXDevice = device;
+            line.SetSymbology(Symbology2.CreateSingleColorSymbology(Color.Red, line));
+            MeshLayer walls = (MeshLayer)Extrusion.CreateExtrusion(line);
+            Assert.Same(walls, line.ExtrudedLayer);
+            Assert.True(walls.IsExtrudedLayer);
+            Assert.Equal(2 * 2 * 3, walls.BufferedData.Indices.Count);
+            Assert.Equal(new[] { 0f, 7f }, new[] { walls.Extent.MinZ, walls.Extent.MaxZ });
+
+            // A square raised to 12 after loading: its ring follows.
+            PolygonLayer polygon = LoadShape<PolygonLayer>(5, TestEnv.Parts(false, new[] { 0 }, null, 0, 0, 0, 0, 10, 0, 10, 10, 0, 10, 0, 0, 0, 0, 0));
+            polygon.DXDevice = device;
+            polygon.SetSymbology(Symbology2.CreateSingleColorSymbology(Color.Blue, polygon));
+            polygon.AssignZValues(12f);
+            walls = (MeshLayer)Extrusion.CreateExtrusion(polygon);
+            Assert.Same(walls, polygon.ExtrudedLayer);
+            Assert.Equal(4 * 2 * 3, walls.BufferedData.Indices.Count);
+            Assert.Equal(new[] { 0f, 12f }, new[] { walls.Extent.MinZ, walls.Extent.MaxZ });
+
+            PointLayer points = LoadShape<PointLayer>(11, TestEnv.Point(1, 2, 3), TestEnv.Point(4, 5, 6));
+            points.DXDevice = device;
+            points.SetSymbology(Symbology2.CreateSinglePointMarkerSymbology(0, points));
+            LineLayer2 posts = (LineLayer2)Extrusion.CreateExtrusion(points);
+            Assert.True(posts.IsExtrudedLayer);
+            Assert.Equal(new[] { new Vector3(1, 2, 3), new Vector3(1, 2, 0), new Vector3(4, 5, 6), new Vector3(4, 5, 0) },
+                posts.Lines.SelectMany(l => l.PointsData));
+        }
+
+        [Fact]
+        public void IdentifyAndElevationHitTheTerrain()
+        {
+            Device device = TestEnv.CreateDevice();
+            TerrainLayer terrain = TestEnv.LoadTerrain(device);
+            device.Transform.World = Matrix.Scaling(1, 1, 1);
+            device.Transform.View = Matrix.LookAtRH(new Vector3(10, 25, 500), new Vector3(10, 25, 0), new Vector3(0, 1, 0));
+            device.Transform.Projection = Matrix.PerspectiveFovRH((float)Math.PI / 4, 1, 1, 1000);
+
+            Vector3 p;
+            Assert.True(terrain.IdentifyPosition(50, 50, out p));
+            Assert.Equal(new[] { 10f, 25f, 37f }, new[] { p.X, p.Y, p.Z }.Select(c => (float)Math.Round(c, 3)));
+            Assert.False(terrain.IdentifyPosition(0, 0, out p));
+
+            // On a vertex the vertex's height; between vertices the surface under the point.
+            float z;
+            Assert.True(terrain.GetZValue(10, 30, out z));
+            Assert.Equal(32f, z);
+            Assert.True(terrain.GetZValue(10.4f, 25.2f, out z));
+            Assert.Equal(36.84f, z, 3);
+            Assert.False(terrain.GetZValue(100, 100, out z));
+        }
+    }
+}

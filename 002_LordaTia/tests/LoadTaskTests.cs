@@ -1,0 +1,141 @@
+using System;
+using System.Drawing;
+using System.Drawing.Imaging;
+using System.IO;
+using System.Linq;
+using Microsoft.DirectX;
+using LordaTia;
+using Xunit;
+
+namespace LordaTia.Tests
+{
+    public class LoadTaskTests
+    {
+        static BaseLayer LoadShape(string file)
+        {
+            return TestEnv.Load(new LoadShapeLayerTask(file));
+        }
+
+        static void AssertExtent(Extent e, float minX, float maxX, float minY, float maxY, float minZ, float maxZ)
+        {
+            Assert.Equal(new[] { minX, maxX, minY, maxY, minZ, maxZ }, new[] { e.MinX, e.MaxX, e.MinY, e.MaxY, e.MinZ, e.MaxZ });
+        }
+
+        /// <summary>
+        /// Twice the area covered by the triangles of a mesh, in XY.
+        /// </summary>
+        static float TriangleArea(MeshLayer layer)
+        {
+            float area = 0;
+            var v = layer.BufferedData.AllVertices;
+            var i = layer.BufferedData.Indices;
+            for (int t = 0; t < i.Count; t += 3)
+                area += Math.Abs((v[i[t + 1]].X - v[i[t]].X) * (v[i[t + 2]].Y - v[i[t]].Y) - (v[i[t + 1]].Y - v[i[t]].Y) * (v[i[t + 2]].X - v[i[t]].X));
+            return area / 2;
+        }
+
+        [Fact]
+        public void PointShapesBecomePointLayersOneVertexPerRecord()
+        {
+            PointLayer points = (PointLayer)LoadShape(TestEnv.WriteShp(1, TestEnv.Point(0, 0), TestEnv.Point(10, 5), TestEnv.Point(20, -5)));
+            Assert.Equal(new[] { 0, 1, 2 }, points.Points.DataIndices);
+            Assert.Equal(ZValues.UserDefined, points.ZValues);
+            Assert.False(points.Capabilites.HasZValues);
+            AssertExtent(points.Extent, 0, 20, -5, 5, Settings.DXVertexMissingZ, Settings.DXVertexMissingZ);
+
+            PointLayer pointsZ = (PointLayer)LoadShape(TestEnv.WriteShp(11, TestEnv.Point(1, 2, 3), TestEnv.Point(4, 5, 6)));
+            Assert.Equal(2, pointsZ.Points.AllVertices.Count);
+            Assert.Equal(ZValues.FromShapeFile, pointsZ.ZValues);
+            Assert.True(pointsZ.Capabilites.HasZValues);
+            AssertExtent(pointsZ.Extent, 1, 4, 2, 5, 3, 6);
+        }
+
+        [Fact]
+        public void PolylinesBecomeOneLinePerRecord()
+        {
+            LineLayer2 lines = (LineLayer2)LoadShape(TestEnv.WriteShp(13,
+                TestEnv.Parts(true, new[] { 0 }, null, 0, 0, 1, 10, 0, 2, 10, 10, 3),
+                TestEnv.Parts(true, new[] { 0, 2 }, null, 20, 0, 4, 30, 0, 5, 30, 5, 6)));
+            Assert.Equal(new[] { 3, 3 }, lines.Lines.Select(l => l.PointsData.Length));
+            Assert.Equal(new[] { 0, 1 }, lines.Lines.Select(l => l.DataIndex));
+            AssertExtent(lines.Extent, 0, 30, 0, 10, 1, 6);
+        }
+
+        [Fact]
+        public void PolygonsAreTriangulatedRingByRing()
+        {
+            // An L-shaped ring (area 300) and a triangle record (area 50).
+            PolygonLayer polygons = (PolygonLayer)LoadShape(TestEnv.WriteShp(5,
+                TestEnv.Parts(false, new[] { 0 }, null, 0, 0, 0, 0, 20, 0, 10, 20, 0, 10, 10, 0, 20, 10, 0, 20, 0, 0, 0, 0, 0),
+                TestEnv.Parts(false, new[] { 0 }, null, 30, 0, 0, 30, 10, 0, 40, 0, 0, 30, 0, 0)));
+            Assert.Equal(new[] { 7, 4 }, polygons.PolygonRigns.Select(r => r.Count));
+            Assert.Equal(5 * 3, polygons.BufferedData.Indices.Count);
+            Assert.Equal(350f, TriangleArea(polygons));
+            AssertExtent(polygons.Extent, 0, 40, 0, 20, 0, 0);
+        }
+
+        [Fact]
+        public void MultipatchTriangleStripsBecomeAMesh()
+        {
+            // A strip of four points and a ring part, which is skipped.
+            MeshLayer mesh = (MeshLayer)LoadShape(TestEnv.WriteShp(31, TestEnv.Parts(true, new[] { 0, 4 }, new[] { 0, 2 },
+                0, 0, 1, 0, 10, 2, 10, 0, 3, 10, 10, 4,
+                50, 50, 9, 60, 50, 9, 60, 60, 9, 50, 50, 9)));
+            Assert.IsType<MeshLayer>(mesh);
+            Assert.Equal(2 * 3, mesh.BufferedData.Indices.Count);
+            Assert.Equal(100f, TriangleArea(mesh));
+            AssertExtent(mesh.Extent, 0, 10, 0, 10, 1, 4);
+        }
+
+        [Fact]
+        public void OneBandRasterBecomesATerrainWithoutNoData()
+        {
+            TerrainLayer terrain = (TerrainLayer)TestEnv.Load(new LoadRasterLayerTask(
+                TestEnv.WriteAsc(5, 5, (r, c) => r == 0 && c == 0 ? -9999 : 10 + 10 * r + c)));
+            // 4 rows of 3 cells, two triangles each; a vertex is its cell's value + 1.
+            Assert.Equal(24 * 3, terrain.BufferedData.Indices.Count);
+            AssertExtent(terrain.Extent, 0, 30, 10, 50, 11, 54);
+            Assert.Contains(new Vector3(10, 40, 22), terrain.BufferedData.AllVertices);
+            Assert.All(terrain.BufferedData.AllVertices, v => Assert.True(v.Z >= 11));
+        }
+
+        static string WriteImage(PixelFormat format)
+        {
+            string file = TestEnv.NewFile(".png");
+            using (Bitmap image = new Bitmap(20, 20, format))
+            {
+                using (Graphics g = Graphics.FromImage(image))
+                    g.Clear(Color.FromArgb(255, 200, 100, 50));
+                image.Save(file, ImageFormat.Png);
+            }
+            return file;
+        }
+
+        [Fact]
+        public void ThreeBandRasterBecomesAnImageLayerWithCachedTiles()
+        {
+            string file = WriteImage(PixelFormat.Format24bppRgb);
+            ImageLayer image = (ImageLayer)TestEnv.Load(new LoadRasterLayerTask(file));
+            Assert.Equal(1, image.GridResolution);
+            Assert.Equal(19 * 18 * 6, image.BufferedData.Indices.Count);
+            AssertExtent(image.Extent, 0, 18, 0, 19, 0, 0);
+            string tile = Directory.GetFiles(Settings.DefaultCacheFolder, "*00x00.png", SearchOption.AllDirectories).Single();
+            using (Bitmap b = new Bitmap(tile))
+                Assert.Equal(new Size(256, 256), b.Size);
+            // Loading the image again takes the cached tile.
+            DateTime old = new DateTime(2000, 1, 1, 0, 0, 0, DateTimeKind.Utc);
+            File.SetLastWriteTimeUtc(tile, old);
+            TestEnv.Load(new LoadRasterLayerTask(file));
+            Assert.Equal(old, File.GetLastWriteTimeUtc(tile));
+        }
+
+        [Fact]
+        public void RasterWithFourBandsIsRefused()
+        {
+            LoadRasterLayerTask task = new LoadRasterLayerTask(WriteImage(PixelFormat.Format32bppArgb));
+            Exception e = Assert.Throws<Exception>(() => TestEnv.Load(task));
+            Assert.Equal("Raster dataset has got unsupported number of bands.", e.Message);
+            Assert.Null(task.Layer);
+        }
+    }
+}
