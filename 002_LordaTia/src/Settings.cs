@@ -119,10 +119,11 @@ namespace LordaTia
             PointMarkers.Clear();
             Bitmap marker = new Bitmap(32, 32, PixelFormat.Format32bppArgb);
             using (Graphics g = Graphics.FromImage(marker))
+            using (Pen rim = new Pen(Color.DarkRed, 2))
             {
                 g.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.AntiAlias;
                 g.FillEllipse(Brushes.Red, 2, 2, 27, 27);
-                g.DrawEllipse(new Pen(Color.DarkRed, 2), 2, 2, 27, 27);
+                g.DrawEllipse(rim, 2, 2, 27, 27);
             }
             PointMarkers.Add(marker);
             PointMarkerDefaultSize = 4;
@@ -235,14 +236,17 @@ namespace LordaTia
                 }
             }
 
-            // Markers are read into memory, so the files stay free for SavePointMarkers.
+            // Markers are copied into memory, so the files stay free for SavePointMarkers.
             string[] files = Directory.GetFiles(MarkersFolderPath, "*.png");
             if (files.Length > 0)
             {
                 Array.Sort(files, StringComparer.Ordinal);
                 PointMarkers.Clear();
                 foreach (string file in files)
-                    PointMarkers.Add(new Bitmap(new MemoryStream(File.ReadAllBytes(file))));
+                {
+                    using (Bitmap image = new Bitmap(new MemoryStream(File.ReadAllBytes(file))))
+                        PointMarkers.Add(new Bitmap(image));
+                }
             }
         }
 
