@@ -47,6 +47,7 @@ namespace LordaTia.Tests
             graphics.AddPointMarker(new Vector3(10, 30, 32), 0, 3);
             Assert.Equal(new[] { "Group" }, graphics.DataParameters);
             Assert.Equal(new object[] { "2" }, graphics.GetParameterUniqueValues("Group"));
+            graphics.DrawLayer();
 
             foreach (Symbology2 s in new[] { surface, line.Symbology, points.Symbology, graphics.Symbology })
             {
