@@ -19,12 +19,16 @@ namespace LordaTia.Tests
     /// </summary>
     static class TestEnv
     {
-        public static readonly string Folder = Path.Combine(Path.GetTempPath(), "LordaTia.Tests." + Guid.NewGuid().ToString("N"));
+        /// <summary>
+        /// Emptied at the start of each run.
+        /// </summary>
+        public static readonly string Folder = Path.Combine(Path.GetTempPath(), "LordaTia.Tests");
 
         static TestEnv()
         {
+            if (Directory.Exists(Folder))
+                Directory.Delete(Folder, true);
             Directory.CreateDirectory(Folder);
-            AppDomain.CurrentDomain.ProcessExit += (s, e) => Directory.Delete(Folder, true);
             Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Folder, "config"));
             Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(Folder, "data"));
             Settings.InitSettings();
