@@ -8,6 +8,8 @@ using Microsoft.DirectX;
 using Microsoft.DirectX.Direct3D;
 using AviFile;
 using System.Drawing.Drawing2D;
+using Point = System.Drawing.Point;
+using Font = System.Drawing.Font;
 namespace LordaTia
 {
     public class JourneyForm : System.Windows.Forms.Form
