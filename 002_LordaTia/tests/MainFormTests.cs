@@ -11,11 +11,8 @@ namespace LordaTia.Tests
         [Fact]
         public void MainWindowOpensAndCloses()
         {
-            // The settings live in the user's configuration folders; a fresh folder keeps a real
-            // configuration from being read or overwritten.
-            string home = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
-            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(home, "config"));
-            Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(home, "data"));
+            // The settings then live in the test folder, not in the user's configuration.
+            Assert.True(Directory.Exists(TestEnv.Folder));
             Exception error = null;
             bool shownAndOpen = false;
             Thread ui = new Thread(() =>
@@ -46,7 +43,6 @@ namespace LordaTia.Tests
             ui.SetApartmentState(ApartmentState.STA);
             ui.Start();
             ui.Join();
-            Directory.Delete(home, true);
             Assert.Null(error);
             Assert.True(shownAndOpen);
         }
