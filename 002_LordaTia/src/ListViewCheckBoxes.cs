@@ -32,14 +32,23 @@ namespace LordaTia
             base.OnMouseUp(e);
         }
 
-        protected override void OnItemCheck(ItemCheckEventArgs ice)
+        protected override void OnKeyDown(KeyEventArgs e)
+        {
+            inDoubleClick = false;
+            base.OnKeyDown(e);
+        }
+
+        protected override void OnItemChecked(ItemCheckedEventArgs e)
         {
             if (inDoubleClick)
             {
-                ice.NewValue = ice.CurrentValue;
+                // The double-click toggled the box: it is set back, and the toggle is not
+                // reported.
                 inDoubleClick = false;
+                e.Item.Checked = !e.Item.Checked;
+                return;
             }
-            base.OnItemCheck(ice);
+            base.OnItemChecked(e);
         }
     }
 }
