@@ -52,6 +52,7 @@ namespace LordaTia.Tests
         public void IniFileWritesAndReadsValues()
         {
             // The main form keeps its recent folders this way.
+            File.Delete(Path.Combine(Settings.ConfigFilePath, "RecentFolders.ini"));
             IniFile ini = new IniFile(Settings.ConfigFilePath + "\\RecentFolders.ini");
             ini.IniWriteValue("general", "Projects", "/data/projects");
             ini.IniWriteValue("general", "Layers", "/data/layers");
