@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
 using Xunit;
@@ -8,13 +9,14 @@ namespace LordaTia.Tests
 {
     public class MainFormTests
     {
-        [Fact]
-        public void MainWindowOpensAndCloses()
+        /// <summary>
+        /// Shows a main window on an STA thread, runs job on it, then clears the project (so that
+        /// closing asks nothing) and closes it. An exception of the job or of the window's own
+        /// handlers is thrown again here.
+        /// </summary>
+        public static void OnMainForm(Action<MainForm> job)
         {
-            // The settings then live in the test folder, not in the user's configuration.
-            Assert.True(Directory.Exists(TestEnv.Folder));
             Exception error = null;
-            bool shownAndOpen = false;
             Thread ui = new Thread(() =>
             {
                 ThreadExceptionEventHandler onError = (s, e) => error = e.Exception;
@@ -26,7 +28,8 @@ namespace LordaTia.Tests
                         form.Show();
                         // Runs Shown: the 3D device, the tool windows and the recent folders.
                         Application.DoEvents();
-                        shownAndOpen = form.Visible && !form.IsDisposed;
+                        job(form);
+                        Call(form, "ClearProject");
                         form.Close();
                         Application.DoEvents();
                     }
@@ -43,7 +46,36 @@ namespace LordaTia.Tests
             ui.SetApartmentState(ApartmentState.STA);
             ui.Start();
             ui.Join();
-            Assert.Null(error);
+            if (error != null)
+                throw new Exception("On the main window: " + error.Message, error);
+        }
+
+        /// <summary>
+        /// Calls a method of the window as its menu, button or event would; event handlers get
+        /// (null, EventArgs.Empty) unless args are given.
+        /// </summary>
+        public static object Call(Form form, string method, params object[] args)
+        {
+            MethodInfo m = form.GetType().GetMethod(method, BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic);
+            if (args.Length == 0 && m.GetParameters().Length == 2)
+                args = new object[] { null, EventArgs.Empty };
+            try
+            {
+                return m.Invoke(form, args);
+            }
+            catch (TargetInvocationException e)
+            {
+                throw e.InnerException;
+            }
+        }
+
+        [Fact]
+        public void MainWindowOpensAndCloses()
+        {
+            // The settings then live in the test folder, not in the user's configuration.
+            Assert.True(Directory.Exists(TestEnv.Folder));
+            bool shownAndOpen = false;
+            OnMainForm(form => shownAndOpen = form.Visible && !form.IsDisposed);
             Assert.True(shownAndOpen);
         }
     }
