@@ -1269,10 +1269,12 @@ namespace LordaTia
                     else
                     {
                         LoadLayerTask taskLoadFile;
-                        // The extension test uses ToUpper, so ".shp" in any case loads as a shape.
-                        // Every other path loads as a raster.
+                        // The task is chosen as LoadLayer does: ".shp" in any case loads as a
+                        // shape, the ET TIN data file as a TIN, every other path as a raster.
                         if (Path.GetExtension(file.InnerText).ToUpper() == ".SHP")
                             taskLoadFile = new LoadShapeLayerTask(file.InnerText);
+                        else if ("\\" + Path.GetFileName(file.InnerText) == OpenLayerDialog.ETTinDataFile)
+                            taskLoadFile = new LoadETTinLayerTask(file.InnerText);
                         else
                             taskLoadFile = new LoadRasterLayerTask(file.InnerText);
                         taskLoadFile.WorkName = "Loading shape " + Path.GetFileName(file.InnerText);
