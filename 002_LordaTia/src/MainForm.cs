@@ -1214,6 +1214,7 @@ namespace LordaTia
             lvLayers.Items.Clear();
 
             terrainLayer = null;
+            graphLayer = null;
             if (this.Skybox != null)
                 this.Skybox.Dispose();
             this.Skybox = null;
