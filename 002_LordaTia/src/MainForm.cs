@@ -301,7 +301,10 @@ namespace LordaTia
 
         private void miProductOnline_Click(object sender, EventArgs e)
         {
-            System.Diagnostics.Process.Start("http://www.terrain-viewer.example");
+            // Where no browser can be started (Mono 6.8 on Linux cannot shell-open a URL) the page
+            // stays unopened, as Help.ShowHelp returns quietly without a help viewer.
+            try { System.Diagnostics.Process.Start("http://www.terrain-viewer.example"); }
+            catch (System.ComponentModel.Win32Exception) { }
         }
 
         private void MainForm_Shown(object sender, EventArgs e)

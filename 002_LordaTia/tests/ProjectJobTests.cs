@@ -326,6 +326,8 @@ namespace LordaTia.Tests
                 HelpEventArgs f1 = new HelpEventArgs(Point.Empty);
                 MainFormTests.Call(form, "OnHelpRequested", f1);
                 Assert.True(f1.Handled);
+                // So is the browser: the product page must not fail without one.
+                MainFormTests.Call(form, "miProductOnline_Click");
             });
         }
     }
