@@ -19,6 +19,12 @@ namespace LordaTia.Tests
             Exception error = null;
             Thread ui = new Thread(() =>
             {
+                // Mono posts every BackgroundWorker completion (the wait dialog's) to one static
+                // control, made on the first thread that made a control; made anew here, they
+                // reach this thread.
+                Control posts = new Control();
+                posts.CreateControl();
+                typeof(WindowsFormsSynchronizationContext).GetField("invoke_control", BindingFlags.Static | BindingFlags.NonPublic).SetValue(null, posts);
                 ThreadExceptionEventHandler onError = (s, e) => error = e.Exception;
                 Application.ThreadException += onError;
                 try
