@@ -470,7 +470,9 @@ namespace LordaTia
 
             e.Graphics.SmoothingMode = SmoothingMode.HighQuality;
 
-            if (!running)
+            // Until the first tick reaches checkpoint 0 there is no passed segment to draw (DrawLines
+            // needs two points), so the route is drawn as when stopped.
+            if (!running || currentCheckpointIndex < 0)
             {
                 //Draw checkpoints
                 if (mapCheckpoints.Count > 1)
@@ -637,7 +639,8 @@ namespace LordaTia
             vectorCheckpoints.Clear();            
             pbMap.Refresh();
             this.rbUseImported.Enabled = false;
-            if (this.rbUseImported.Checked) this.rbFly.Checked = true;
+            // A click, not Checked, also loads Fly's label, range and default height.
+            if (this.rbUseImported.Checked) this.rbFly.PerformClick();
             this.bDeleteLast.Enabled = true;
             this.dataImported = false;
 
@@ -965,6 +968,7 @@ namespace LordaTia
                     }
                     this.rbUseImported.Enabled = false;
                     this.rbFly.Checked = true;
+                    this.rbFly.PerformClick();
                 }
                 else
                 {
