@@ -176,6 +176,11 @@ namespace LordaTia.Tests
                 AssertNear(start + (target - start) * 0.1f, form.SpacePosition);
                 Call(form, "tsbZoomOut_Click");
                 Assert.True((form.SpacePosition - start).Length() < (target - start).Length() * 0.1f);
+                // A wheel notch (120) zooms by 1.2 steps.
+                start = form.SpacePosition;
+                target = Get<Vector3>(form, "observerTarget");
+                Call(form, "pDX_MouseWheel", null, new MouseEventArgs(MouseButtons.None, 0, 0, 0, 120));
+                AssertNear(start + (target - start) * 0.12f, form.SpacePosition);
             });
         }
 
