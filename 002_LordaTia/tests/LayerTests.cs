@@ -58,7 +58,7 @@ namespace LordaTia.Tests
             }
         }
 
-        static void WriteDbf(string shapeFile, params double[] heights)
+        internal static void WriteDbf(string shapeFile, params double[] heights)
         {
             List<DbfField> fields = new List<DbfField> { new DbfNumericDoubleField("height"), new DbfCharacterField("name", 10) };
             using (DbfWriter writer = new DbfWriter(Path.ChangeExtension(shapeFile, "dbf"), fields))
