@@ -620,6 +620,9 @@ namespace LordaTia
             for (int i=sourceItems.Count-1; i >= 0; i--)
             {
                 ListViewItem lvi = sourceItems[i];
+                // Mono's Clone copies the selection too, and the selected items are removed
+                // below.
+                lvi.Selected = false;
                 lvLayers.Items.Insert(loc, lvi);
             }
             // The originals are removed after insertion, and the list order sets the drawing
@@ -1858,6 +1861,7 @@ namespace LordaTia
 
             Matrix origView = dxDevice.Transform.View;
             Matrix origProj = dxDevice.Transform.Projection;
+            Matrix origWorld = dxDevice.Transform.World;
 
             // This left-handed camera sits 10 units in front of the origin looking at it. The 3D
             // view uses right-handed matrices, and the two must not be mixed.
@@ -1891,10 +1895,11 @@ namespace LordaTia
 
             dxDevice.SetRenderTarget(0, original);
             dxDevice.RenderState.Lighting = Settings.DXLightning;
-            // World is left as set above. RenderScene resets it through SetTransformation before
-            // the next frame.
+            // World is restored too: a pick made before the next frame (the observer's target)
+            // uses it.
             dxDevice.Transform.View = origView;
             dxDevice.Transform.Projection = origProj;
+            dxDevice.Transform.World = origWorld;
 
             // Grab minimap image from render target
             GraphicsStream imgStr = SurfaceLoader.SaveToStream(ImageFileFormat.Bmp, surfMinimap);

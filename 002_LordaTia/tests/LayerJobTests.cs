@@ -35,27 +35,52 @@ namespace LordaTia.Tests
             }
         }
 
+        static int answering = 0;
+
         /// <summary>
         /// Runs call on the window's thread and answers, in order, the modal dialogs it opens
-        /// (the wait dialog closes by itself); a dialog opened by an answer is answered next.
+        /// (the wait dialog closes by itself). A timer does not tick again inside its own tick, so
+        /// an answer answers the dialogs it opens through Answering itself.
         /// </summary>
         static void Answering(Action call, params Action<Form>[] answers)
         {
+            int level = ++answering;
             int next = 0;
             List<Form> answered = new List<Form>();
+            Exception error = null;
             using (Timer timer = new Timer { Interval = 50 })
             {
                 timer.Tick += (s, e) =>
                 {
-                    if (next == answers.Length) return;
+                    if (level != answering) return;
                     Form dialog = Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Modal && f.Visible && !(f is WaitForm));
                     if (dialog == null || answered.Contains(dialog)) return;
                     answered.Add(dialog);
-                    answers[next++](dialog);
+                    // A failed answer or an unexpected dialog closes it, so that the test ends.
+                    try
+                    {
+                        if (next == answers.Length)
+                            throw new Exception("Unexpected dialog " + dialog.GetType().Name);
+                        answers[next++](dialog);
+                    }
+                    catch (Exception x)
+                    {
+                        error = error ?? x;
+                        dialog.DialogResult = DialogResult.Cancel;
+                    }
                 };
                 timer.Start();
-                call();
+                try
+                {
+                    call();
+                }
+                finally
+                {
+                    answering--;
+                }
             }
+            if (error != null)
+                throw error;
             Assert.Equal(answers.Length, next);
         }
 
@@ -108,10 +133,19 @@ namespace LordaTia.Tests
             return file;
         }
 
-        static string Square()
+        /// <summary>
+        /// Three squares on X 20..160, Y 20..60, with heights 10, 20 and 40 (names h10, h20, h40).
+        /// </summary>
+        static string Squares()
         {
-            string file = TestEnv.WriteShp(5, TestEnv.Parts(false, new[] { 0 }, null, 20, 20, 0, 20, 60, 0, 60, 60, 0, 60, 20, 0, 20, 20, 0));
-            LayerTests.WriteDbf(file, 12);
+            Action<BinaryWriter>[] squares = new Action<BinaryWriter>[3];
+            for (int i = 0; i < 3; i++)
+            {
+                double x = 20 + 50 * i;
+                squares[i] = TestEnv.Parts(false, new[] { 0 }, null, x, 20, 0, x, 60, 0, x + 40, 60, 0, x + 40, 20, 0, x, 20, 0);
+            }
+            string file = TestEnv.WriteShp(5, squares);
+            LayerTests.WriteDbf(file, 10, 20, 40);
             return file;
         }
 
@@ -140,13 +174,20 @@ namespace LordaTia.Tests
             {
                 Terrain(), TinData(), PointsZ(),
                 TestEnv.WriteShp(3, TestEnv.Parts(false, new[] { 0 }, null, 10, 20, 0, 100, 200, 0)),
-                Square(),
+                Squares(),
                 TestEnv.WriteShp(31, TestEnv.Parts(true, new[] { 0 }, new[] { 0 }, 30, 30, 1, 30, 40, 2, 40, 30, 3, 40, 40, 4)),
                 Image()
             };
             MainFormTests.OnMainForm(form =>
             {
-                foreach (string file in files)
+                Load(form, files[0]);
+                Load(form, files[1]);
+                // The second terrain's minimap leaves the view's target as the next frame has it.
+                Vector3 target = Get<Vector3>(form, "observerTarget");
+                Get<Control>(form, "pDX").Refresh();
+                MainFormTests.Call(form, "DetermineObserverTarget");
+                Assert.Equal(Get<Vector3>(form, "observerTarget"), target);
+                foreach (string file in files.Skip(2))
                     Load(form, file);
                 BaseLayer[] layers = form.Layers;
                 Assert.Equal(new[] { typeof(TerrainLayer), typeof(TerrainLayer), typeof(PointLayer), typeof(LineLayer2), typeof(PolygonLayer), typeof(MeshLayer), typeof(ImageLayer) },
@@ -193,6 +234,340 @@ namespace LordaTia.Tests
             Assert.Equal("First layer must be a terrain!  Load a terrain prior adding other layers", said[0]);
             Assert.Equal("Inconsistent extent!", said[1]);
             Assert.StartsWith("Could not load layer!", said[2]);
+        }
+
+        [Fact]
+        public void RemoveLayerDropsTheGraphicsLayerTheTerrainAndTheLastLayer()
+        {
+            string terrainFile = Terrain();
+            string pointsFile = PointsZ();
+            List<string> said = new List<string>();
+            MainFormTests.OnMainForm(form =>
+            {
+                Load(form, terrainFile);
+                Load(form, pointsFile);
+                BaseLayer terrain = form.Layers[0];
+                BaseLayer points = form.Layers[1];
+                form.SetActiveTool(MainForm.Tools.GraphicsLayer);
+                BaseLayer graphics = Get<GraphPointLayer>(form, "graphLayer");
+                Form graphicsForm = Get<Form>(form, "frmGraphicsLayer");
+                Assert.True(graphicsForm.Visible);
+
+                // Answering No keeps the layer.
+                Select(form, graphics);
+                Answering(() => MainFormTests.Call(form, "tsbDeleteLayer_Click"), Reply(said, DialogResult.No));
+                Assert.Equal(3, form.Layers.Length);
+                Answering(() => MainFormTests.Call(form, "tsbDeleteLayer_Click"), Reply(said, DialogResult.Yes));
+                Assert.Null(Get<GraphPointLayer>(form, "graphLayer"));
+                Assert.False(graphicsForm.Visible);
+                Assert.Equal(MainForm.Tools.None, form.ActiveTool);
+
+                // The Delete key in the list removes the terrain; the points stay, the tools go.
+                Select(form, terrain);
+                Answering(() => MainFormTests.Call(form, "lvLayers_KeyDown", List(form), new KeyEventArgs(Keys.Delete)), Reply(said, DialogResult.Yes));
+                Assert.Equal(new[] { points }, form.Layers);
+                Assert.Null(Get<TerrainLayer>(form, "terrainLayer"));
+                Assert.Null(form.Skybox);
+                Assert.False(Get<ToolStripButton>(form, "tsbWalk").Enabled);
+
+                // The last layer takes the view back to its start.
+                Select(form, points);
+                Answering(() => MainFormTests.Call(form, "tsbDeleteLayer_Click"), Reply(said, DialogResult.Yes));
+                Assert.Empty(form.Layers);
+                Assert.Empty(List(form).Items);
+                Assert.Equal(new Vector3(0, 0, 0), Get<Vector3>(form, "spacePosition"));
+                Assert.Equal(0f, Get<float>(form, "maxDeltaX"));
+            });
+            Assert.All(said, s => Assert.Equal("Do you really want to remove the selected layers and all their settings?", s));
+        }
+
+        [Fact]
+        public void UncheckedLayerIsLeftOutOfTheScene()
+        {
+            string terrainFile = Terrain();
+            string pointsFile = PointsZ();
+            MainFormTests.OnMainForm(form =>
+            {
+                Load(form, terrainFile);
+                Load(form, pointsFile);
+                ListViewItem item = List(form).Items[0];
+                // Only the point layer sets the device's point size when it is drawn.
+                form.DXDevice.RenderState.PointSize = 0;
+                item.Checked = false;
+                Assert.Equal(0f, form.DXDevice.RenderState.PointSize);
+                item.Checked = true;
+                Assert.NotEqual(0f, form.DXDevice.RenderState.PointSize);
+            });
+        }
+
+        static DragEventArgs DragAt(ListView list, ListViewItem target)
+        {
+            Rectangle r = target.Bounds;
+            Point at = list.PointToScreen(new Point(r.X + r.Width / 2, r.Y + r.Height / 2));
+            return new DragEventArgs(new DataObject(list.SelectedItems), 0, at.X, at.Y, DragDropEffects.Move, DragDropEffects.None);
+        }
+
+        [Fact]
+        public void DraggingALayerMovesItInTheListAndTheDrawingOrder()
+        {
+            string[] files = { Terrain(), PointsZ(), Squares() };
+            MainFormTests.OnMainForm(form =>
+            {
+                foreach (string file in files)
+                    Load(form, file);
+                BaseLayer[] layers = form.Layers;
+                ListViewCheckBoxes list = List(form);
+                Select(form, layers[0]);
+                // Over one of the dragged items the drop is refused.
+                DragEventArgs over = DragAt(list, list.Items[2]);
+                MainFormTests.Call(form, "lvLayers_DragOver", list, over);
+                Assert.Equal(DragDropEffects.None, over.Effect);
+                // The terrain, dragged onto the top item, goes to the top.
+                over = DragAt(list, list.Items[0]);
+                MainFormTests.Call(form, "lvLayers_DragOver", list, over);
+                Assert.Equal(DragDropEffects.Move, over.Effect);
+                MainFormTests.Call(form, "lvLayers_DragDrop", list, DragAt(list, list.Items[0]));
+                Assert.Equal(new[] { layers[0], layers[2], layers[1] }, list.Items.Cast<ListViewItem>().Select(i => i.Tag));
+                Assert.Equal(new[] { layers[0], layers[2], layers[1] }, list.CheckedItems.Cast<ListViewItem>().Select(i => i.Tag));
+                Assert.Equal(layers, form.Layers);
+            });
+        }
+
+        [Fact]
+        public void SelectingALayerShowsItsBoundingBoxAndLegend()
+        {
+            string terrainFile = Terrain();
+            string squaresFile = Squares();
+            MainFormTests.OnMainForm(form =>
+            {
+                Load(form, terrainFile);
+                Load(form, squaresFile);
+                ListView info = Get<ListView>(form, "lvGeneralInfo");
+                ListView legend = Get<ListView>(form, "lvSymbology");
+                Select(form, form.Layers[1]);
+                Assert.Equal(new[] { "X: (20.000;  160.000)", "Y: (20.000;  60.000)" }, info.Items.Cast<ListViewItem>().Take(2).Select(i => i.Text));
+                Assert.All(info.Items.Cast<ListViewItem>(), i => Assert.Equal("Bounding Box", i.Group.Header));
+                Assert.Single(legend.Items);
+                Select(form, form.Layers[0]);
+                Assert.Equal("X: (0.000;  190.000)", info.Items[0].Text);
+                Assert.Equal(10, legend.Items.Count);
+                List(form).SelectedItems.Clear();
+                Assert.Empty(info.Items);
+                Assert.Empty(legend.Items);
+            });
+        }
+
+        /// <summary>
+        /// Opens the selected layer's properties as the menu does and sets them as the user would,
+        /// then OK.
+        /// </summary>
+        static void Properties(MainForm form, Action<LayerPropertiesForm> set)
+        {
+            Answering(() => MainFormTests.Call(form, "miLayerProperties_Click"), dialog =>
+            {
+                set((LayerPropertiesForm)dialog);
+                MainFormTests.Call(dialog, "bOK_Click");
+                Assert.Equal(DialogResult.OK, dialog.DialogResult);
+            });
+        }
+
+        static T Control<T>(LayerPropertiesForm dialog, string name)
+        {
+            return Get<T>(dialog, name);
+        }
+
+        [Fact]
+        public void LayerPropertiesTakeZFromAValueATerrainAnAttributeOrTheData()
+        {
+            string terrainFile = Terrain();
+            string pointsFile = PointsZ();
+            MainFormTests.OnMainForm(form =>
+            {
+                Load(form, terrainFile);
+                Load(form, pointsFile);
+                TerrainLayer terrain = (TerrainLayer)form.Layers[0];
+                PointLayer points = (PointLayer)Select(form, form.Layers[1]);
+
+                Properties(form, d =>
+                {
+                    Control<RadioButton>(d, "rbUserDefined").PerformClick();
+                    Control<NumericUpDown>(d, "nudUserDefinedZ").Value = 7;
+                });
+                Assert.Equal(new[] { 7f, 7f, 7f }, Z(points));
+
+                Properties(form, d =>
+                {
+                    Control<RadioButton>(d, "rbFromLayer").PerformClick();
+                    Assert.Same(terrain, Control<ComboBox>(d, "cbZFromLayer").SelectedItem);
+                    Control<NumericUpDown>(d, "nudZFromLayerOffset").Value = 5;
+                });
+                float[] draped = points.Points.AllVertices.Select(v => { float z; Assert.True(terrain.GetZValue(v.X, v.Y, out z)); return z + 5; }).ToArray();
+                Assert.Equal(draped, Z(points));
+                Assert.Equal(ZValues.FromLayer, points.ZValues);
+
+                Properties(form, d =>
+                {
+                    // The dialog opens on the drape it was left with.
+                    Assert.True(Control<RadioButton>(d, "rbFromLayer").Checked);
+                    Assert.Equal(5m, Control<NumericUpDown>(d, "nudZFromLayerOffset").Value);
+                    // Without an attribute chosen, OK keeps the dialog open.
+                    Control<RadioButton>(d, "rbZFromAttr").Checked = true;
+                    MainFormTests.Call(d, "bOK_Click");
+                    Assert.Equal(DialogResult.None, d.DialogResult);
+                    Control<ComboBox>(d, "cbZFromAttributeName").SelectedItem = "height";
+                });
+                Assert.Equal(new[] { 100f, 200f, 300f }, Z(points));
+                Assert.Equal("height", points.ZValuesFromAttrName);
+
+                Properties(form, d => Control<RadioButton>(d, "rbShapefile").PerformClick());
+                Assert.Equal(new[] { 5f, 7f, 9f }, Z(points));
+                Assert.Equal(ZValues.FromShapeFile, points.ZValues);
+            });
+        }
+
+        [Fact]
+        public void LayerPropertiesExtrudeScaleZAndSimplifyTheTerrain()
+        {
+            string[] files = { Terrain(), PointsZ(), Squares() };
+            MainFormTests.OnMainForm(form =>
+            {
+                foreach (string file in files)
+                    Load(form, file);
+                TerrainLayer terrain = (TerrainLayer)form.Layers[0];
+                PointLayer points = (PointLayer)form.Layers[1];
+                BaseLayer squares = form.Layers[2];
+
+                Select(form, squares);
+                Properties(form, d => Control<CheckBox>(d, "cbExtrusion").Checked = true);
+                Assert.True(squares.Extrusion);
+                Assert.NotNull(squares.ExtrudedLayer);
+                bool extrusionTab = false;
+                Properties(form, d =>
+                {
+                    extrusionTab = Control<TabControl>(d, "tcOptions").TabPages.Contains(Control<TabPage>(d, "tpExtrusionSymbology"));
+                    Control<CheckBox>(d, "cbExtrusion").Checked = false;
+                });
+                Assert.True(extrusionTab);
+                Assert.Null(squares.ExtrudedLayer);
+
+                // A zero scale keeps the dialog open; 2 doubles the original heights.
+                Select(form, points);
+                Properties(form, d =>
+                {
+                    Control<CheckBox>(d, "cbZScale").Checked = true;
+                    Control<NumericUpDown>(d, "nudZScale").Value = 0;
+                    MainFormTests.Call(d, "bOK_Click");
+                    Assert.Equal(DialogResult.None, d.DialogResult);
+                    Control<NumericUpDown>(d, "nudZScale").Value = 2;
+                });
+                Assert.Equal(new[] { 10f, 14f, 18f }, Z(points));
+
+                // Half the terrain's resolution, then all of it again.
+                int faces = terrain.BufferedData.Indices.Count / 3;
+                Select(form, terrain);
+                Properties(form, d => Control<NumericUpDown>(d, "nudMaxFaces").Value = 50);
+                Assert.Equal(faces / 2, terrain.SimplifiedCount);
+                Properties(form, d => Control<NumericUpDown>(d, "nudMaxFaces").Value = 100);
+                Assert.False(terrain.Simplified);
+            });
+        }
+
+        /// <summary>
+        /// The symbology page of the layer dialog.
+        /// </summary>
+        static SymbologyControl Symbology(LayerPropertiesForm dialog)
+        {
+            Control<TabControl>(dialog, "tcOptions").SelectedTab = Control<TabPage>(dialog, "tpSymbology2");
+            return Control<SymbologyControl>(dialog, "symbologyControl");
+        }
+
+        [Fact]
+        public void SymbologyPageClassifiesByAFieldWithARampOrUniqueValues()
+        {
+            string terrainFile = Terrain();
+            string squaresFile = Squares();
+            List<string> said = new List<string>();
+            MainFormTests.OnMainForm(form =>
+            {
+                Load(form, terrainFile);
+                Load(form, squaresFile);
+                BaseLayer squares = Select(form, form.Layers[1]);
+
+                Properties(form, d =>
+                {
+                    SymbologyControl page = Symbology(d);
+                    Get<ComboBox>(page, "cbSymbologyClass").SelectedValue = SymbologyClass.Classified;
+                    Get<ComboBox>(page, "cbRampField").SelectedItem = "height";
+                    Get<NumericUpDown>(page, "nudClasses").Value = 3;
+                    Get<Button>(page, "bClassify").PerformClick();
+                    Get<ComboBox>(page, "cbColorRamp").SelectedIndex = 1;
+                });
+                Symbology2 s = squares.Symbology;
+                Assert.Equal(SymbologyClass.Classified, s.Class);
+                Assert.Equal("height", s.FieldName);
+                Assert.Equal(new[] { 10f, 20f, 30f, 40f }, s.rampRangeFloat.Select(r => r.ValueFrom).Concat(new[] { s.rampRangeFloat[2].ValueTo }));
+                Assert.Equal(Settings.Ramps[1], s.rampColorsTemplate);
+                Assert.Equal(3, Get<ListView>(form, "lvSymbology").Items.Count);
+
+                Properties(form, d => Get<ComboBox>(Symbology(d), "cbSymbologyClass").SelectedValue = SymbologyClass.UniqueValues);
+                Assert.Equal(new[] { "h10", "h20", "h40" }, squares.Symbology.rampRangeString.Select(r => r.ValueFrom));
+
+                // A texture with no image chosen is refused, and Cancel keeps the symbology.
+                Answering(() => MainFormTests.Call(form, "miLayerProperties_Click"), d =>
+                {
+                    Get<ComboBox>(Symbology((LayerPropertiesForm)d), "cbSymbologyType").SelectedValue = SymbologyType.Texture;
+                    Answering(() => MainFormTests.Call(d, "bOK_Click"), Reply(said, DialogResult.OK));
+                    Assert.Equal(DialogResult.None, d.DialogResult);
+                    d.DialogResult = DialogResult.Cancel;
+                });
+                Assert.Equal(SymbologyType.Color, squares.Symbology.Type);
+            });
+            Assert.Equal(new[] { "Image symbol is not set.  Please select an image." }, said);
+        }
+
+        [Fact]
+        public void EditingALegendClassMovesItsNeighboursAndSetsItsColour()
+        {
+            string terrainFile = Terrain();
+            string squaresFile = Squares();
+            List<string> said = new List<string>();
+            MainFormTests.OnMainForm(form =>
+            {
+                Load(form, terrainFile);
+                Load(form, squaresFile);
+                BaseLayer squares = Select(form, form.Layers[1]);
+                Properties(form, d =>
+                {
+                    SymbologyControl page = Symbology(d);
+                    Get<ComboBox>(page, "cbSymbologyClass").SelectedValue = SymbologyClass.Classified;
+                    Get<ComboBox>(page, "cbRampField").SelectedItem = "height";
+                    Get<NumericUpDown>(page, "nudClasses").Value = 3;
+                    Get<Button>(page, "bClassify").PerformClick();
+                    // A double-click on the middle class of the legend.
+                    ListView legend = Get<ListView>(page, "lvLegend");
+                    Rectangle r = legend.Items[1].Bounds;
+                    Answering(() => Run(page, "lvLegend_MouseDoubleClick", legend, new MouseEventArgs(MouseButtons.Left, 2, r.X + 5, r.Y + r.Height / 2, 0)), edit =>
+                    {
+                        // An empty range is refused.
+                        Get<NumericUpDown>(edit, "nudTo").Value = Get<NumericUpDown>(edit, "nudFrom").Value;
+                        Answering(() => MainFormTests.Call(edit, "bOK_Click"), Reply(said, DialogResult.OK));
+                        Assert.Equal(DialogResult.None, edit.DialogResult);
+                        Get<NumericUpDown>(edit, "nudFrom").Value = 15;
+                        Get<NumericUpDown>(edit, "nudTo").Value = 35;
+                        Answering(() => MainFormTests.Call(edit, "bLoad_Click"), colours =>
+                        {
+                            Get<ColorDialog>(edit, "colorDialog").Color = Color.FromArgb(255, 1, 2, 3);
+                            colours.DialogResult = DialogResult.OK;
+                        });
+                        MainFormTests.Call(edit, "bOK_Click");
+                    });
+                });
+                Symbology2 s = squares.Symbology;
+                Assert.Equal(new[] { 10f, 15f, 35f }, s.rampRangeFloat.Select(r => r.ValueFrom));
+                Assert.Equal(new[] { 15f, 35f, 40f }, s.rampRangeFloat.Select(r => r.ValueTo));
+                Assert.Equal(Color.FromArgb(255, 1, 2, 3), s.rampColors[1]);
+            });
+            Assert.Equal(new[] { "Please enter a valid range!" }, said);
         }
     }
 }
