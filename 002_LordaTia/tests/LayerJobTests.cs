@@ -20,7 +20,10 @@ namespace LordaTia.Tests
     {
         static T Get<T>(object owner, string field)
         {
-            return (T)owner.GetType().GetField(field, BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic).GetValue(owner);
+            Type type = owner.GetType();
+            while (type.GetField(field, BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic) == null)
+                type = type.BaseType;
+            return (T)type.GetField(field, BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic).GetValue(owner);
         }
 
         static object Run(object owner, string method, params object[] args)
@@ -217,8 +220,10 @@ namespace LordaTia.Tests
         {
             string points = PointsZ();
             string far = TestEnv.WriteShp(1, TestEnv.Point(5000, 5000), TestEnv.Point(5100, 5100));
-            string bad = TestEnv.NewFile(".tif");
-            File.WriteAllText(bad, "not a raster");
+            // Read by GDAL, refused by the load task in the wait dialog.
+            string bad = TestEnv.NewFile(".png");
+            using (Bitmap image = new Bitmap(20, 20, System.Drawing.Imaging.PixelFormat.Format32bppArgb))
+                image.Save(bad, System.Drawing.Imaging.ImageFormat.Png);
             string terrain = Terrain();
             List<string> said = new List<string>();
             MainFormTests.OnMainForm(form =>
@@ -233,7 +238,7 @@ namespace LordaTia.Tests
             });
             Assert.Equal("First layer must be a terrain!  Load a terrain prior adding other layers", said[0]);
             Assert.Equal("Inconsistent extent!", said[1]);
-            Assert.StartsWith("Could not load layer!", said[2]);
+            Assert.Equal("Could not load layer!  Error details: \n\nRaster dataset has got unsupported number of bands.", said[2]);
         }
 
         [Fact]
@@ -431,26 +436,45 @@ namespace LordaTia.Tests
             string[] files = { Terrain(), PointsZ(), Squares() };
             MainFormTests.OnMainForm(form =>
             {
-                foreach (string file in files)
-                    Load(form, file);
+                // A terrain with more faces than the option allows is simplified as it loads.
+                Settings.AutoSimplifyLayers = true;
+                Settings.AutoSimplifyLayersFaces = 600;
+                try
+                {
+                    Load(form, files[0]);
+                }
+                finally
+                {
+                    Settings.AutoSimplifyLayers = false;
+                }
+                Load(form, files[1]);
+                Load(form, files[2]);
                 TerrainLayer terrain = (TerrainLayer)form.Layers[0];
                 PointLayer points = (PointLayer)form.Layers[1];
                 BaseLayer squares = form.Layers[2];
 
+                // Apply builds the walls at once and adds their symbology page.
                 Select(form, squares);
-                Properties(form, d => Control<CheckBox>(d, "cbExtrusion").Checked = true);
-                Assert.True(squares.Extrusion);
-                Assert.NotNull(squares.ExtrudedLayer);
-                bool extrusionTab = false;
+                bool extrusionPage = false;
                 Properties(form, d =>
                 {
-                    extrusionTab = Control<TabControl>(d, "tcOptions").TabPages.Contains(Control<TabPage>(d, "tpExtrusionSymbology"));
+                    Control<CheckBox>(d, "cbExtrusion").Checked = true;
+                    MainFormTests.Call(d, "bApply_Click");
+                    extrusionPage = Control<TabControl>(d, "tcOptions").TabPages.Contains(Control<TabPage>(d, "tpExtrusionSymbology"));
+                });
+                Assert.True(extrusionPage);
+                Assert.True(squares.Extrusion);
+                Assert.IsType<MeshLayer>(squares.ExtrudedLayer);
+                Properties(form, d =>
+                {
+                    extrusionPage = Control<TabControl>(d, "tcOptions").TabPages.Contains(Control<TabPage>(d, "tpExtrusionSymbology"));
                     Control<CheckBox>(d, "cbExtrusion").Checked = false;
                 });
-                Assert.True(extrusionTab);
+                Assert.True(extrusionPage);
                 Assert.Null(squares.ExtrudedLayer);
 
-                // A zero scale keeps the dialog open; 2 doubles the original heights.
+                // A zero scale keeps the dialog open; 2 doubles the original heights, and the
+                // points' walls are lines from there to the terrain's lowest point.
                 Select(form, points);
                 Properties(form, d =>
                 {
@@ -459,14 +483,23 @@ namespace LordaTia.Tests
                     MainFormTests.Call(d, "bOK_Click");
                     Assert.Equal(DialogResult.None, d.DialogResult);
                     Control<NumericUpDown>(d, "nudZScale").Value = 2;
+                    Control<CheckBox>(d, "cbExtrusion").Checked = true;
                 });
                 Assert.Equal(new[] { 10f, 14f, 18f }, Z(points));
+                Assert.Equal(new[] { 10f, 11f, 14f, 11f, 18f, 11f }, ((LineLayer2)points.ExtrudedLayer).Lines.SelectMany(l => l.PointsData.Select(v => v.Z)));
 
-                // Half the terrain's resolution, then all of it again.
+                // The dialog shows the share of faces kept; a quarter, then all of them.
                 int faces = terrain.BufferedData.Indices.Count / 3;
+                Assert.Equal(600, terrain.SimplifiedCount);
+                decimal shown = 0;
                 Select(form, terrain);
-                Properties(form, d => Control<NumericUpDown>(d, "nudMaxFaces").Value = 50);
-                Assert.Equal(faces / 2, terrain.SimplifiedCount);
+                Properties(form, d =>
+                {
+                    shown = Control<NumericUpDown>(d, "nudMaxFaces").Value;
+                    Control<NumericUpDown>(d, "nudMaxFaces").Value = 25;
+                });
+                Assert.Equal(Math.Round(60000m / faces), shown);
+                Assert.Equal(faces / 4, terrain.SimplifiedCount);
                 Properties(form, d => Control<NumericUpDown>(d, "nudMaxFaces").Value = 100);
                 Assert.False(terrain.Simplified);
             });
@@ -525,16 +558,26 @@ namespace LordaTia.Tests
             Assert.Equal(new[] { "Image symbol is not set.  Please select an image." }, said);
         }
 
-        [Fact]
-        public void EditingALegendClassMovesItsNeighboursAndSetsItsColour()
+        /// <summary>
+        /// Double-clicks a class of the legend on the symbology page and edits it.
+        /// </summary>
+        static void EditClass(SymbologyControl page, int index, Action<Form> edit)
         {
-            string terrainFile = Terrain();
-            string squaresFile = Squares();
+            ListView legend = Get<ListView>(page, "lvLegend");
+            Rectangle r = legend.Items[index].Bounds;
+            Answering(() => Run(page, "lvLegend_MouseDoubleClick", legend, new MouseEventArgs(MouseButtons.Left, 2, r.X + 5, r.Y + r.Height / 2, 0)), edit);
+        }
+
+        [Fact]
+        public void EditingALegendClassSetsItsRangeColourTextureOrMarker()
+        {
+            string[] files = { Terrain(), Squares(), PointsZ() };
+            string texture = Image();
             List<string> said = new List<string>();
             MainFormTests.OnMainForm(form =>
             {
-                Load(form, terrainFile);
-                Load(form, squaresFile);
+                foreach (string file in files)
+                    Load(form, file);
                 BaseLayer squares = Select(form, form.Layers[1]);
                 Properties(form, d =>
                 {
@@ -543,10 +586,7 @@ namespace LordaTia.Tests
                     Get<ComboBox>(page, "cbRampField").SelectedItem = "height";
                     Get<NumericUpDown>(page, "nudClasses").Value = 3;
                     Get<Button>(page, "bClassify").PerformClick();
-                    // A double-click on the middle class of the legend.
-                    ListView legend = Get<ListView>(page, "lvLegend");
-                    Rectangle r = legend.Items[1].Bounds;
-                    Answering(() => Run(page, "lvLegend_MouseDoubleClick", legend, new MouseEventArgs(MouseButtons.Left, 2, r.X + 5, r.Y + r.Height / 2, 0)), edit =>
+                    EditClass(page, 1, edit =>
                     {
                         // An empty range is refused.
                         Get<NumericUpDown>(edit, "nudTo").Value = Get<NumericUpDown>(edit, "nudFrom").Value;
@@ -566,6 +606,39 @@ namespace LordaTia.Tests
                 Assert.Equal(new[] { 10f, 15f, 35f }, s.rampRangeFloat.Select(r => r.ValueFrom));
                 Assert.Equal(new[] { 15f, 35f, 40f }, s.rampRangeFloat.Select(r => r.ValueTo));
                 Assert.Equal(Color.FromArgb(255, 1, 2, 3), s.rampColors[1]);
+
+                // One texture from a file; its folder is where the next one is looked for.
+                Properties(form, d =>
+                {
+                    SymbologyControl page = Symbology(d);
+                    Get<ComboBox>(page, "cbSymbologyType").SelectedValue = SymbologyType.Texture;
+                    Get<ComboBox>(page, "cbSymbologyClass").SelectedValue = SymbologyClass.Single;
+                    EditClass(page, 0, edit =>
+                    {
+                        // The path typed into Mono's file dialog, then Open.
+                        Answering(() => MainFormTests.Call(edit, "bLoad_Click"), chooser =>
+                        {
+                            OpenFileDialog dialog = Get<OpenFileDialog>(edit, "openFileDialog");
+                            Get<ComboBox>(dialog, "fileNameComboBox").Text = texture;
+                            Get<Button>(dialog, "openSaveButton").PerformClick();
+                        });
+                        MainFormTests.Call(edit, "bOK_Click");
+                    });
+                });
+                Assert.Equal(SymbologyType.Texture, squares.Symbology.Type);
+                Assert.Equal(new[] { texture }, squares.Symbology.rampBitmapFileNames);
+                Assert.Equal(Path.GetDirectoryName(texture), Settings.DefaultFolderTextures);
+
+                // A marker from the library, and its size.
+                PointLayer points = (PointLayer)Select(form, form.Layers[2]);
+                Properties(form, d => EditClass(Symbology(d), 0, edit =>
+                {
+                    Answering(() => MainFormTests.Call(edit, "bLoad_Click"), markers => markers.DialogResult = DialogResult.OK);
+                    Get<TrackBar>(edit, "tbPMSize").Value = 7;
+                    MainFormTests.Call(edit, "bOK_Click");
+                }));
+                Assert.Equal(new[] { 0 }, points.Symbology.rampPointMarkers);
+                Assert.Equal(new[] { 7 }, points.Symbology.rampPointMarkerSizes);
             });
             Assert.Equal(new[] { "Please enter a valid range!" }, said);
         }
