@@ -488,7 +488,7 @@ namespace LordaTia.Tests
                 Assert.Equal(new[] { 10f, 14f, 18f }, Z(points));
                 Assert.Equal(new[] { 10f, 11f, 14f, 11f, 18f, 11f }, ((LineLayer2)points.ExtrudedLayer).Lines.SelectMany(l => l.PointsData.Select(v => v.Z)));
 
-                // The dialog shows the share of faces kept; a quarter, then all of them.
+                // The dialog shows the share of faces kept; a quarter of them.
                 int faces = terrain.BufferedData.Indices.Count / 3;
                 Assert.Equal(600, terrain.SimplifiedCount);
                 decimal shown = 0;
@@ -500,8 +500,15 @@ namespace LordaTia.Tests
                 });
                 Assert.Equal(Math.Round(60000m / faces), shown);
                 Assert.Equal(faces / 4, terrain.SimplifiedCount);
-                Properties(form, d => Control<NumericUpDown>(d, "nudMaxFaces").Value = 100);
+                // All of them again, and the terrain's heights doubled.
+                Properties(form, d =>
+                {
+                    Control<NumericUpDown>(d, "nudMaxFaces").Value = 100;
+                    Control<CheckBox>(d, "cbZScale").Checked = true;
+                    Control<NumericUpDown>(d, "nudZScale").Value = 2;
+                });
                 Assert.False(terrain.Simplified);
+                Assert.Equal(terrain.BufferedData.AllVertices.Select(v => v.Z * 2), terrain.PositionTexturedVertices.Select(v => v.Z));
             });
         }
 
