@@ -213,6 +213,9 @@ namespace LordaTia.Tests
                 Assert.Equal(layers.Length, list.CheckedItems.Count);
                 Assert.Same(layers[0], list.SelectedItems.Cast<ListViewItem>().Single().Tag);
             });
+            // The image's tiles go again: the cache then holds only the load task tests' own.
+            FileCacheHelper cache = new FileCacheHelper();
+            Directory.Delete(Path.Combine(cache.CacheFolder, cache.GetCacheHashKey(files[6])), true);
         }
 
         [Fact]
