@@ -32,9 +32,6 @@ namespace LordaTia.Tests
                     using (MainForm form = new MainForm())
                     {
                         form.Show();
-                        // Mono's WinForms context posts (a BackgroundWorker's completion) to one
-                        // static control, made on the first UI thread; here each window has its own.
-                        typeof(WindowsFormsSynchronizationContext).GetField("invoke_control", BindingFlags.Static | BindingFlags.NonPublic)?.SetValue(null, form);
                         // Runs Shown: the 3D device, the tool windows and the recent folders.
                         Application.DoEvents();
                         job(form);
