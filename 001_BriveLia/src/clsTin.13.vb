@@ -11,31 +11,21 @@ Partial Public Class clsTin
     ' missing file or one whose size does not match the counts.
 
     ''' <summary>
-    ''' tdenv.adf: node and triangle counts (offsets 0 and 4) and the z range and extent. Node
-    ''' and triangle counts are checked against the other files' sizes by the later readers.
+    ''' tdenv.adf (72 bytes): node and triangle counts (offsets 0 and 4), checked against the
+    ''' other files' sizes by the later readers. readVertices works out the z range and extent.
     ''' </summary>
     Private Function readEnv(ByVal tName As String) As Boolean
         Dim fName As String = Path.Combine(tName, "tdenv.adf")
         If Not File.Exists(fName) Then Return False
         Dim b() As Byte = File.ReadAllBytes(fName)
         If b.Length < 72 Then Return False
-        For i As Integer = 0 To 36 Step 4
-            Array.Reverse(b, i, 4)
-        Next
-        For i As Integer = 40 To 64 Step 8
-            Array.Reverse(b, i, 8)
-        Next
+        Array.Reverse(b, 0, 4)
+        Array.Reverse(b, 4, 4)
         _nodes = BitConverter.ToInt32(b, 0)
         _triangles = BitConverter.ToInt32(b, 4)
         ' Four super nodes, vertices 1-4, as everywhere in this class.
         _snodes = 4
         _dnodes = _nodes - _snodes
-        _zmin = BitConverter.ToSingle(b, 28)
-        _zmax = BitConverter.ToSingle(b, 32)
-        _xmin = BitConverter.ToDouble(b, 40)
-        _ymin = BitConverter.ToDouble(b, 48)
-        _xmax = BitConverter.ToDouble(b, 56)
-        _ymax = BitConverter.ToDouble(b, 64)
         Return _nodes > _snodes And _triangles > 0
     End Function
 
@@ -120,8 +110,8 @@ Partial Public Class clsTin
 
     ''' <summary>
     ''' tmsk.adf: a set bit (t mod 32) of word t \ 32 masks triangle t (inDA 0); clear bits give
-    ''' inDA 1. The words are read big-endian unless that leaves a triangle on a super node
-    ''' unmasked and little-endian does not. tmsx.adf, the record index, is read when present.
+    ''' inDA 1. The words are read big-endian, or little-endian where big-endian leaves a triangle
+    ''' on a super node unmasked. tmsx.adf, the record index, is read when present.
     ''' </summary>
     Private Function readMask(ByVal tName As String) As Boolean
         Dim mskName As String = Path.Combine(tName, "tmsk.adf")
