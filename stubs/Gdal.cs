@@ -8,7 +8,7 @@ namespace OSGeo.GDAL
 {
     public enum Access { GA_ReadOnly = 0 }
 
-    public enum CPLErr { CE_None = 0, CE_Debug = 1, CE_Warning = 2, CE_Failure = 3, CE_Fatal = 4 }
+    public enum CPLErr { CE_None = 0, CE_Failure = 3 }
 
     internal static class Native
     {

@@ -37,14 +37,13 @@ namespace ET.ShapeFile
 
     public class PointZ : Point
     {
+        /// <summary>m, the measure, is not kept: the viewer reads none.</summary>
         public PointZ(double x, double y, double z, double m) : base(x, y)
         {
             Z = z;
-            M = m;
         }
 
         public double Z { get; set; }
-        public double M { get; set; }
     }
 
     /// <summary>A record of parts; the indexer runs over all points of the record, across parts.</summary>
@@ -114,8 +113,8 @@ namespace ET.ShapeFile
             end = Math.Min(2L * BigEndian(), reader.BaseStream.Length);
             reader.ReadInt32(); // version
             MainHeader = new ShapeFileMainHeader { ShapeType = (ShapeTypes)reader.ReadInt32() };
-            double[] b = ReadDoubles(8); // xmin, ymin, xmax, ymax, zmin, zmax, mmin, mmax
-            MainHeader.BoundingBox = new BoundingBox { Min = new PointZ(b[0], b[1], b[4], b[6]), Max = new PointZ(b[2], b[3], b[5], b[7]) };
+            double[] b = ReadDoubles(6); // xmin, ymin, xmax, ymax, zmin, zmax
+            MainHeader.BoundingBox = new BoundingBox { Min = new PointZ(b[0], b[1], b[4], 0), Max = new PointZ(b[2], b[3], b[5], 0) };
             Reset();
         }
 
@@ -139,7 +138,7 @@ namespace ET.ShapeFile
                 int length = 2 * BigEndian();
                 long next = reader.BaseStream.Position + length;
                 CurrentIndex++;
-                Current = ReadShape(reader.ReadInt32(), next);
+                Current = ReadShape(reader.ReadInt32());
                 reader.BaseStream.Position = next;
                 pending = Current as Point[];
                 pendingAt = 0;
@@ -163,7 +162,7 @@ namespace ET.ShapeFile
             reader.Close();
         }
 
-        object ReadShape(int type, long next)
+        object ReadShape(int type)
         {
             switch ((ShapeTypes)type)
             {
@@ -173,7 +172,7 @@ namespace ET.ShapeFile
                     return new Point(reader.ReadDouble(), reader.ReadDouble());
                 case ShapeTypes.PointZ:
                     double[] p = ReadDoubles(3);
-                    return new PointZ(p[0], p[1], p[2], reader.BaseStream.Position + 8 <= next ? reader.ReadDouble() : 0);
+                    return new PointZ(p[0], p[1], p[2], 0);
                 case ShapeTypes.MultiPoint:
                 case ShapeTypes.MultiPointZ:
                     ReadDoubles(4); // box
