@@ -14,16 +14,12 @@ public static class PrivateProfile
     /// into retVal, cut to size - 1 characters; returns the number of characters copied.</summary>
     public static int GetPrivateProfileString(string section, string key, string def, StringBuilder retVal, int size, string filePath)
     {
-        string value = (def ?? "").TrimEnd();
+        string value = def;
         List<string> lines = ReadLines(filePath);
         bool found;
         int at = Find(lines, section, key, out found);
         if (found)
-        {
             value = lines[at].Substring(lines[at].IndexOf('=') + 1).Trim();
-            if (value.Length > 1 && (value[0] == '"' || value[0] == '\'') && value[value.Length - 1] == value[0])
-                value = value.Substring(1, value.Length - 2);
-        }
         if (value.Length > size - 1)
             value = value.Substring(0, Math.Max(size - 1, 0));
         retVal.Length = 0;
@@ -32,21 +28,19 @@ public static class PrivateProfile
     }
 
     /// <summary>Sets key in section to val, adding the section at the end of the file and the key at the
-    /// end of its section as needed, and creating the file; val null removes the key. Returns 1, or 0
-    /// when the file cannot be written.</summary>
+    /// end of its section as needed, and creating the file. Returns 1, or 0 when the file cannot be
+    /// written.</summary>
     public static long WritePrivateProfileString(string section, string key, string val, string filePath)
     {
         List<string> lines = ReadLines(filePath);
         bool found;
         int at = Find(lines, section, key, out found);
         string line = key + "=" + val;
-        if (found && val == null)
-            lines.RemoveAt(at);
-        else if (found)
+        if (found)
             lines[at] = line;
-        else if (val != null && at < 0)
+        else if (at < 0)
             lines.AddRange(new[] { "[" + section + "]", line });
-        else if (val != null)
+        else
             lines.Insert(at, line);
         try
         {
