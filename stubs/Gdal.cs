@@ -82,10 +82,7 @@ namespace OSGeo.GDAL
         /// <summary>Band 1..RasterCount.</summary>
         public Band GetRasterBand(int number)
         {
-            IntPtr band = Native.GDALGetRasterBand(handle, number);
-            if (band == IntPtr.Zero)
-                throw new ApplicationException(Native.LastError());
-            return new Band(band);
+            return new Band(Native.GDALGetRasterBand(handle, number));
         }
 
         public void Dispose()
