@@ -157,7 +157,6 @@ namespace LordaTia
             capabilities = new LayerCapabilities();
             // Original heights can only be restored when they are stored.
             capabilities.HasZValues = storeZValues;
-            capabilities.CanExtrude = true;
         }
 
         #region Building
