@@ -615,14 +615,7 @@ namespace LordaTia
         /// </summary>
         public static bool CompareArrays<T>(T[] a, T[] b)
         {
-            if (a == null || b == null || a.Length != b.Length)
-                return false;
-            for (int i = 0; i < a.Length; i++)
-            {
-                if (!EqualityComparer<T>.Default.Equals(a[i], b[i]))
-                    return false;
-            }
-            return true;
+            return a != null && b != null && System.Linq.Enumerable.SequenceEqual(a, b);
         }
 
         /// <summary>
