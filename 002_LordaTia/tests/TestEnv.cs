@@ -20,9 +20,10 @@ namespace LordaTia.Tests
     static class TestEnv
     {
         /// <summary>
-        /// Emptied at the start of each run.
+        /// Beside the tests' build, so that a run in another worktree deletes none of its files;
+        /// emptied at the start of each run.
         /// </summary>
-        public static readonly string Folder = Path.Combine(Path.GetTempPath(), "LordaTia.Tests");
+        public static readonly string Folder = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TestFiles");
 
         static TestEnv()
         {
