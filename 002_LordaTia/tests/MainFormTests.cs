@@ -12,7 +12,8 @@ namespace LordaTia.Tests
         /// <summary>
         /// Shows a main window on an STA thread, runs job on it, then clears the project (so that
         /// closing asks nothing) and closes it. An exception of the job or of the window's own
-        /// handlers is thrown again here.
+        /// handlers is thrown again here; a window still busy after a minute (a dialog nobody
+        /// answers) fails the test.
         /// </summary>
         public static void OnMainForm(Action<MainForm> job)
         {
@@ -50,8 +51,10 @@ namespace LordaTia.Tests
                 }
             });
             ui.SetApartmentState(ApartmentState.STA);
+            ui.IsBackground = true;
             ui.Start();
-            ui.Join();
+            if (!ui.Join(TimeSpan.FromMinutes(1)))
+                throw new TimeoutException("The main window still waits after a minute");
             if (error != null)
                 throw new Exception("On the main window: " + error.Message, error);
         }

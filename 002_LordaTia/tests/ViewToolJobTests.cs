@@ -750,8 +750,10 @@ namespace LordaTia.Tests
             {
                 Get<Control>(form, "pDX").Focus();
                 Application.DoEvents();
-                while (form.SpaceAngles.Y < 0.9f * (float)Math.PI)
+                // Keys steer only while the view has the focus: a bounded number of presses.
+                for (int i = 0; i < 200 && form.SpaceAngles.Y < 0.9f * (float)Math.PI; i++)
                     Press(form, Keys.PageUp);
+                Assert.True(form.SpaceAngles.Y >= 0.9f * (float)Math.PI);
                 Vector3 miss;
                 Assert.False(Get<TerrainLayer>(form, "terrainLayer").IdentifyPosition(Centre(form).X, Centre(form).Y, out miss));
                 Assert.Equal(Vector3.Empty, miss);
