@@ -1,13 +1,14 @@
 using System;
 using System.Collections.Generic;
 using System.Drawing;
+using System.Drawing.Imaging;
 using System.IO;
 using System.Linq;
-using System.Reflection;
 using System.Windows.Forms;
 using Microsoft.DirectX;
 using LordaTia;
 using Xunit;
+using static LordaTia.Tests.MainFormTests;
 
 namespace LordaTia.Tests
 {
@@ -18,90 +19,9 @@ namespace LordaTia.Tests
     /// </summary>
     public class LayerJobTests
     {
-        static T Get<T>(object owner, string field)
-        {
-            Type type = owner.GetType();
-            while (type.GetField(field, BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic) == null)
-                type = type.BaseType;
-            return (T)type.GetField(field, BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic).GetValue(owner);
-        }
-
-        static object Run(object owner, string method, params object[] args)
-        {
-            try
-            {
-                return owner.GetType().GetMethod(method, BindingFlags.Instance | BindingFlags.NonPublic).Invoke(owner, args);
-            }
-            catch (TargetInvocationException e)
-            {
-                throw e.InnerException;
-            }
-        }
-
-        static int answering = 0;
-
-        /// <summary>
-        /// Runs call on the window's thread and answers, in order, the modal dialogs it opens
-        /// (the wait dialog closes by itself). A timer does not tick again inside its own tick, so
-        /// an answer answers the dialogs it opens through Answering itself.
-        /// </summary>
-        static void Answering(Action call, params Action<Form>[] answers)
-        {
-            int level = ++answering;
-            int next = 0;
-            List<Form> answered = new List<Form>();
-            Exception error = null;
-            using (Timer timer = new Timer { Interval = 50 })
-            {
-                timer.Tick += (s, e) =>
-                {
-                    if (level != answering) return;
-                    Form dialog = Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Modal && f.Visible && !(f is WaitForm));
-                    if (dialog == null || answered.Contains(dialog)) return;
-                    answered.Add(dialog);
-                    // A failed answer or an unexpected dialog closes it, so that the test ends.
-                    try
-                    {
-                        if (next == answers.Length)
-                            throw new Exception("Unexpected dialog " + dialog.GetType().Name);
-                        answers[next++](dialog);
-                    }
-                    catch (Exception x)
-                    {
-                        error = error ?? x;
-                        dialog.DialogResult = DialogResult.Cancel;
-                    }
-                };
-                timer.Start();
-                try
-                {
-                    call();
-                }
-                finally
-                {
-                    answering--;
-                }
-            }
-            if (error != null)
-                throw error;
-            Assert.Equal(answers.Length, next);
-        }
-
-        /// <summary>
-        /// Answers a message box with result and keeps its text.
-        /// </summary>
-        static Action<Form> Reply(List<string> said, DialogResult result)
-        {
-            return box =>
-            {
-                said.Add((string)box.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(box));
-                box.DialogResult = result;
-            };
-        }
-
         static void Load(MainForm form, string file)
         {
-            MainFormTests.Call(form, "LoadLayer", file);
+            Call(form, "LoadLayer", file);
         }
 
         /// <summary>
@@ -111,22 +31,6 @@ namespace LordaTia.Tests
         static string Terrain()
         {
             return TestEnv.WriteAsc(21, 31, (r, c) => 10 + r + c);
-        }
-
-        static string TinData()
-        {
-            string dir = AppDomain.CurrentDomain.BaseDirectory;
-            while (!Directory.Exists(Path.Combine(dir, "001_BriveLia")))
-                dir = Path.GetDirectoryName(dir);
-            return Path.Combine(dir, "001_BriveLia", "tests", "tin", "tdenv.adf");
-        }
-
-        static string Image()
-        {
-            string file = TestEnv.NewFile(".png");
-            using (Bitmap image = new Bitmap(20, 20, System.Drawing.Imaging.PixelFormat.Format24bppRgb))
-                image.Save(file, System.Drawing.Imaging.ImageFormat.Png);
-            return file;
         }
 
         static string PointsZ()
@@ -175,20 +79,20 @@ namespace LordaTia.Tests
         {
             string[] files =
             {
-                Terrain(), TinData(), PointsZ(),
+                Terrain(), TestEnv.TinDataFile, PointsZ(),
                 TestEnv.WriteShp(3, TestEnv.Parts(false, new[] { 0 }, null, 10, 20, 0, 100, 200, 0)),
                 Squares(),
                 TestEnv.WriteShp(31, TestEnv.Parts(true, new[] { 0 }, new[] { 0 }, 30, 30, 1, 30, 40, 2, 40, 30, 3, 40, 40, 4)),
-                Image()
+                TestEnv.WriteImage(PixelFormat.Format24bppRgb)
             };
-            MainFormTests.OnMainForm(form =>
+            OnMainForm(form =>
             {
                 Load(form, files[0]);
                 Load(form, files[1]);
                 // The second terrain's minimap leaves the view's target as the next frame has it.
                 Vector3 target = Get<Vector3>(form, "observerTarget");
                 Get<Control>(form, "pDX").Refresh();
-                MainFormTests.Call(form, "DetermineObserverTarget");
+                Call(form, "DetermineObserverTarget");
                 Assert.Equal(Get<Vector3>(form, "observerTarget"), target);
                 foreach (string file in files.Skip(2))
                     Load(form, file);
@@ -224,18 +128,16 @@ namespace LordaTia.Tests
             string points = PointsZ();
             string far = TestEnv.WriteShp(1, TestEnv.Point(5000, 5000), TestEnv.Point(5100, 5100));
             // Read by GDAL, refused by the load task in the wait dialog.
-            string bad = TestEnv.NewFile(".png");
-            using (Bitmap image = new Bitmap(20, 20, System.Drawing.Imaging.PixelFormat.Format32bppArgb))
-                image.Save(bad, System.Drawing.Imaging.ImageFormat.Png);
+            string bad = TestEnv.WriteImage(PixelFormat.Format32bppArgb);
             string terrain = Terrain();
             List<string> said = new List<string>();
-            MainFormTests.OnMainForm(form =>
+            OnMainForm(form =>
             {
-                Answering(() => Load(form, points), Reply(said, DialogResult.OK));
+                Answering(() => Load(form, points), Reply(said, "OK"));
                 Assert.Empty(form.Layers);
                 Load(form, terrain);
-                Answering(() => Load(form, far), Reply(said, DialogResult.OK));
-                Answering(() => Load(form, bad), Reply(said, DialogResult.OK));
+                Answering(() => Load(form, far), Reply(said, "OK"));
+                Answering(() => Load(form, bad), Reply(said, "OK"));
                 Assert.Single(form.Layers);
                 Assert.Single(List(form).Items);
             });
@@ -250,7 +152,7 @@ namespace LordaTia.Tests
             string terrainFile = Terrain();
             string pointsFile = PointsZ();
             List<string> said = new List<string>();
-            MainFormTests.OnMainForm(form =>
+            OnMainForm(form =>
             {
                 Load(form, terrainFile);
                 Load(form, pointsFile);
@@ -263,16 +165,16 @@ namespace LordaTia.Tests
 
                 // Answering No keeps the layer.
                 Select(form, graphics);
-                Answering(() => MainFormTests.Call(form, "tsbDeleteLayer_Click"), Reply(said, DialogResult.No));
+                Answering(() => Call(form, "tsbDeleteLayer_Click"), Reply(said, "No"));
                 Assert.Equal(3, form.Layers.Length);
-                Answering(() => MainFormTests.Call(form, "tsbDeleteLayer_Click"), Reply(said, DialogResult.Yes));
+                Answering(() => Call(form, "tsbDeleteLayer_Click"), Reply(said, "Yes"));
                 Assert.Null(Get<GraphPointLayer>(form, "graphLayer"));
                 Assert.False(graphicsForm.Visible);
                 Assert.Equal(MainForm.Tools.None, form.ActiveTool);
 
                 // The Delete key in the list removes the terrain; the points stay, the tools go.
                 Select(form, terrain);
-                Answering(() => MainFormTests.Call(form, "lvLayers_KeyDown", List(form), new KeyEventArgs(Keys.Delete)), Reply(said, DialogResult.Yes));
+                Answering(() => Call(form, "lvLayers_KeyDown", List(form), new KeyEventArgs(Keys.Delete)), Reply(said, "Yes"));
                 Assert.Equal(new[] { points }, form.Layers);
                 Assert.Null(Get<TerrainLayer>(form, "terrainLayer"));
                 Assert.Null(form.Skybox);
@@ -280,7 +182,7 @@ namespace LordaTia.Tests
 
                 // The last layer takes the view back to its start.
                 Select(form, points);
-                Answering(() => MainFormTests.Call(form, "tsbDeleteLayer_Click"), Reply(said, DialogResult.Yes));
+                Answering(() => Call(form, "tsbDeleteLayer_Click"), Reply(said, "Yes"));
                 Assert.Empty(form.Layers);
                 Assert.Empty(List(form).Items);
                 Assert.Equal(new Vector3(0, 0, 0), Get<Vector3>(form, "spacePosition"));
@@ -294,7 +196,7 @@ namespace LordaTia.Tests
         {
             string terrainFile = Terrain();
             string pointsFile = PointsZ();
-            MainFormTests.OnMainForm(form =>
+            OnMainForm(form =>
             {
                 Load(form, terrainFile);
                 Load(form, pointsFile);
@@ -319,7 +221,7 @@ namespace LordaTia.Tests
         public void DraggingALayerMovesItInTheListAndTheDrawingOrder()
         {
             string[] files = { Terrain(), PointsZ(), Squares() };
-            MainFormTests.OnMainForm(form =>
+            OnMainForm(form =>
             {
                 foreach (string file in files)
                     Load(form, file);
@@ -328,13 +230,13 @@ namespace LordaTia.Tests
                 Select(form, layers[0]);
                 // Over one of the dragged items the drop is refused.
                 DragEventArgs over = DragAt(list, list.Items[2]);
-                MainFormTests.Call(form, "lvLayers_DragOver", list, over);
+                Call(form, "lvLayers_DragOver", list, over);
                 Assert.Equal(DragDropEffects.None, over.Effect);
                 // The terrain, dragged onto the top item, goes to the top.
                 over = DragAt(list, list.Items[0]);
-                MainFormTests.Call(form, "lvLayers_DragOver", list, over);
+                Call(form, "lvLayers_DragOver", list, over);
                 Assert.Equal(DragDropEffects.Move, over.Effect);
-                MainFormTests.Call(form, "lvLayers_DragDrop", list, DragAt(list, list.Items[0]));
+                Call(form, "lvLayers_DragDrop", list, DragAt(list, list.Items[0]));
                 Assert.Equal(new[] { layers[0], layers[2], layers[1] }, list.Items.Cast<ListViewItem>().Select(i => i.Tag));
                 Assert.Equal(new[] { layers[0], layers[2], layers[1] }, list.CheckedItems.Cast<ListViewItem>().Select(i => i.Tag));
                 Assert.Equal(layers, form.Layers);
@@ -346,7 +248,7 @@ namespace LordaTia.Tests
         {
             string terrainFile = Terrain();
             string squaresFile = Squares();
-            MainFormTests.OnMainForm(form =>
+            OnMainForm(form =>
             {
                 Load(form, terrainFile);
                 Load(form, squaresFile);
@@ -371,10 +273,10 @@ namespace LordaTia.Tests
         /// </summary>
         static void Properties(MainForm form, Action<LayerPropertiesForm> set)
         {
-            Answering(() => MainFormTests.Call(form, "miLayerProperties_Click"), dialog =>
+            Answering(() => Call(form, "miLayerProperties_Click"), dialog =>
             {
                 set((LayerPropertiesForm)dialog);
-                MainFormTests.Call(dialog, "bOK_Click");
+                Call(dialog, "bOK_Click");
                 Assert.Equal(DialogResult.OK, dialog.DialogResult);
             });
         }
@@ -389,7 +291,7 @@ namespace LordaTia.Tests
         {
             string terrainFile = Terrain();
             string pointsFile = PointsZ();
-            MainFormTests.OnMainForm(form =>
+            OnMainForm(form =>
             {
                 Load(form, terrainFile);
                 Load(form, pointsFile);
@@ -420,7 +322,7 @@ namespace LordaTia.Tests
                     Assert.Equal(5m, Control<NumericUpDown>(d, "nudZFromLayerOffset").Value);
                     // Without an attribute chosen, OK keeps the dialog open.
                     Control<RadioButton>(d, "rbZFromAttr").Checked = true;
-                    MainFormTests.Call(d, "bOK_Click");
+                    Call(d, "bOK_Click");
                     Assert.Equal(DialogResult.None, d.DialogResult);
                     Control<ComboBox>(d, "cbZFromAttributeName").SelectedItem = "height";
                 });
@@ -437,7 +339,7 @@ namespace LordaTia.Tests
         public void LayerPropertiesExtrudeScaleZAndSimplifyTheTerrain()
         {
             string[] files = { Terrain(), PointsZ(), Squares() };
-            MainFormTests.OnMainForm(form =>
+            OnMainForm(form =>
             {
                 // A terrain with more faces than the option allows is simplified as it loads.
                 Settings.AutoSimplifyLayers = true;
@@ -462,7 +364,7 @@ namespace LordaTia.Tests
                 Properties(form, d =>
                 {
                     Control<CheckBox>(d, "cbExtrusion").Checked = true;
-                    MainFormTests.Call(d, "bApply_Click");
+                    Call(d, "bApply_Click");
                     extrusionPage = Control<TabControl>(d, "tcOptions").TabPages.Contains(Control<TabPage>(d, "tpExtrusionSymbology"));
                 });
                 Assert.True(extrusionPage);
@@ -483,7 +385,7 @@ namespace LordaTia.Tests
                 {
                     Control<CheckBox>(d, "cbZScale").Checked = true;
                     Control<NumericUpDown>(d, "nudZScale").Value = 0;
-                    MainFormTests.Call(d, "bOK_Click");
+                    Call(d, "bOK_Click");
                     Assert.Equal(DialogResult.None, d.DialogResult);
                     Control<NumericUpDown>(d, "nudZScale").Value = 2;
                     Control<CheckBox>(d, "cbExtrusion").Checked = true;
@@ -530,7 +432,7 @@ namespace LordaTia.Tests
             string terrainFile = Terrain();
             string squaresFile = Squares();
             List<string> said = new List<string>();
-            MainFormTests.OnMainForm(form =>
+            OnMainForm(form =>
             {
                 Load(form, terrainFile);
                 Load(form, squaresFile);
@@ -556,10 +458,10 @@ namespace LordaTia.Tests
                 Assert.Equal(new[] { "h10", "h20", "h40" }, squares.Symbology.rampRangeString.Select(r => r.ValueFrom));
 
                 // A texture with no image chosen is refused, and Cancel keeps the symbology.
-                Answering(() => MainFormTests.Call(form, "miLayerProperties_Click"), d =>
+                Answering(() => Call(form, "miLayerProperties_Click"), d =>
                 {
                     Get<ComboBox>(Symbology((LayerPropertiesForm)d), "cbSymbologyType").SelectedValue = SymbologyType.Texture;
-                    Answering(() => MainFormTests.Call(d, "bOK_Click"), Reply(said, DialogResult.OK));
+                    Answering(() => Call(d, "bOK_Click"), Reply(said, "OK"));
                     Assert.Equal(DialogResult.None, d.DialogResult);
                     d.DialogResult = DialogResult.Cancel;
                 });
@@ -575,16 +477,16 @@ namespace LordaTia.Tests
         {
             ListView legend = Get<ListView>(page, "lvLegend");
             Rectangle r = legend.Items[index].Bounds;
-            Answering(() => Run(page, "lvLegend_MouseDoubleClick", legend, new MouseEventArgs(MouseButtons.Left, 2, r.X + 5, r.Y + r.Height / 2, 0)), edit);
+            Answering(() => Call(page, "lvLegend_MouseDoubleClick", legend, new MouseEventArgs(MouseButtons.Left, 2, r.X + 5, r.Y + r.Height / 2, 0)), edit);
         }
 
         [Fact]
         public void EditingALegendClassSetsItsRangeColourTextureOrMarker()
         {
             string[] files = { Terrain(), Squares(), PointsZ() };
-            string texture = Image();
+            string texture = TestEnv.WriteImage(PixelFormat.Format24bppRgb);
             List<string> said = new List<string>();
-            MainFormTests.OnMainForm(form =>
+            OnMainForm(form =>
             {
                 foreach (string file in files)
                     Load(form, file);
@@ -600,16 +502,16 @@ namespace LordaTia.Tests
                     {
                         // An empty range is refused.
                         Get<NumericUpDown>(edit, "nudTo").Value = Get<NumericUpDown>(edit, "nudFrom").Value;
-                        Answering(() => MainFormTests.Call(edit, "bOK_Click"), Reply(said, DialogResult.OK));
+                        Answering(() => Call(edit, "bOK_Click"), Reply(said, "OK"));
                         Assert.Equal(DialogResult.None, edit.DialogResult);
                         Get<NumericUpDown>(edit, "nudFrom").Value = 15;
                         Get<NumericUpDown>(edit, "nudTo").Value = 35;
-                        Answering(() => MainFormTests.Call(edit, "bLoad_Click"), colours =>
+                        Answering(() => Call(edit, "bLoad_Click"), colours =>
                         {
                             Get<ColorDialog>(edit, "colorDialog").Color = Color.FromArgb(255, 1, 2, 3);
                             colours.DialogResult = DialogResult.OK;
                         });
-                        MainFormTests.Call(edit, "bOK_Click");
+                        Call(edit, "bOK_Click");
                     });
                 });
                 Symbology2 s = squares.Symbology;
@@ -626,13 +528,13 @@ namespace LordaTia.Tests
                     EditClass(page, 0, edit =>
                     {
                         // The path typed into Mono's file dialog, then Open.
-                        Answering(() => MainFormTests.Call(edit, "bLoad_Click"), chooser =>
+                        Answering(() => Call(edit, "bLoad_Click"), chooser =>
                         {
                             OpenFileDialog dialog = Get<OpenFileDialog>(edit, "openFileDialog");
                             Get<ComboBox>(dialog, "fileNameComboBox").Text = texture;
                             Get<Button>(dialog, "openSaveButton").PerformClick();
                         });
-                        MainFormTests.Call(edit, "bOK_Click");
+                        Call(edit, "bOK_Click");
                     });
                 });
                 Assert.Equal(SymbologyType.Texture, squares.Symbology.Type);
@@ -643,9 +545,9 @@ namespace LordaTia.Tests
                 PointLayer points = (PointLayer)Select(form, form.Layers[2]);
                 Properties(form, d => EditClass(Symbology(d), 0, edit =>
                 {
-                    Answering(() => MainFormTests.Call(edit, "bLoad_Click"), markers => markers.DialogResult = DialogResult.OK);
+                    Answering(() => Call(edit, "bLoad_Click"), markers => markers.DialogResult = DialogResult.OK);
                     Get<TrackBar>(edit, "tbPMSize").Value = 7;
-                    MainFormTests.Call(edit, "bOK_Click");
+                    Call(edit, "bOK_Click");
                 }));
                 Assert.Equal(new[] { 0 }, points.Symbology.rampPointMarkers);
                 Assert.Equal(new[] { 7 }, points.Symbology.rampPointMarkerSizes);

@@ -99,22 +99,10 @@ namespace LordaTia.Tests
             Assert.All(terrain.BufferedData.AllVertices, v => Assert.True(v.Z >= 11));
         }
 
-        static string WriteImage(PixelFormat format)
-        {
-            string file = TestEnv.NewFile(".png");
-            using (Bitmap image = new Bitmap(20, 20, format))
-            {
-                using (Graphics g = Graphics.FromImage(image))
-                    g.Clear(Color.FromArgb(255, 200, 100, 50));
-                image.Save(file, ImageFormat.Png);
-            }
-            return file;
-        }
-
         [Fact]
         public void ThreeBandRasterBecomesAnImageLayerWithCachedTiles()
         {
-            string file = WriteImage(PixelFormat.Format24bppRgb);
+            string file = TestEnv.WriteImage(PixelFormat.Format24bppRgb);
             ImageLayer image = (ImageLayer)TestEnv.Load(new LoadRasterLayerTask(file));
             Assert.Equal(1, image.GridResolution);
             Assert.Equal(19 * 18 * 6, image.BufferedData.Indices.Count);
@@ -132,7 +120,7 @@ namespace LordaTia.Tests
         [Fact]
         public void RasterWithFourBandsIsRefused()
         {
-            LoadRasterLayerTask task = new LoadRasterLayerTask(WriteImage(PixelFormat.Format32bppArgb));
+            LoadRasterLayerTask task = new LoadRasterLayerTask(TestEnv.WriteImage(PixelFormat.Format32bppArgb));
             Exception e = Assert.Throws<Exception>(() => TestEnv.Load(task));
             Assert.Equal("Raster dataset has got unsupported number of bands.", e.Message);
             Assert.Null(task.Layer);

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.ComponentModel;
 using System.Drawing;
+using System.Drawing.Imaging;
 using System.IO;
 using System.Windows.Forms;
 using Microsoft.DirectX.Direct3D;
@@ -14,8 +15,8 @@ namespace LordaTia.Tests
 {
     /// <summary>
     /// A temporary folder for test files, which also stands for the user's configuration and
-    /// application-data folders; default settings; GDAL registered. Writes small .shp and ESRI
-    /// ASCII grid files.
+    /// application-data folders; default settings; GDAL registered. Writes small .shp, ESRI
+    /// ASCII grid and image files.
     /// </summary>
     static class TestEnv
     {
@@ -82,12 +83,40 @@ namespace LordaTia.Tests
         /// Z = 61 - y + x / 10 on X 0..30, Y 10..50: cell (r, c) is 10 + 10 r + c, and a vertex
         /// takes its cell's value + 1 (the default offset).
         /// </summary>
+        public static string WriteTerrain()
+        {
+            return WriteAsc(5, 5, (r, c) => 10 + 10 * r + c);
+        }
+
+        /// <summary>
+        /// The terrain of WriteTerrain with its surface symbology.
+        /// </summary>
         public static TerrainLayer LoadTerrain(Device device)
         {
-            TerrainLayer terrain = (TerrainLayer)Load(new LoadRasterLayerTask(WriteAsc(5, 5, (r, c) => 10 + 10 * r + c)));
+            TerrainLayer terrain = (TerrainLayer)Load(new LoadRasterLayerTask(WriteTerrain()));
             terrain.DXDevice = device;
             terrain.SetSymbology(Symbology2.CreateSurfaceSymbology(Settings.Ramps[0], 10, terrain));
             return terrain;
+        }
+
+        /// <summary>
+        /// The sample TIN folder's tdenv.adf, copied beside the tests.
+        /// </summary>
+        public static readonly string TinDataFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "tin", "tdenv.adf");
+
+        /// <summary>
+        /// A 20 x 20 PNG of one colour: three bands in 24 bpp, four in 32 bpp.
+        /// </summary>
+        public static string WriteImage(PixelFormat format)
+        {
+            string file = NewFile(".png");
+            using (Bitmap image = new Bitmap(20, 20, format))
+            {
+                using (Graphics g = Graphics.FromImage(image))
+                    g.Clear(Color.FromArgb(255, 200, 100, 50));
+                image.Save(file, ImageFormat.Png);
+            }
+            return file;
         }
 
         /// <summary>

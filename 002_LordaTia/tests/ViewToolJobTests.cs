@@ -4,7 +4,6 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
 using System.Linq;
-using System.Reflection;
 using System.Windows.Forms;
 using Microsoft.DirectX;
 using Microsoft.DirectX.Direct3D;
@@ -31,24 +30,6 @@ namespace LordaTia.Tests
             });
         }
 
-        static object Get(object o, string field)
-        {
-            return o.GetType().GetField(field, BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public).GetValue(o);
-        }
-
-        static T Get<T>(object o, string field)
-        {
-            return (T)Get(o, field);
-        }
-
-        /// <summary>
-        /// Calls a control's click handler as its button would.
-        /// </summary>
-        static void Click(Control control, string handler)
-        {
-            control.GetType().GetMethod(handler, BindingFlags.Instance | BindingFlags.NonPublic).Invoke(control, new object[] { null, EventArgs.Empty });
-        }
-
         static MouseEventArgs Mouse(MouseButtons button, int x, int y, int clicks = 1)
         {
             return new MouseEventArgs(button, clicks, x, y, 0);
@@ -73,37 +54,6 @@ namespace LordaTia.Tests
         static void AssertNear(Vector3 expected, Vector3 actual, float tolerance = 0.01f)
         {
             Assert.True((expected - actual).Length() <= tolerance, "expected " + expected + ", got " + actual);
-        }
-
-        /// <summary>
-        /// Once the next modal dialog shows (from a timer on the UI thread): runs prepare on it,
-        /// then clicks its button labelled button. A file dialog takes the file name set on it.
-        /// </summary>
-        static void Answer(string button, Action<Form> prepare = null)
-        {
-            Timer timer = new Timer { Interval = 50 };
-            timer.Tick += (s, e) =>
-            {
-                Form dialog = Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible && f.Modal);
-                if (dialog == null)
-                    return;
-                timer.Dispose();
-                if (prepare != null)
-                    prepare(dialog);
-                Buttons(dialog).First(b => b.Text.Replace("&", "") == button).PerformClick();
-            };
-            timer.Start();
-        }
-
-        static IEnumerable<Button> Buttons(Control parent)
-        {
-            foreach (Control c in parent.Controls)
-            {
-                if (c is Button)
-                    yield return (Button)c;
-                foreach (Button b in Buttons(c))
-                    yield return b;
-            }
         }
 
         /// <summary>
@@ -190,8 +140,7 @@ namespace LordaTia.Tests
             WithTerrain(form =>
             {
                 Vector3 typed = new Vector3(150, 100, 60);
-                Answer("OK", dialog => ((CoordinatesForm)dialog).Coordinates = typed);
-                Call(form, "bSelectTarget_Click");
+                Answering(() => Call(form, "bSelectTarget_Click"), Click("OK", dialog => ((CoordinatesForm)dialog).Coordinates = typed));
                 float heading, tilt;
                 Toolbox.TurnToTarget(form.SpacePosition, typed, out heading, out tilt);
                 Assert.Equal(heading, form.SpaceAngles.Z, 5);
@@ -199,8 +148,7 @@ namespace LordaTia.Tests
 
                 // Cancel leaves the view as it is.
                 Vector3 angles = form.SpaceAngles;
-                Answer("Cancel", dialog => ((CoordinatesForm)dialog).Coordinates = new Vector3(0, 0, 0));
-                Call(form, "bSelectTarget_Click");
+                Answering(() => Call(form, "bSelectTarget_Click"), Click("Cancel", dialog => ((CoordinatesForm)dialog).Coordinates = new Vector3(0, 0, 0)));
                 Assert.Equal(angles, form.SpaceAngles);
             });
         }
@@ -413,7 +361,7 @@ namespace LordaTia.Tests
                 Assert.Equal((float)Math.PI / 2, form.SpaceAngles.Y);
 
                 // The walk window sets the offset; walking on keeps it above the new ground.
-                Get<NumericUpDown>(Get(form, "frmWalkingTool"), "nudWalkingOffset").Value = 20;
+                Get<NumericUpDown>(Get<Form>(form, "frmWalkingTool"), "nudWalkingOffset").Value = 20;
                 form.MoveAround(MainForm.Movements.Right, 60);
                 Assert.True(terrain.GetZValue(110, 100, out ground));
                 Assert.Equal(ground + 20, form.SpacePosition.Z);
@@ -426,7 +374,7 @@ namespace LordaTia.Tests
 
         static Vector3[] Checkpoints(JourneyForm journey)
         {
-            return ((IList)Get(journey, "vectorCheckpoints")).Cast<object>()
+            return Get<IList>(journey, "vectorCheckpoints").Cast<object>()
                 .Select(v => (Vector3)v.GetType().GetMethod("ToVector3").Invoke(v, null)).ToArray();
         }
 
@@ -453,8 +401,7 @@ namespace LordaTia.Tests
                 JourneyForm journey = Get<JourneyForm>(form, "frmJourney");
                 Call(journey, "pMap_MouseClick", null, Mouse(MouseButtons.Left, 60, 170));
                 // One checkpoint is not a journey.
-                Answer("OK");
-                Call(journey, "bStartPause_Click");
+                Answering(() => Call(journey, "bStartPause_Click"), Click("OK"));
                 Assert.False(Get<bool>(journey, "running"));
 
                 Call(journey, "pMap_MouseClick", null, Mouse(MouseButtons.Left, 170, 60));
@@ -498,8 +445,7 @@ namespace LordaTia.Tests
                 JourneyForm journey = Get<JourneyForm>(form, "frmJourney");
                 OpenFileDialog dialog = Get<OpenFileDialog>(journey, "ofdShapefile");
                 dialog.FileName = WriteRoute(13, 20, 30, 300, 100, 120, 320, 170, 190, 340);
-                Answer("Open");
-                Call(journey, "bImport_Click");
+                Answering(() => Call(journey, "bImport_Click"), Click("Open"));
                 Assert.Equal(new[] { new Vector3(20, 30, 300), new Vector3(100, 120, 320), new Vector3(170, 190, 340) }, Checkpoints(journey));
                 Assert.True(Get<RadioButton>(journey, "rbUseImported").Checked);
                 Get<NumericUpDown>(journey, "nudOffsetHeight").Value = 5;
@@ -510,22 +456,17 @@ namespace LordaTia.Tests
 
                 // A route without heights is flown at the Fly height.
                 dialog.FileName = WriteRoute(3, 20, 30, 0, 170, 190, 0);
-                Answer("Open");
-                Call(journey, "bImport_Click");
+                Answering(() => Call(journey, "bImport_Click"), Click("Open"));
                 Assert.Equal(2, Checkpoints(journey).Length);
                 Assert.True(Get<RadioButton>(journey, "rbFly").Checked);
                 Assert.Equal((float)Math.Round(form.SurfaceMaxZ * 1.1f, 0), (float)Get<NumericUpDown>(journey, "nudOffsetHeight").Value);
 
                 // A point file is refused, and a route beside the terrain too.
                 dialog.FileName = TestEnv.WriteShp(1, TestEnv.Point(20, 30));
-                Answer("Open");
-                Answer("OK");
-                Call(journey, "bImport_Click");
+                Answering(() => Call(journey, "bImport_Click"), Click("Open"), Click("OK"));
                 Assert.Empty(Checkpoints(journey));
                 dialog.FileName = WriteRoute(3, 1000, 1000, 0, 1100, 1100, 0);
-                Answer("Open");
-                Answer("OK");
-                Call(journey, "bImport_Click");
+                Answering(() => Call(journey, "bImport_Click"), Click("Open"), Click("OK"));
                 Assert.Empty(Checkpoints(journey));
             });
         }
@@ -541,8 +482,7 @@ namespace LordaTia.Tests
                 Call(journey, "pMap_MouseClick", null, Mouse(MouseButtons.Left, 170, 60));
                 string movie = TestEnv.NewFile(".avi");
                 Get<SaveFileDialog>(journey, "sfdMovie").FileName = movie;
-                Answer("Save");
-                Call(journey, "bRecMovie_Click");
+                Answering(() => Call(journey, "bRecMovie_Click"), Click("Save"));
                 Assert.True(Get<bool>(journey, "running"));
                 int frames = 0;
                 Travel(journey, i =>
@@ -654,37 +594,30 @@ namespace LordaTia.Tests
             {
                 WithTerrain(form =>
                 {
-                    Answer("OK", dialog =>
+                    Answering(() => Call(form, "optionsToolStripMenuItem_Click"), Click("OK", dialog =>
                     {
                         Get<RadioButton>(dialog, "rbFillModeWireFrame").Checked = true;
                         Get<Panel>(dialog, "pBackgroundSurface").BackColor = Color.Olive;
                         // Ramps: delete the first, add one.
                         Get<ListBox>(dialog, "lbColorRamps").SelectedIndex = 0;
-                        Answer("Yes");
-                        Call(dialog, "bSymDelete_Click");
-                        Answer("OK", ramp =>
+                        Answering(() => Call(dialog, "bSymDelete_Click"), Click("Yes"));
+                        Answering(() => Call(dialog, "bSymAdd_Click"), Click("OK", ramp =>
                         {
                             Get<List<Color>>(ramp, "colors").AddRange(added);
                             Call(ramp, "UpdatePreview");
-                        });
-                        Call(dialog, "bSymAdd_Click");
+                        }));
                         // Markers: an image, one too large, a symbol, then the symbol removed.
                         Get<TabControl>(dialog, "tabControl").SelectedIndex = 2;
                         MarkerLibraryUC library = Get<MarkerLibraryUC>(dialog, "markerLibraryUC1");
                         markers = Settings.PointMarkers.Count;
                         Get<OpenFileDialog>(library, "openFileDialog").FileName = marker;
-                        Answer("Open");
-                        Click(library, "bAdd_Click");
+                        Answering(() => Call(library, "bAdd_Click"), Click("Open"));
                         Get<OpenFileDialog>(library, "openFileDialog").FileName = tooLarge;
-                        Answer("Open");
-                        Answer("OK");
-                        Click(library, "bAdd_Click");
-                        Answer("OK");
-                        Click(library, "bAddFont_Click");
+                        Answering(() => Call(library, "bAdd_Click"), Click("Open"), Click("OK"));
+                        Answering(() => Call(library, "bAddFont_Click"), Click("OK"));
                         Assert.Equal(markers + 2, Settings.PointMarkers.Count);
-                        Click(library, "bRemove_Click");
-                    });
-                    Call(form, "optionsToolStripMenuItem_Click");
+                        Call(library, "bRemove_Click");
+                    }));
                     Assert.Equal(FillMode.WireFrame, form.DXDevice.RenderState.FillMode);
                     form.RefreshScene();
                     using (Stream frame = SurfaceLoader.SaveToStream(ImageFileFormat.Bmp, form.DXDevice.GetBackBuffer(0, 0, BackBufferType.Mono)))
