@@ -281,11 +281,6 @@ namespace LordaTia.Tests
             });
         }
 
-        static T Control<T>(LayerPropertiesForm dialog, string name)
-        {
-            return Get<T>(dialog, name);
-        }
-
         [Fact]
         public void LayerPropertiesTakeZFromAValueATerrainAnAttributeOrTheData()
         {
@@ -300,16 +295,16 @@ namespace LordaTia.Tests
 
                 Properties(form, d =>
                 {
-                    Control<RadioButton>(d, "rbUserDefined").PerformClick();
-                    Control<NumericUpDown>(d, "nudUserDefinedZ").Value = 7;
+                    Get<RadioButton>(d, "rbUserDefined").PerformClick();
+                    Get<NumericUpDown>(d, "nudUserDefinedZ").Value = 7;
                 });
                 Assert.Equal(new[] { 7f, 7f, 7f }, Z(points));
 
                 Properties(form, d =>
                 {
-                    Control<RadioButton>(d, "rbFromLayer").PerformClick();
-                    Assert.Same(terrain, Control<ComboBox>(d, "cbZFromLayer").SelectedItem);
-                    Control<NumericUpDown>(d, "nudZFromLayerOffset").Value = 5;
+                    Get<RadioButton>(d, "rbFromLayer").PerformClick();
+                    Assert.Same(terrain, Get<ComboBox>(d, "cbZFromLayer").SelectedItem);
+                    Get<NumericUpDown>(d, "nudZFromLayerOffset").Value = 5;
                 });
                 float[] draped = points.Points.AllVertices.Select(v => { float z; Assert.True(terrain.GetZValue(v.X, v.Y, out z)); return z + 5; }).ToArray();
                 Assert.Equal(draped, Z(points));
@@ -318,18 +313,18 @@ namespace LordaTia.Tests
                 Properties(form, d =>
                 {
                     // The dialog opens on the drape it was left with.
-                    Assert.True(Control<RadioButton>(d, "rbFromLayer").Checked);
-                    Assert.Equal(5m, Control<NumericUpDown>(d, "nudZFromLayerOffset").Value);
+                    Assert.True(Get<RadioButton>(d, "rbFromLayer").Checked);
+                    Assert.Equal(5m, Get<NumericUpDown>(d, "nudZFromLayerOffset").Value);
                     // Without an attribute chosen, OK keeps the dialog open.
-                    Control<RadioButton>(d, "rbZFromAttr").Checked = true;
+                    Get<RadioButton>(d, "rbZFromAttr").Checked = true;
                     Call(d, "bOK_Click");
                     Assert.Equal(DialogResult.None, d.DialogResult);
-                    Control<ComboBox>(d, "cbZFromAttributeName").SelectedItem = "height";
+                    Get<ComboBox>(d, "cbZFromAttributeName").SelectedItem = "height";
                 });
                 Assert.Equal(new[] { 100f, 200f, 300f }, Z(points));
                 Assert.Equal("height", points.ZValuesFromAttrName);
 
-                Properties(form, d => Control<RadioButton>(d, "rbShapefile").PerformClick());
+                Properties(form, d => Get<RadioButton>(d, "rbShapefile").PerformClick());
                 Assert.Equal(new[] { 5f, 7f, 9f }, Z(points));
                 Assert.Equal(ZValues.FromShapeFile, points.ZValues);
             });
@@ -363,17 +358,17 @@ namespace LordaTia.Tests
                 bool extrusionPage = false;
                 Properties(form, d =>
                 {
-                    Control<CheckBox>(d, "cbExtrusion").Checked = true;
+                    Get<CheckBox>(d, "cbExtrusion").Checked = true;
                     Call(d, "bApply_Click");
-                    extrusionPage = Control<TabControl>(d, "tcOptions").TabPages.Contains(Control<TabPage>(d, "tpExtrusionSymbology"));
+                    extrusionPage = Get<TabControl>(d, "tcOptions").TabPages.Contains(Get<TabPage>(d, "tpExtrusionSymbology"));
                 });
                 Assert.True(extrusionPage);
                 Assert.True(squares.Extrusion);
                 Assert.IsType<MeshLayer>(squares.ExtrudedLayer);
                 Properties(form, d =>
                 {
-                    extrusionPage = Control<TabControl>(d, "tcOptions").TabPages.Contains(Control<TabPage>(d, "tpExtrusionSymbology"));
-                    Control<CheckBox>(d, "cbExtrusion").Checked = false;
+                    extrusionPage = Get<TabControl>(d, "tcOptions").TabPages.Contains(Get<TabPage>(d, "tpExtrusionSymbology"));
+                    Get<CheckBox>(d, "cbExtrusion").Checked = false;
                 });
                 Assert.True(extrusionPage);
                 Assert.Null(squares.ExtrudedLayer);
@@ -383,12 +378,12 @@ namespace LordaTia.Tests
                 Select(form, points);
                 Properties(form, d =>
                 {
-                    Control<CheckBox>(d, "cbZScale").Checked = true;
-                    Control<NumericUpDown>(d, "nudZScale").Value = 0;
+                    Get<CheckBox>(d, "cbZScale").Checked = true;
+                    Get<NumericUpDown>(d, "nudZScale").Value = 0;
                     Call(d, "bOK_Click");
                     Assert.Equal(DialogResult.None, d.DialogResult);
-                    Control<NumericUpDown>(d, "nudZScale").Value = 2;
-                    Control<CheckBox>(d, "cbExtrusion").Checked = true;
+                    Get<NumericUpDown>(d, "nudZScale").Value = 2;
+                    Get<CheckBox>(d, "cbExtrusion").Checked = true;
                 });
                 Assert.Equal(new[] { 10f, 14f, 18f }, Z(points));
                 Assert.Equal(new[] { 10f, 11f, 14f, 11f, 18f, 11f }, ((LineLayer2)points.ExtrudedLayer).Lines.SelectMany(l => l.PointsData.Select(v => v.Z)));
@@ -400,17 +395,17 @@ namespace LordaTia.Tests
                 Select(form, terrain);
                 Properties(form, d =>
                 {
-                    shown = Control<NumericUpDown>(d, "nudMaxFaces").Value;
-                    Control<NumericUpDown>(d, "nudMaxFaces").Value = 25;
+                    shown = Get<NumericUpDown>(d, "nudMaxFaces").Value;
+                    Get<NumericUpDown>(d, "nudMaxFaces").Value = 25;
                 });
                 Assert.Equal(Math.Round(60000m / faces), shown);
                 Assert.Equal(faces / 4, terrain.SimplifiedCount);
                 // All of them again, and the terrain's heights doubled.
                 Properties(form, d =>
                 {
-                    Control<NumericUpDown>(d, "nudMaxFaces").Value = 100;
-                    Control<CheckBox>(d, "cbZScale").Checked = true;
-                    Control<NumericUpDown>(d, "nudZScale").Value = 2;
+                    Get<NumericUpDown>(d, "nudMaxFaces").Value = 100;
+                    Get<CheckBox>(d, "cbZScale").Checked = true;
+                    Get<NumericUpDown>(d, "nudZScale").Value = 2;
                 });
                 Assert.False(terrain.Simplified);
                 Assert.Equal(terrain.BufferedData.AllVertices.Select(v => v.Z * 2), terrain.PositionTexturedVertices.Select(v => v.Z));
@@ -422,8 +417,8 @@ namespace LordaTia.Tests
         /// </summary>
         static SymbologyControl Symbology(LayerPropertiesForm dialog)
         {
-            Control<TabControl>(dialog, "tcOptions").SelectedTab = Control<TabPage>(dialog, "tpSymbology2");
-            return Control<SymbologyControl>(dialog, "symbologyControl");
+            Get<TabControl>(dialog, "tcOptions").SelectedTab = Get<TabPage>(dialog, "tpSymbology2");
+            return Get<SymbologyControl>(dialog, "symbologyControl");
         }
 
         [Fact]
