@@ -58,6 +58,10 @@ namespace LordaTia.Tests
             ui.Start();
             if (!ui.Join(TimeSpan.FromMinutes(1)))
                 throw new TimeoutException("The main window still waits after a minute");
+            // libgdiplus is not safe for threads: the windows' fonts are finalized now, not while
+            // the next test's window draws.
+            GC.Collect();
+            GC.WaitForPendingFinalizers();
             if (error != null)
                 throw new Exception("On the main window: " + error.Message, error);
         }
@@ -164,18 +168,22 @@ namespace LordaTia.Tests
             {
                 if (prepare != null)
                     prepare(dialog);
-                Buttons(dialog).First(b => b.Text.Replace("&", "") == button).PerformClick();
+                // Mono's file dialog makes thumbnails of the images it lists on a thread that
+                // waits for the dialog's thread; closing the dialog meanwhile waits for that thread
+                // for ever. Forgotten here, the thread ends by itself.
+                foreach (Control view in Controls(dialog).Where(c => c.GetType().Name == "MWFFileView"))
+                    SetField(view, "thumbCreator", null);
+                Controls(dialog).OfType<Button>().First(b => b.Text.Replace("&", "") == button).PerformClick();
             };
         }
 
-        static IEnumerable<Button> Buttons(Control parent)
+        static IEnumerable<Control> Controls(Control parent)
         {
             foreach (Control c in parent.Controls)
             {
-                if (c is Button)
-                    yield return (Button)c;
-                foreach (Button b in Buttons(c))
-                    yield return b;
+                yield return c;
+                foreach (Control inner in Controls(c))
+                    yield return inner;
             }
         }
 
