@@ -1,5 +1,9 @@
 Imports System.IO
 
+' The jobs call Application.DoEvents, and Mono's Windows Forms are not safe from several threads
+' at once: the tests run one at a time, as the jobs do in a program.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Writes the small input files of the tests (layouts of gaps/brivelia.md section 3) and reads
 ''' back the count-prefixed outputs of the w* functions.
