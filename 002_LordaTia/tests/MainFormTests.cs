@@ -58,8 +58,8 @@ namespace LordaTia.Tests
             ui.Start();
             if (!ui.Join(TimeSpan.FromMinutes(1)))
                 throw new TimeoutException("The main window still waits after a minute");
-            // libgdiplus is not safe for threads: the windows' fonts are finalized now, not while
-            // the next test's window draws.
+            // libgdiplus has aborted a test host while deleting a font: what the window left is
+            // finalized here, while no window draws.
             GC.Collect();
             GC.WaitForPendingFinalizers();
             if (error != null)
