@@ -68,19 +68,25 @@ Partial Public Class clsTin
 
                             ' The fill crosses an edge only when both of its half-edges are tagged
                             ' 0, so any tagged edge bounds the region.
-                            If thisTriangle.he.edgeType = 0 And thisTriangle.he.twinHE.edgeType = 0 And thisTriangle.he.twinHE.triangle.inDA = 0 Then
-                                thisTriangle.he.twinHE.triangle.inDA = -1
-                                stkTriangles.Add(thisTriangle.he.twinHE.triangle)
+                            If thisTriangle.he.twinHE IsNot Nothing Then
+                                If thisTriangle.he.edgeType = 0 And thisTriangle.he.twinHE.edgeType = 0 And thisTriangle.he.twinHE.triangle.inDA = 0 Then
+                                    thisTriangle.he.twinHE.triangle.inDA = -1
+                                    stkTriangles.Add(thisTriangle.he.twinHE.triangle)
+                                End If
                             End If
 
-                            If thisTriangle.he.nextHE.edgeType = 0 And thisTriangle.he.nextHE.twinHE.edgeType = 0 And thisTriangle.he.nextHE.twinHE.triangle.inDA = 0 Then
-                                thisTriangle.he.nextHE.twinHE.triangle.inDA = -1
-                                stkTriangles.Add(thisTriangle.he.nextHE.twinHE.triangle)
+                            If thisTriangle.he.nextHE.twinHE IsNot Nothing Then
+                                If thisTriangle.he.nextHE.edgeType = 0 And thisTriangle.he.nextHE.twinHE.edgeType = 0 And thisTriangle.he.nextHE.twinHE.triangle.inDA = 0 Then
+                                    thisTriangle.he.nextHE.twinHE.triangle.inDA = -1
+                                    stkTriangles.Add(thisTriangle.he.nextHE.twinHE.triangle)
+                                End If
                             End If
 
-                            If thisTriangle.he.nextHE.nextHE.edgeType = 0 And thisTriangle.he.nextHE.nextHE.twinHE.edgeType = 0 And thisTriangle.he.nextHE.nextHE.twinHE.triangle.inDA = 0 Then
-                                thisTriangle.he.nextHE.nextHE.twinHE.triangle.inDA = -1
-                                stkTriangles.Add(thisTriangle.he.nextHE.nextHE.twinHE.triangle)
+                            If thisTriangle.he.nextHE.nextHE.twinHE IsNot Nothing Then
+                                If thisTriangle.he.nextHE.nextHE.edgeType = 0 And thisTriangle.he.nextHE.nextHE.twinHE.edgeType = 0 And thisTriangle.he.nextHE.nextHE.twinHE.triangle.inDA = 0 Then
+                                    thisTriangle.he.nextHE.nextHE.twinHE.triangle.inDA = -1
+                                    stkTriangles.Add(thisTriangle.he.nextHE.nextHE.twinHE.triangle)
+                                End If
                             End If
 
                             stkTriangles.RemoveAt(0)

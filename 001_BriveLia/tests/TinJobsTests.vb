@@ -232,6 +232,26 @@ Public Class TinJobsTests
     End Sub
 
     <Fact>
+    Public Sub WCenterlinesOutRunsWhereItsFillReachesTheFrame()
+        ' Two long channels as hard breaklines typed In: 200 x 20 along x and 30 x 200 along y,
+        ' points every 20; the last row stays the invalid (0, 0) point that ends each ring.
+        Dim alongX(22, 2) As Double, alongY(22, 2) As Double
+        For i As Integer = 0 To 10
+            alongX(i, 0) = 100 + 20 * i : alongX(i, 1) = 100 : alongX(21 - i, 0) = 100 + 20 * i : alongX(21 - i, 1) = 120
+            alongY(i, 0) = 350 : alongY(i, 1) = 200 + 20 * i : alongY(21 - i, 0) = 380 : alongY(21 - i, 1) = 200 + 20 * i
+        Next
+        Dim t As New clsTin()
+        t.createNBPolys(FeatureFile(alongX, alongY), 0.001, "In", "hard", fr)
+        Dim f As String = Out()
+        Dim n As Integer = t.wCenterlinesOut(f, 5, 50, fr)
+        Dim lines As List(Of List(Of Double())) = ReadRecords(f)
+        Assert.Equal(-2, n)
+        Assert.Equal(-lines.Count, n)
+        Assert.All(lines, Sub(r) Assert.All(r.Take(r.Count - 1), Sub(p) Assert.True(
+            (p(0) >= 100 And p(0) <= 300 And p(1) >= 100 And p(1) <= 120) Or (p(0) >= 350 And p(0) <= 380 And p(1) >= 200 And p(1) <= 400))))
+    End Sub
+
+    <Fact>
     Public Sub WAggregatePolygonsMergesTheTrianglesOfAPolygon()
         Dim t As New clsTin()
         t.createNBPolys(FeatureFile(Box, Inner), 0.001, "In", "hard", fr)
