@@ -25,7 +25,7 @@ namespace LordaTia.Tests
         }
 
         /// <summary>
-        /// A terrain on X 0..190, Y 10..300 (it takes in the TIN sample's extent); Z grows with
+        /// A terrain on X 0..200, Y 10..300 (it takes in the TIN sample's extent); Z grows with
         /// the row and the column.
         /// </summary>
         static string Terrain()
@@ -259,7 +259,7 @@ namespace LordaTia.Tests
                 Assert.All(info.Items.Cast<ListViewItem>(), i => Assert.Equal("Bounding Box", i.Group.Header));
                 Assert.Single(legend.Items);
                 Select(form, form.Layers[0]);
-                Assert.Equal("X: (0.000;  190.000)", info.Items[0].Text);
+                Assert.Equal("X: (0.000;  200.000)", info.Items[0].Text);
                 Assert.Equal(10, legend.Items.Count);
                 List(form).SelectedItems.Clear();
                 Assert.Empty(info.Items);
@@ -386,7 +386,7 @@ namespace LordaTia.Tests
                     Get<CheckBox>(d, "cbExtrusion").Checked = true;
                 });
                 Assert.Equal(new[] { 10f, 14f, 18f }, Z(points));
-                Assert.Equal(new[] { 10f, 11f, 14f, 11f, 18f, 11f }, ((LineLayer2)points.ExtrudedLayer).Lines.SelectMany(l => l.PointsData.Select(v => v.Z)));
+                Assert.Equal(new[] { 10f, 10f, 14f, 10f, 18f, 10f }, ((LineLayer2)points.ExtrudedLayer).Lines.SelectMany(l => l.PointsData.Select(v => v.Z)));
 
                 // The dialog shows the share of faces kept; a quarter of them.
                 int faces = terrain.BufferedData.Indices.Count / 3;

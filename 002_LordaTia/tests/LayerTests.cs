@@ -26,7 +26,7 @@ namespace LordaTia.Tests
             TerrainLayer terrain = TestEnv.LoadTerrain(device);
             Symbology2 surface = terrain.Symbology;
             Assert.Equal(10, surface.ClassCount);
-            Assert.Equal(new[] { 11f, 54f }, new[] { surface.rampRangeFloat[0].ValueFrom, surface.rampRangeFloat[9].ValueTo });
+            Assert.Equal(new[] { 10f, 54f }, new[] { surface.rampRangeFloat[0].ValueFrom, surface.rampRangeFloat[9].ValueTo });
             // A colour ramp is one texture, the height picking the position along it.
             float[] tu = terrain.PositionTexturedVertices.Select(v => v.Tu).ToArray();
             Assert.Equal(0.01f, tu.Min(), 4);
@@ -85,12 +85,12 @@ namespace LordaTia.Tests
             Assert.Equal(new[] { 3f, 3f }, z());
             Assert.Equal(ZValues.UserDefined, points.ZValues);
 
-            // Draped (the terrain is 61 - y + x / 10), then the offset is set twice as a total.
+            // Draped (the terrain is 60 - y + x / 10), then the offset is set twice as a total.
             points.AssignZValues(terrain);
             points.AddZOffset(10);
-            Assert.Equal(new[] { 42f, 33f }, z());
+            Assert.Equal(new[] { 41f, 32f }, z());
             points.AddZOffset(15);
-            Assert.Equal(new[] { 47f, 38f }, z());
+            Assert.Equal(new[] { 46f, 37f }, z());
             Assert.Same(terrain, points.ZFromLayer);
 
             // An attribute read as the layer dialog reads it.
@@ -163,15 +163,15 @@ namespace LordaTia.Tests
 
             Vector3 p;
             Assert.True(terrain.IdentifyPosition(50, 50, out p));
-            Assert.Equal(new[] { 10f, 25f, 37f }, new[] { p.X, p.Y, p.Z }.Select(c => (float)Math.Round(c, 3)));
+            Assert.Equal(new[] { 10f, 25f, 36f }, new[] { p.X, p.Y, p.Z }.Select(c => (float)Math.Round(c, 3)));
             Assert.False(terrain.IdentifyPosition(0, 0, out p));
 
             // On a vertex the vertex's height; between vertices the surface under the point.
             float z;
             Assert.True(terrain.GetZValue(10, 30, out z));
-            Assert.Equal(32f, z);
+            Assert.Equal(31f, z);
             Assert.True(terrain.GetZValue(10.4f, 25.2f, out z));
-            Assert.Equal(36.84f, z, 3);
+            Assert.Equal(35.84f, z, 3);
             Assert.False(terrain.GetZValue(100, 100, out z));
         }
     }

@@ -92,10 +92,10 @@ namespace LordaTia.Tests
         {
             TerrainLayer terrain = (TerrainLayer)TestEnv.Load(new LoadRasterLayerTask(
                 TestEnv.WriteAsc(5, 5, (r, c) => r == 0 && c == 0 ? -9999 : 10 + 10 * r + c)));
-            // 4 rows of 3 cells, two triangles each; a vertex is its cell's value + 1.
-            Assert.Equal(24 * 3, terrain.BufferedData.Indices.Count);
-            AssertExtent(terrain.Extent, 0, 30, 10, 50, 11, 54);
-            Assert.Contains(new Vector3(10, 40, 22), terrain.BufferedData.AllVertices);
+            // 4 rows of 4 cells, two triangles each; a vertex is its cell's value.
+            Assert.Equal(32 * 3, terrain.BufferedData.Indices.Count);
+            AssertExtent(terrain.Extent, 0, 40, 10, 50, 11, 54);
+            Assert.Contains(new Vector3(10, 40, 21), terrain.BufferedData.AllVertices);
             Assert.All(terrain.BufferedData.AllVertices, v => Assert.True(v.Z >= 11));
         }
 

@@ -80,8 +80,8 @@ namespace LordaTia.Tests
         }
 
         /// <summary>
-        /// Z = 61 - y + x / 10 on X 0..30, Y 10..50: cell (r, c) is 10 + 10 r + c, and a vertex
-        /// takes its cell's value + 1 (the default offset).
+        /// Z = 60 - y + x / 10 on X 0..40, Y 10..50: cell (r, c) is 10 + 10 r + c, and a vertex
+        /// takes its cell's value.
         /// </summary>
         public static string WriteTerrain()
         {

@@ -15,7 +15,7 @@ namespace LordaTia.Tests
 {
     /// <summary>
     /// The view and tool jobs, driven through the main window's own handlers on a loaded terrain:
-    /// a 21 x 21 grid of 10-unit cells (the loaded extent is X 0..190, Y 10..210) whose height grows
+    /// a 21 x 21 grid of 10-unit cells (the loaded extent is X 0..200, Y 10..210) whose height grows
     /// with the column.
     /// </summary>
     public class ViewToolJobTests
@@ -79,12 +79,12 @@ namespace LordaTia.Tests
                 Call(form, "miZoomToLayer_Click");
 
                 // South of the extent, over its centre line, looking north.
-                Assert.Equal(95f, form.SpacePosition.X, 3);
+                Assert.Equal(100f, form.SpacePosition.X, 3);
                 Assert.True(form.SpacePosition.Y < 10);
                 Assert.Equal(0f, form.SpaceAngles.Z);
                 Device device = form.DXDevice;
                 Control view = Get<Control>(form, "pDX");
-                foreach (Vector3 corner in new[] { new Vector3(0, 10, 0), new Vector3(190, 210, 0) })
+                foreach (Vector3 corner in new[] { new Vector3(0, 10, 0), new Vector3(200, 210, 0) })
                 {
                     Vector3 p = Vector3.Project(corner, device.Viewport, device.Transform.Projection, device.Transform.View, device.Transform.World);
                     Assert.InRange(p.X, 0, view.Width);
@@ -180,9 +180,9 @@ namespace LordaTia.Tests
             {
                 float turn = Settings.MovementVelocities[4];
                 Get<TrackBar>(form, "trackBarSpeed").Value = 90;
-                // 1 + smaller extent side (190) * 90 / 100 / 300.
+                // 1 + smaller extent side (200) * 90 / 100 / 300.
                 for (int i = 0; i < 4; i++)
-                    Assert.Equal(1.57f, Settings.MovementVelocities[i], 5);
+                    Assert.Equal(1.6f, Settings.MovementVelocities[i], 5);
                 Assert.Equal(turn, Settings.MovementVelocities[4]);
                 Get<TrackBar>(form, "trackBarSpeed").Value = 50;
             });
@@ -555,8 +555,8 @@ namespace LordaTia.Tests
                     AssertNear(new Vector3(1, 0, 0), device.Lights[0].Direction, 0.0001f);
                     Assert.Equal(Color.FromArgb(100, 100, 100).ToArgb(), device.Lights[0].Diffuse.ToArgb());
                     Assert.Equal(Color.Red.ToArgb(), device.RenderState.FogColor.ToArgb());
-                    // From 60 % of the smaller side (190 x scale 0.01) at FogStart 10; 5 halves it.
-                    Assert.Equal(1.9f * 0.6f * 0.5f, device.RenderState.FogStart, 4);
+                    // From 60 % of the smaller side (200 x scale 0.01) at FogStart 10; 5 halves it.
+                    Assert.Equal(2f * 0.6f * 0.5f, device.RenderState.FogStart, 4);
                     Assert.Null(form.Skybox);
                     Assert.NotNull(old);
                     // Over the terrain the next frame draws fog and a new skybox.
@@ -694,7 +694,7 @@ namespace LordaTia.Tests
                 Press(form, Keys.Left);
                 Vector3 at = form.SpacePosition;
                 float h = form.SpaceAngles.Z;
-                AssertNear(new Vector3(at.X - 190 * (float)Math.Sin(h), at.Y + 200 * (float)Math.Cos(h), at.Z), Get<Vector3>(form, "observerTarget"));
+                AssertNear(new Vector3(at.X - 200 * (float)Math.Sin(h), at.Y + 200 * (float)Math.Cos(h), at.Z), Get<Vector3>(form, "observerTarget"));
             });
         }
     }
