@@ -666,8 +666,8 @@ namespace LordaTia
                 BaseLayer layer = ((BaseLayer)item.Tag);
                 float width = layer.Extent.MaxX - layer.Extent.MinX;
                 float height = layer.Extent.MaxY - layer.Extent.MinY;
-                // The first layer sets the rectangle. Later layers lower the origin and widen to
-                // the largest single width and height.
+                // The first layer sets the rectangle. Later layers widen it to the union of the
+                // extents.
                 if (rectUnion.IsEmpty)
                 {
                     rectUnion.X = layer.Extent.MinX;
@@ -677,10 +677,7 @@ namespace LordaTia
                 }
                 else
                 {
-                    rectUnion.X = Math.Min(rectUnion.X, layer.Extent.MinX);
-                    rectUnion.Y = Math.Min(rectUnion.Y, layer.Extent.MinY);
-                    rectUnion.Width = Math.Max(rectUnion.Width, width);
-                    rectUnion.Height = Math.Max(rectUnion.Height, height);
+                    rectUnion = RectangleF.Union(rectUnion, new RectangleF(layer.Extent.MinX, layer.Extent.MinY, width, height));
                 }
                 if (observerZ < layer.Extent.MaxZ)
                     observerZ = (float)layer.Extent.MaxZ;

@@ -62,12 +62,12 @@ namespace LordaTia.Tests
         }
 
         /// <summary>
-        /// A grid of rows x cols cells of 10 units with its lower-left corner at 0,0.
+        /// A grid of rows x cols cells of 10 units with its lower-left corner at 0,0 or at x, y.
         /// </summary>
-        public static string WriteAsc(int cols, int rows, Func<int, int, int> value)
+        public static string WriteAsc(int cols, int rows, Func<int, int, int> value, int x = 0, int y = 0)
         {
             string file = NewFile(".asc");
-            List<string> lines = new List<string> { "ncols " + cols, "nrows " + rows, "xllcorner 0", "yllcorner 0", "cellsize 10", "NODATA_value -9999" };
+            List<string> lines = new List<string> { "ncols " + cols, "nrows " + rows, "xllcorner " + x, "yllcorner " + y, "cellsize 10", "NODATA_value -9999" };
             for (int r = 0; r < rows; r++)
             {
                 string[] row = new string[cols];

@@ -96,6 +96,17 @@ namespace LordaTia.Tests
                 form.SetObserverPosition(new Vector3(1, 2, 3));
                 Call(form, "miZoomToLayer_Click");
                 Assert.Equal(new Vector3(1, 2, 3), form.SpacePosition);
+
+                // A second terrain on X 150..250, Y 160..260: all is framed over the union's middle.
+                Call(form, "LoadLayer", TestEnv.WriteAsc(11, 11, (r, c) => 60, 150, 150));
+                Call(form, "miViewZoomToAll_Click");
+                Assert.Equal(125f, form.SpacePosition.X, 3);
+                foreach (Vector3 corner in new[] { new Vector3(0, 10, 0), new Vector3(200, 210, 0), new Vector3(150, 160, 0), new Vector3(250, 260, 0) })
+                {
+                    Vector3 p = Vector3.Project(corner, device.Viewport, device.Transform.Projection, device.Transform.View, device.Transform.World);
+                    Assert.InRange(p.X, 0, view.Width);
+                    Assert.InRange(p.Y, 0, view.Height);
+                }
             });
         }
 
