@@ -465,6 +465,50 @@ namespace LordaTia.Tests
             Assert.Equal(new[] { "Image symbol is not set.  Please select an image." }, said);
         }
 
+        [Fact]
+        public void NewRampBesideTheRampListIsKeptAndChosen()
+        {
+            string terrainFile = Terrain();
+            Color[] added = { Color.Red, Color.Lime, Color.Blue };
+            int ramps = Settings.Ramps.Count;
+            try
+            {
+                OnMainForm(form =>
+                {
+                    Load(form, terrainFile);
+                    BaseLayer terrain = Select(form, form.Layers[0]);
+                    Properties(form, d =>
+                    {
+                        SymbologyControl page = Symbology(d);
+                        // From the last, dummy item ("Custom ramp").
+                        ComboBox list = Get<ComboBox>(page, "cbColorRamp");
+                        list.SelectedIndex = list.Items.Count - 1;
+                        // Cancel adds nothing.
+                        Answering(() => Get<Button>(page, "bNewColorRamp").PerformClick(), Click("Cancel"));
+                        Assert.Equal(ramps, Settings.Ramps.Count);
+                        Answering(() => Get<Button>(page, "bNewColorRamp").PerformClick(), Click("OK", ramp =>
+                        {
+                            Get<List<Color>>(ramp, "colors").AddRange(added);
+                            Call(ramp, "UpdatePreview");
+                        }));
+                        Assert.Equal(ramps, list.SelectedIndex);
+                        Assert.Equal(ramps + 2, list.Items.Count);
+                    });
+                    Assert.Equal(ramps + 1, Settings.Ramps.Count);
+                    Assert.Equal(added, Settings.Ramps[ramps]);
+                    Assert.Equal(added, terrain.Symbology.rampColorsTemplate);
+                    Assert.Equal(Toolbox.CreateGradient(added, terrain.Symbology.ClassCount), terrain.Symbology.rampColors);
+                });
+                // A restart reads it back.
+                Settings.LoadConfiguration();
+                Assert.Equal(added.Select(c => c.ToArgb()), Settings.Ramps[ramps].Select(c => c.ToArgb()));
+            }
+            finally
+            {
+                ViewToolJobTests.RestoreDefaultSettings();
+            }
+        }
+
         /// <summary>
         /// Double-clicks a class of the legend on the symbology page and edits it.
         /// </summary>

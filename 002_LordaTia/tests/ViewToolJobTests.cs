@@ -59,7 +59,7 @@ namespace LordaTia.Tests
         /// <summary>
         /// Settings are saved by the jobs and read by every new window: the defaults go back.
         /// </summary>
-        static void RestoreDefaultSettings()
+        internal static void RestoreDefaultSettings()
         {
             Settings.InitSettings();
             Settings.SaveConfiguration();
