@@ -50,7 +50,7 @@ namespace LordaTia
     /// form then sets DXDevice and the symbology. Z edits go through the AssignZValues overloads,
     /// AddZOffset (which takes the new total offset) and SetZScale; subclasses read the old values
     /// before calling the base, which records the new ones. Extent holds the unscaled bounds of the
-    /// added vertices.
+    /// added vertices; the layers move its Z bounds to their current heights after each Z edit.
     /// </summary>
     public abstract class BaseLayer
     {

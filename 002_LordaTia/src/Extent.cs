@@ -1,11 +1,13 @@
 using System;
+using System.Collections.Generic;
+using System.Linq;
 using Microsoft.DirectX;
 
 namespace LordaTia
 {
     /// <summary>
     /// Bounding box of a layer's vertices. An empty extent is all zeros; the first vertex sets
-    /// every bound.
+    /// every bound, and SetZRange moves the Z bounds after the heights change.
     /// </summary>
     public class Extent
     {
@@ -49,6 +51,17 @@ namespace LordaTia
             MaxX = Math.Max(MaxX, v.X);
             MaxY = Math.Max(MaxY, v.Y);
             MaxZ = Math.Max(MaxZ, v.Z);
+        }
+
+        /// <summary>
+        /// Sets the Z bounds to the range of heights; no heights leave them as they are.
+        /// </summary>
+        public void SetZRange(IEnumerable<float> heights)
+        {
+            if (!heights.Any())
+                return;
+            MinZ = heights.Min();
+            MaxZ = heights.Max();
         }
 
         /// <summary>

@@ -230,6 +230,8 @@ namespace LordaTia {
         }
 
         protected void ForceUpdate() {
+            // Every Z edit ends here, so the extent's Z range follows the points' heights.
+            this.Extent.SetZRange(lines.SelectMany(l => l.PointsData).Select(v => v.Z / ZScale));
             this.SetSymbology(this.Symbology);
         }
 

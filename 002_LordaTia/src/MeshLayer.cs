@@ -750,6 +750,7 @@ namespace LordaTia
                 positionTextured.Z = newZ;
                 PositionTexturedVertices[i] = positionTextured;
             }
+            Extent.SetZRange(PositionTexturedVertices.Select(v => v.Z / ZScale));
             if (layerMesh != null)
             {
                 CustomVertex.PositionNormalTextured[] textureVertices = (CustomVertex.PositionNormalTextured[])layerMesh.VertexBuffer.Lock(0, typeof(CustomVertex.PositionNormalTextured), 0, new int[] { layerMesh.NumberVertices });
@@ -780,6 +781,7 @@ namespace LordaTia
                 positionTextured.Z = newZ;
                 PositionTexturedVertices[i] = positionTextured;
             }
+            Extent.SetZRange(PositionTexturedVertices.Select(v => v.Z / ZScale));
             if (layerMesh != null)
             {
                 CustomVertex.PositionNormalTextured[] textureVertices = (CustomVertex.PositionNormalTextured[])layerMesh.VertexBuffer.Lock(0, typeof(CustomVertex.PositionNormalTextured), 0, new int[] { layerMesh.NumberVertices });
@@ -811,6 +813,7 @@ namespace LordaTia
                 positionTextured.Z = bufferedData.AllVertices[i].Z;
                 PositionTexturedVertices[i] = positionTextured;
             }
+            Extent.SetZRange(PositionTexturedVertices.Select(v => v.Z / ZScale));
 
             RecreateMeshes();
         }
@@ -827,6 +830,7 @@ namespace LordaTia
                 positionTextured.Z = positionTextured.Z + delta;
                 PositionTexturedVertices[i] = positionTextured;
             }
+            Extent.SetZRange(PositionTexturedVertices.Select(v => v.Z / ZScale));
             if (layerMesh != null)
             {
                 CustomVertex.PositionNormalTextured[] textureVertices = (CustomVertex.PositionNormalTextured[])layerMesh.VertexBuffer.Lock(0, typeof(CustomVertex.PositionNormalTextured), 0, new int[] { layerMesh.NumberVertices });
@@ -918,6 +922,7 @@ namespace LordaTia
                 positionTextured.Z = values[bufferedData.DataIndices[i]];
                 PositionTexturedVertices[i] = positionTextured;
             }
+            Extent.SetZRange(PositionTexturedVertices.Select(v => v.Z / ZScale));
 
             RecreateMeshes();
         }

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Drawing;
+using System.Linq;
 using Microsoft.DirectX;
 using Microsoft.DirectX.Direct3D;
 
@@ -165,6 +166,7 @@ namespace LordaTia
             base.AssignZValues();
             for (int i = 0; i < points.AllVertices.Count; i++)
                 SetZ(i, points.OriginalZValues[i] * ZScale);
+            Extent.SetZRange(points.AllVertices.Select(v => v.Z / ZScale));
             RecreateOrderedLists();
         }
 
@@ -173,6 +175,7 @@ namespace LordaTia
             base.AssignZValues(newZ);
             for (int i = 0; i < points.AllVertices.Count; i++)
                 SetZ(i, newZ);
+            Extent.SetZRange(points.AllVertices.Select(v => v.Z / ZScale));
             RecreateOrderedLists();
         }
 
@@ -189,6 +192,7 @@ namespace LordaTia
                     z = 0;
                 SetZ(i, z);
             }
+            Extent.SetZRange(points.AllVertices.Select(v => v.Z / ZScale));
             RecreateOrderedLists();
         }
 
@@ -197,6 +201,7 @@ namespace LordaTia
             base.AssignZValues(name, values);
             for (int i = 0; i < points.AllVertices.Count; i++)
                 SetZ(i, values[points.DataIndices[i]]);
+            Extent.SetZRange(points.AllVertices.Select(v => v.Z / ZScale));
             RecreateOrderedLists();
         }
 
@@ -207,6 +212,7 @@ namespace LordaTia
             base.AddZOffset(offset);
             for (int i = 0; i < points.AllVertices.Count; i++)
                 SetZ(i, points.AllVertices[i].Z + delta);
+            Extent.SetZRange(points.AllVertices.Select(v => v.Z / ZScale));
             RecreateOrderedLists();
         }
 

@@ -119,6 +119,38 @@ namespace LordaTia.Tests
         }
 
         [Fact]
+        public void ZRangeFollowsTheCurrentHeights()
+        {
+            Device device = TestEnv.CreateDevice();
+            TerrainLayer terrain = TestEnv.LoadTerrain(device);
+            PolygonLayer polygon = LoadShape<PolygonLayer>(15, TestEnv.Parts(true, new[] { 0 }, null, 10, 30, 5, 10, 40, 6, 20, 40, 7, 20, 30, 5, 10, 30, 5));
+            polygon.DXDevice = device;
+            LineLayer2 line = LoadShape<LineLayer2>(13, TestEnv.Parts(true, new[] { 0 }, null, 10, 30, 5, 20, 40, 7));
+            line.DXDevice = device;
+            line.SetSymbology(Symbology2.CreateSingleColorSymbology(Color.Red, line));
+            BaseLayer[] layers = { LoadShape<PointLayer>(11, TestEnv.Point(10, 30, 5), TestEnv.Point(20, 40, 7)), polygon, line };
+            // Draped on the terrain (60 - y + x / 10) and raised by 10: the points and the line at
+            // 32 and 41, the polygon's corners at 31 to 42.
+            float[][] draped = { new[] { 32f, 41f }, new[] { 31f, 42f }, new[] { 32f, 41f } };
+            for (int i = 0; i < layers.Length; i++)
+            {
+                BaseLayer layer = layers[i];
+                Action<float, float> range = (min, max) =>
+                {
+                    Assert.Equal(new[] { min, max }, new[] { layer.Extent.MinZ, layer.Extent.MaxZ });
+                    Assert.Equal(new object[] { min, max }, layer.GetParameterRange(BaseLayer.ParameterElevation));
+                };
+                layer.AssignZValues(42.5f);
+                range(42.5f, 42.5f);
+                layer.AssignZValues(terrain);
+                layer.AddZOffset(10);
+                range(draped[i][0], draped[i][1]);
+                layer.AssignZValues();
+                range(5, 7);
+            }
+        }
+
+        [Fact]
         public void ExtrusionBuildsWallsDownToTheFloor()
         {
             Device device = TestEnv.CreateDevice();
