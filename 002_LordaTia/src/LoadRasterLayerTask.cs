@@ -229,7 +229,8 @@ namespace LordaTia
         throw new Exception("Raster file contains no data.");
 
       Layer.Prepare();
-      Layer.SetZMinimum(minH, false);
+      // minH is a raw band value; the vertices hold converted heights, so it is converted alike.
+      Layer.SetZMinimum((float)(minH * scale + offset), false);
     }
 
     void ExecuteImage(BackgroundWorker bw)

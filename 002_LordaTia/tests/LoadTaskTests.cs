@@ -100,6 +100,17 @@ namespace LordaTia.Tests
         }
 
         [Fact]
+        public void BandScaleAndOffsetGiveEveryHeightAndTheZRange()
+        {
+            string file = TestEnv.WriteAsc(5, 5, (r, c) => 100 + 10 * r + c);
+            File.WriteAllText(file + ".aux.xml", "<PAMDataset><PAMRasterBand band=\"1\"><Scale>0.5</Scale><Offset>10</Offset></PAMRasterBand></PAMDataset>");
+            TerrainLayer terrain = (TerrainLayer)TestEnv.Load(new LoadRasterLayerTask(file));
+            // Raw 100..144 gives 60..82, below the raw minimum 100; the raw value at (X, Y) is 150 - Y + X / 10.
+            AssertExtent(terrain.Extent, 0, 40, 10, 50, 60, 82);
+            Assert.All(terrain.BufferedData.AllVertices, v => Assert.Equal((150 - v.Y + v.X / 10) * 0.5f + 10, v.Z));
+        }
+
+        [Fact]
         public void ThreeBandRasterBecomesAnImageLayerWithCachedTiles()
         {
             string file = TestEnv.WriteImage(PixelFormat.Format24bppRgb);
