@@ -74,7 +74,14 @@ namespace LordaTia {
         private void bAdd_Click(object sender, EventArgs e) {
             openFileDialog.InitialDirectory = Settings.DefaultFolderPointMarkers;
             if (openFileDialog.ShowDialog() == DialogResult.OK) {
-                Bitmap bmp = new Bitmap(openFileDialog.FileName);
+                Bitmap bmp;
+                try {
+                    bmp = new Bitmap(openFileDialog.FileName);
+                } catch (Exception) {
+                    MessageBox.Show("Could not load the image!  Please select a valid image file.",
+                        "Error", MessageBoxButtons.OK, MessageBoxIcon.Error);
+                    return;
+                }
                 bmp.MakeTransparent();
                 // Oversized images are disposed and never added to Settings.PointMarkers.
                 if (bmp.Size.Width > 128 || bmp.Size.Height > 128) {
@@ -106,12 +113,13 @@ namespace LordaTia {
         }
 
         private void bAddFont_Click(object sender, EventArgs e) {
-            FontMarkerEditorForm dlg = new FontMarkerEditorForm();
-            if (dlg.ShowDialog() == DialogResult.OK) {
-                Bitmap bmp = dlg.Marker;
-                Settings.PointMarkers.Add(bmp);
-                AddItem(bmp);
-                this.SelectedIndex = lvImages.Items.Count - 1;
+            using (FontMarkerEditorForm dlg = new FontMarkerEditorForm()) {
+                if (dlg.ShowDialog() == DialogResult.OK) {
+                    Bitmap bmp = dlg.Marker;
+                    Settings.PointMarkers.Add(bmp);
+                    AddItem(bmp);
+                    this.SelectedIndex = lvImages.Items.Count - 1;
+                }
             }
             Settings.SavePointMarkers();
         }

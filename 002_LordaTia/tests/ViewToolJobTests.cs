@@ -650,6 +650,36 @@ namespace LordaTia.Tests
                 RestoreDefaultSettings();
             }
         }
+
+        [Fact]
+        public void OptionsKeepTheLastRampAndRefuseAnUnreadableMarker()
+        {
+            string broken = TestEnv.NewFile(".png");
+            File.WriteAllText(broken, "not an image");
+            List<string> said = new List<string>();
+            int markers = Settings.PointMarkers.Count;
+            OnMainForm(form => Answering(() => Call(form, "optionsToolStripMenuItem_Click"), Click("Cancel", dialog =>
+            {
+                // The last ramp stays; Delete then asks nothing.
+                ListBox list = Get<ListBox>(dialog, "lbColorRamps");
+                while (list.Items.Count > 1)
+                {
+                    list.SelectedIndex = 0;
+                    Answering(() => Call(dialog, "bSymDelete_Click"), Click("Yes"));
+                }
+                list.SelectedIndex = 0;
+                Answering(() => Call(dialog, "bSymDelete_Click"));
+                Assert.Equal(1, list.Items.Count);
+                // Windows asks an owner-drawn list that has the focus and no rows to draw row -1.
+                using (Graphics g = list.CreateGraphics())
+                    Call(dialog, "lbUnique_DrawItem", list, new DrawItemEventArgs(g, list.Font, list.ClientRectangle, -1, DrawItemState.Focus));
+                MarkerLibraryUC library = Get<MarkerLibraryUC>(dialog, "markerLibraryUC1");
+                Get<OpenFileDialog>(library, "openFileDialog").FileName = broken;
+                Answering(() => Call(library, "bAdd_Click"), Click("Open"), Reply(said, "OK"));
+            })));
+            Assert.Equal(markers, Settings.PointMarkers.Count);
+            Assert.Equal(new[] { "Could not load the image!  Please select a valid image file." }, said);
+        }
         // ---- Rules ----
 
         [Fact]
