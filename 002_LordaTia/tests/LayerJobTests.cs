@@ -593,5 +593,53 @@ namespace LordaTia.Tests
             });
             Assert.Equal(new[] { "Please enter a valid range!" }, said);
         }
+
+        [Fact]
+        public void ClassifyingAfterALegendEditOrAnUnreadableTextureKeepsOneSymbolAClass()
+        {
+            string[] files = { Terrain(), Squares() };
+            string broken = TestEnv.NewFile(".png");
+            File.WriteAllText(broken, "not an image");
+            List<string> said = new List<string>();
+            OnMainForm(form =>
+            {
+                foreach (string file in files)
+                    Load(form, file);
+                BaseLayer squares = Select(form, form.Layers[1]);
+                Properties(form, d =>
+                {
+                    SymbologyControl page = Symbology(d);
+                    Get<ComboBox>(page, "cbSymbologyClass").SelectedValue = SymbologyClass.Classified;
+                    Get<ComboBox>(page, "cbRampField").SelectedItem = "height";
+                    Get<NumericUpDown>(page, "nudClasses").Value = 3;
+                    Get<Button>(page, "bClassify").PerformClick();
+                    // The edit leaves the custom ramp chosen; classifying again takes the first ramp.
+                    EditClass(page, 1, edit => Call(edit, "bOK_Click"));
+                    Get<NumericUpDown>(page, "nudClasses").Value = 4;
+                    Get<Button>(page, "bClassify").PerformClick();
+                });
+                Assert.Equal(Toolbox.CreateGradient(Settings.Ramps[0], 4), squares.Symbology.rampColors);
+
+                // A file that is no image is refused and the class keeps no texture.
+                Answering(() => Call(form, "miLayerProperties_Click"), d =>
+                {
+                    SymbologyControl page = Symbology((LayerPropertiesForm)d);
+                    Get<ComboBox>(page, "cbSymbologyType").SelectedValue = SymbologyType.Texture;
+                    Get<ComboBox>(page, "cbSymbologyClass").SelectedValue = SymbologyClass.Single;
+                    EditClass(page, 0, edit =>
+                    {
+                        Answering(() => Call(edit, "bLoad_Click"), chooser =>
+                        {
+                            OpenFileDialog dialog = Get<OpenFileDialog>(edit, "openFileDialog");
+                            Get<ComboBox>(dialog, "fileNameComboBox").Text = broken;
+                            Get<Button>(dialog, "openSaveButton").PerformClick();
+                        }, Reply(said, "OK"));
+                        edit.DialogResult = DialogResult.Cancel;
+                    });
+                    d.DialogResult = DialogResult.Cancel;
+                });
+            });
+            Assert.Equal(new[] { "Could not load the image!  Please select a valid image file." }, said);
+        }
     }
 }
