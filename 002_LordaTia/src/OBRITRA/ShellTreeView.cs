@@ -166,6 +166,7 @@ namespace OBRITRA
             uint attr = 0;
             ShellApi.SHParseDisplayName(path, IntPtr.Zero, out pidl, 0, out attr);
             SetPath(pidl);
+            Marshal.FreeCoTaskMem(pidl);
         }
         /// <summary>
         /// expand tree view to show selected folder (if applicable) and select it
@@ -178,14 +179,17 @@ namespace OBRITRA
             TreeNode node = tvExplorer.Nodes[0];
 
 			// This builds the ancestor chain root first. For Desktop\C:\Data the list is [Desktop,
-			// C:, C:\Data]. Each entry is a clone because ILRemoveLastID shortens pidl in place.
+			// C:, C:\Data]. Each entry is a clone because ILRemoveLastID shortens in place the
+			// list it is given, here a working clone, so the caller's pidl is left whole.
 			List<IntPtr> pathList = new List<IntPtr>();
             pathList.Add(ShellApi.ILClone(pidl));
             tvExplorer.BeginUpdate();
-            while (ShellApi.ILRemoveLastID(pidl))
+            IntPtr parent = ShellApi.ILClone(pidl);
+            while (ShellApi.ILRemoveLastID(parent))
             {
-                pathList.Insert(0, ShellApi.ILClone(pidl));
+                pathList.Insert(0, ShellApi.ILClone(parent));
             }
+            Marshal.FreeCoTaskMem(parent);
 
 			foreach (IntPtr folder in pathList)
 			{
