@@ -141,6 +141,10 @@ namespace LordaTia
             listView.BeginUpdate();
             listView.Items.Clear();
 
+            // As in CreateSymbologyLegend, the old image list is released before it is replaced.
+            if (listView.SmallImageList != null)
+                listView.SmallImageList.Dispose();
+
             ImageList iListColors = new ImageList();
             iListColors.ColorDepth = ColorDepth.Depth32Bit;
             for (int i = 0; i < colors.ClassCount; i++)
@@ -154,6 +158,7 @@ namespace LordaTia
                 g.FillRectangle(brush, 0, 0, 16, 16);
                 iListColors.Images.Add(bm);
                 brush.Dispose();
+                g.Dispose();
             }
             listView.SmallImageList = iListColors;
           
@@ -220,6 +225,7 @@ namespace LordaTia
                             g.DrawRectangle(Pens.Black, new Rectangle(0, 0, 15, 15));
                         break;
                 }
+                g.Dispose();
                 iListColors.Images.Add(bm);
             }
             listView.SmallImageList = iListColors;
@@ -503,7 +509,8 @@ namespace LordaTia
             Bitmap[] result = new Bitmap[steps];
             float inc = 0;
  
-            result[0] = new Bitmap(start);
+            if (steps > 1)
+                result[0] = new Bitmap(start);
             result[steps - 1] = new Bitmap(end);
 
             for (int i = 1; i < steps - 1; ++i)
@@ -531,6 +538,8 @@ namespace LordaTia
 
                 g.DrawImage(start, destRectangle, 0, 0, start.Width, start.Height, GraphicsUnit.Pixel, iaXparnet);
 
+                iaXparnet.Dispose();
+                g.Dispose();
             }
 
             return result;
