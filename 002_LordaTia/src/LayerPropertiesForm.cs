@@ -374,12 +374,11 @@ namespace LordaTia
                         layer.ExtrudedLayer = null;
                     }
                 }
-
-
-                layer.EndUpdate();
             }
             finally
             {
+                // Ends the update even when a step above throws, so the layer is not left in it.
+                layer.EndUpdate();
                 Cursor = Cursors.Default;
             }
         }
