@@ -226,6 +226,9 @@ namespace LordaTia {
                     bLast = vb2;
                     vertexIndex++;
                 }
+                // The stored heights hold one entry per point, so the line's last point, which
+                // starts no segment, is skipped too.
+                vertexIndex++;
             }
         }
 

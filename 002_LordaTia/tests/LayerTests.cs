@@ -58,6 +58,21 @@ namespace LordaTia.Tests
             }
         }
 
+        [Fact]
+        public void ElevationClassesTakeEachLinesOwnHeights()
+        {
+            // Two lines at heights 5 and 50; the upper class draws three times as wide.
+            LineLayer2 line = LoadShape<LineLayer2>(13, TestEnv.Parts(true, new[] { 0 }, null, 0, 0, 5, 10, 0, 5),
+                TestEnv.Parts(true, new[] { 0 }, null, 0, 100, 50, 10, 100, 50));
+            line.DXDevice = TestEnv.CreateDevice();
+            Symbology2 classes = Symbology2.CreateSurfaceSymbology(Settings.Ramps[0], 2, line);
+            classes.rampLineWidths[1] = 3;
+            line.SetSymbology(classes);
+            // Half a ribbon is 10 * width * 1.5 / 2 beside its line.
+            Extent ribbons = MainFormTests.Get<MeshLayer>(line, "mesh").Extent;
+            Assert.Equal(new[] { -7.5f, 122.5f }, new[] { ribbons.MinY, ribbons.MaxY });
+        }
+
         internal static void WriteDbf(string shapeFile, params double[] heights)
         {
             List<DbfField> fields = new List<DbfField> { new DbfNumericDoubleField("height"), new DbfCharacterField("name", 10) };
