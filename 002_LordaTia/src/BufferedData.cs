@@ -126,6 +126,7 @@ namespace LordaTia {
             AllVertices.Clear();
             uniqueVertices.Clear();
             Indices.Clear();
+            DictUnique.Clear();
         }
 
         #endregion

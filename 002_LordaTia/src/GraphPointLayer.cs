@@ -333,6 +333,7 @@ namespace LordaTia
         public override void Clear()
         {
             base.Clear();
+            this.bufferedData.Dispose();
             if (layerMesh != null)
                 this.layerMesh.Dispose();
             if (this.mipTexturesFileNames != null)
@@ -342,6 +343,10 @@ namespace LordaTia
                         if (dxTextures != null)
                             dxTextures[i][j].Dispose();
             }
+            // Forgotten once disposed, so nothing draws or disposes them again and the next
+            // SetSymbology loads the textures anew.
+            this.layerMesh = null;
+            this.dxTextures = null;
         }
 
         public override void Prepare()
@@ -371,8 +376,9 @@ namespace LordaTia
             DXDevice.SetSamplerState(0, SamplerStageStates.AddressV, (int)TextureAddress.Mirror);
             for (int i = 0, cnt = layerMesh.GetAttributeTable().Length; i != cnt; i++)
             {
-                // Subset i is the tile with index i, drawn with its mip level 0 texture.
-                DXDevice.SetTexture(0, this.dxTextures[i][0]);
+                // Subset i is the tile with index i, drawn with its mip level 0 texture, or
+                // untextured until SetSymbology has loaded the textures.
+                DXDevice.SetTexture(0, this.dxTextures == null ? null : this.dxTextures[i][0]);
                 layerMesh.DrawSubset(i);
                 DXDevice.SetTexture(0, null);
             }
@@ -393,7 +399,7 @@ namespace LordaTia
             int[] indices = this.BufferedData.Indices.ToArray(); // simply a faster way to access indices values
             // Each face's attribute is the tile index, so DrawSubset draws one tile at a time.
             int[] attributeBuffer = m.LockAttributeBufferArray(LockFlags.Discard);
-            for (int i = 0; i < attributeBuffer.Length-1; i++)
+            for (int i = 0; i < attributeBuffer.Length; i++)
             {
                 CustomVertex.PositionTextured v1 = PositionTextured[indices[i * 3]]; // the face i, points 0, 1, 2
                 CustomVertex.PositionTextured v2 = PositionTextured[indices[i * 3 + 1]];
@@ -433,10 +439,10 @@ namespace LordaTia
 
         public override void SetSymbology(Symbology2 symbology)
         {
-            if (this.layerMesh != null) // symbology does not support changing
+            if (this.dxTextures != null) // symbology does not support changing
                 return;
             // Every slot needs a file name and DXDevice must be set, because all tiles load here.
-            // The mesh then needs Prepare to have filled PositionTextured.
+            // A mesh not yet built by EndUpdate then needs Prepare to have filled PositionTextured.
             this.dxTextures = new Texture[this.GridResolution * this.GridResolution][];
             for (int i = 0; i < this.dxTextures.Length; i++)
             {
@@ -444,7 +450,8 @@ namespace LordaTia
                 for (int j = 0; j < MipLevelResolutions.Length; j++)
                     this.dxTextures[i][j] = TextureLoader.FromFile(DXDevice, mipTexturesFileNames[i][j]);
             }
-            RecreateMeshes();
+            if (this.layerMesh == null)
+                RecreateMeshes();
         }
 
         public override void AssignZValues(float newZ)

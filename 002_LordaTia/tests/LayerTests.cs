@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Drawing;
+using System.Drawing.Imaging;
 using System.IO;
 using System.Linq;
 using Microsoft.DirectX;
@@ -71,6 +72,44 @@ namespace LordaTia.Tests
             // Half a ribbon is 10 * width * 1.5 / 2 beside its line.
             Extent ribbons = MainFormTests.Get<MeshLayer>(line, "mesh").Extent;
             Assert.Equal(new[] { -7.5f, 122.5f }, new[] { ribbons.MinY, ribbons.MaxY });
+        }
+
+        [Fact]
+        public void ImageTilesGoToTheirFacesAndTexturesFollowTheMesh()
+        {
+            // 2 x 2 tiles over X 0..10, Y 0..10: a triangle in the top left tile (0), then one in
+            // the bottom right tile (3).
+            ImageLayer image = new ImageLayer();
+            image.DXDevice = TestEnv.CreateDevice();
+            image.SetImageResolution(2);
+            string tile = TestEnv.WriteImage(PixelFormat.Format24bppRgb);
+            for (int i = 0; i < 4; i++)
+                image.SetImagePartName(i % 2, i / 2, tile);
+            Action<int> fill = triangles =>
+            {
+                foreach (Vector3 v in new[] { new Vector3(0, 10, 0), new Vector3(0, 6, 0), new Vector3(4, 10, 0), new Vector3(6, 0, 0), new Vector3(10, 0, 0), new Vector3(10, 4, 0) }.Take(3 * triangles))
+                    image.AddVertex(v);
+                image.Prepare();
+            };
+            Func<Mesh> mesh = () => MainFormTests.Get<Mesh>(image, "layerMesh");
+            fill(2);
+            // The update builds the mesh, which draws untextured until the symbology loads them.
+            image.BeginUpdate();
+            image.EndUpdate();
+            image.DrawLayer();
+            Assert.Equal(new[] { 0, 3 }, mesh().LockAttributeBufferArray(LockFlags.None));
+            image.SetSymbology(null);
+            Assert.Equal(4, MainFormTests.Get<Texture[][]>(image, "dxTextures").Length);
+
+            // Cleared, the layer is empty, and new vertices make a new mesh.
+            image.Clear();
+            Assert.True(image.IsEmpty);
+            image.DrawLayer();
+            fill(1);
+            image.SetSymbology(null);
+            Assert.Equal(3, image.BufferedData.Indices.Count);
+            Assert.Equal(1, mesh().NumberFaces);
+            Assert.NotNull(MainFormTests.Get<Texture[][]>(image, "dxTextures"));
         }
 
         internal static void WriteDbf(string shapeFile, params double[] heights)
