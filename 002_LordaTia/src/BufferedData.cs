@@ -90,6 +90,14 @@ namespace LordaTia {
             }
 
             uniqueVertices.Sort(comp);
+            if (StoreZValues) {
+                // The stored heights follow the sort as well, one per unique vertex, so each stays
+                // with its vertex in AllVertices below.
+                OriginalZValues.Clear();
+                foreach (Vector3 v in uniqueVertices) {
+                    OriginalZValues.Add(v.Z);
+                }
+            }
 
             foreach (Vector3 v in AllVertices) {
 

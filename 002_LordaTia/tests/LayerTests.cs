@@ -112,6 +112,16 @@ namespace LordaTia.Tests
             Assert.NotNull(MainFormTests.Get<Texture[][]>(image, "dxTextures"));
         }
 
+        [Fact]
+        public void BufferedHeightsStayWithTheirSortedVertices()
+        {
+            BufferedData data = new BufferedData(true, false);
+            data.AddVertex(new Vector3(10, 0, 3));
+            data.AddVertex(new Vector3(0, 0, 1));
+            data.BuildIndex();
+            Assert.Equal(new[] { 1f, 3f }, data.OriginalZValues);
+        }
+
         internal static void WriteDbf(string shapeFile, params double[] heights)
         {
             List<DbfField> fields = new List<DbfField> { new DbfNumericDoubleField("height"), new DbfCharacterField("name", 10) };
