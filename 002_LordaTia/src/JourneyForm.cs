@@ -455,6 +455,8 @@ namespace LordaTia
             this.dataImported = false;
             this.bDeleteLast.Enabled = true;
             this.rbUseImported.Enabled = false;
+            // As in Delete all, Fly replaces the imported heights mode that has no route left.
+            if (this.rbUseImported.Checked) this.rbFly.PerformClick();
         }
 
         private void pMap_Paint(object sender, PaintEventArgs e)
@@ -1012,6 +1014,9 @@ namespace LordaTia
                 this.aviMan = new AviManager(this.sfdMovie.FileName, false);
                 this.backbuffer = this.mainForm.DXDevice.GetBackBuffer(0, 0, BackBufferType.Mono);
                 this.bStartPause.PerformClick();
+                // A start refused for too few checkpoints leaves nothing to record, so Stop closes
+                // the file and releases the back buffer.
+                if (!this.running) this.bStop.PerformClick();
             }
 
         }

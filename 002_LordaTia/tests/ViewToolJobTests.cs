@@ -479,6 +479,13 @@ namespace LordaTia.Tests
                 dialog.FileName = WriteRoute(3, 1000, 1000, 0, 1100, 1100, 0);
                 Answering(() => Call(journey, "bImport_Click"), Click("Open"), Click("OK"));
                 Assert.Empty(Checkpoints(journey));
+
+                // A new map drops an imported route with heights, and Fly takes over.
+                dialog.FileName = WriteRoute(13, 20, 30, 300, 170, 190, 340);
+                Answering(() => Call(journey, "bImport_Click"), Click("Open"));
+                journey.SetMap(Get<Bitmap>(journey, "map"));
+                Assert.True(Get<RadioButton>(journey, "rbFly").Checked);
+                Assert.Equal((float)Math.Round(form.SurfaceMaxZ * 1.1f, 0), (float)Get<NumericUpDown>(journey, "nudOffsetHeight").Value);
             });
         }
 
