@@ -203,19 +203,22 @@ namespace LordaTia
              }
             );
             // Removes the class at the position of the group; the two marker lists lose the same
-            // position below.
-            this.Symbology.rampRangeString.RemoveAt(index);
-            for (int i = index; i < this.Symbology.rampRangeString.Count; i++)
+            // position below. A group without a class has only its points removed.
+            if (index != -1)
             {
-                // Each later item is read, changed and stored back so its Index again equals its
-                // list position. With items 0,1,2,3 and item 1 removed, the old 2 and 3 become 1
-                // and 2.
-                RampRangeString r = this.Symbology.rampRangeString[i];
-                r.Index--;
-                this.Symbology.rampRangeString[i] = r;
+                this.Symbology.rampRangeString.RemoveAt(index);
+                for (int i = index; i < this.Symbology.rampRangeString.Count; i++)
+                {
+                    // Each later item is read, changed and stored back so its Index again equals
+                    // its list position. With items 0,1,2,3 and item 1 removed, the old 2 and 3
+                    // become 1 and 2.
+                    RampRangeString r = this.Symbology.rampRangeString[i];
+                    r.Index--;
+                    this.Symbology.rampRangeString[i] = r;
+                }
+                this.Symbology.rampPointMarkers.RemoveAt(index);
+                this.Symbology.rampPointMarkerSizes.RemoveAt(index);
             }
-            this.Symbology.rampPointMarkers.RemoveAt(index);
-            this.Symbology.rampPointMarkerSizes.RemoveAt(index);
 
             Prepare();
             RecreateOrderedLists();
