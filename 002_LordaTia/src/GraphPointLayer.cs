@@ -203,19 +203,22 @@ namespace LordaTia
              }
             );
             // Removes the class at the position of the group; the two marker lists lose the same
-            // position below.
-            this.Symbology.rampRangeString.RemoveAt(index);
-            for (int i = index; i < this.Symbology.rampRangeString.Count; i++)
+            // position below. A group without a class has only its points removed.
+            if (index != -1)
             {
-                // Each later item is read, changed and stored back so its Index again equals its
-                // list position. With items 0,1,2,3 and item 1 removed, the old 2 and 3 become 1
-                // and 2.
-                RampRangeString r = this.Symbology.rampRangeString[i];
-                r.Index--;
-                this.Symbology.rampRangeString[i] = r;
+                this.Symbology.rampRangeString.RemoveAt(index);
+                for (int i = index; i < this.Symbology.rampRangeString.Count; i++)
+                {
+                    // Each later item is read, changed and stored back so its Index again equals
+                    // its list position. With items 0,1,2,3 and item 1 removed, the old 2 and 3
+                    // become 1 and 2.
+                    RampRangeString r = this.Symbology.rampRangeString[i];
+                    r.Index--;
+                    this.Symbology.rampRangeString[i] = r;
+                }
+                this.Symbology.rampPointMarkers.RemoveAt(index);
+                this.Symbology.rampPointMarkerSizes.RemoveAt(index);
             }
-            this.Symbology.rampPointMarkers.RemoveAt(index);
-            this.Symbology.rampPointMarkerSizes.RemoveAt(index);
 
             Prepare();
             RecreateOrderedLists();
@@ -333,6 +336,7 @@ namespace LordaTia
         public override void Clear()
         {
             base.Clear();
+            this.bufferedData.Dispose();
             if (layerMesh != null)
                 this.layerMesh.Dispose();
             if (this.mipTexturesFileNames != null)
@@ -342,6 +346,10 @@ namespace LordaTia
                         if (dxTextures != null)
                             dxTextures[i][j].Dispose();
             }
+            // Forgotten once disposed, so nothing draws or disposes them again and the next
+            // SetSymbology loads the textures anew.
+            this.layerMesh = null;
+            this.dxTextures = null;
         }
 
         public override void Prepare()
@@ -371,8 +379,9 @@ namespace LordaTia
             DXDevice.SetSamplerState(0, SamplerStageStates.AddressV, (int)TextureAddress.Mirror);
             for (int i = 0, cnt = layerMesh.GetAttributeTable().Length; i != cnt; i++)
             {
-                // Subset i is the tile with index i, drawn with its mip level 0 texture.
-                DXDevice.SetTexture(0, this.dxTextures[i][0]);
+                // Subset i is the tile with index i, drawn with its mip level 0 texture, or
+                // untextured until SetSymbology has loaded the textures.
+                DXDevice.SetTexture(0, this.dxTextures == null ? null : this.dxTextures[i][0]);
                 layerMesh.DrawSubset(i);
                 DXDevice.SetTexture(0, null);
             }
@@ -393,7 +402,7 @@ namespace LordaTia
             int[] indices = this.BufferedData.Indices.ToArray(); // simply a faster way to access indices values
             // Each face's attribute is the tile index, so DrawSubset draws one tile at a time.
             int[] attributeBuffer = m.LockAttributeBufferArray(LockFlags.Discard);
-            for (int i = 0; i < attributeBuffer.Length-1; i++)
+            for (int i = 0; i < attributeBuffer.Length; i++)
             {
                 CustomVertex.PositionTextured v1 = PositionTextured[indices[i * 3]]; // the face i, points 0, 1, 2
                 CustomVertex.PositionTextured v2 = PositionTextured[indices[i * 3 + 1]];
@@ -433,10 +442,10 @@ namespace LordaTia
 
         public override void SetSymbology(Symbology2 symbology)
         {
-            if (this.layerMesh != null) // symbology does not support changing
+            if (this.dxTextures != null) // symbology does not support changing
                 return;
             // Every slot needs a file name and DXDevice must be set, because all tiles load here.
-            // The mesh then needs Prepare to have filled PositionTextured.
+            // A mesh not yet built by EndUpdate then needs Prepare to have filled PositionTextured.
             this.dxTextures = new Texture[this.GridResolution * this.GridResolution][];
             for (int i = 0; i < this.dxTextures.Length; i++)
             {
@@ -444,7 +453,8 @@ namespace LordaTia
                 for (int j = 0; j < MipLevelResolutions.Length; j++)
                     this.dxTextures[i][j] = TextureLoader.FromFile(DXDevice, mipTexturesFileNames[i][j]);
             }
-            RecreateMeshes();
+            if (this.layerMesh == null)
+                RecreateMeshes();
         }
 
         public override void AssignZValues(float newZ)

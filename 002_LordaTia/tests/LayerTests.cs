@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Drawing;
+using System.Drawing.Imaging;
 using System.IO;
 using System.Linq;
 using Microsoft.DirectX;
@@ -56,6 +57,69 @@ namespace LordaTia.Tests
                 Assert.Equal(s.Type, back.Type);
                 Assert.Equal(xml, back.SerializeToString());
             }
+        }
+
+        [Fact]
+        public void ElevationClassesTakeEachLinesOwnHeights()
+        {
+            // Two lines at heights 5 and 50; the upper class draws three times as wide.
+            LineLayer2 line = LoadShape<LineLayer2>(13, TestEnv.Parts(true, new[] { 0 }, null, 0, 0, 5, 10, 0, 5),
+                TestEnv.Parts(true, new[] { 0 }, null, 0, 100, 50, 10, 100, 50));
+            line.DXDevice = TestEnv.CreateDevice();
+            Symbology2 classes = Symbology2.CreateSurfaceSymbology(Settings.Ramps[0], 2, line);
+            classes.rampLineWidths[1] = 3;
+            line.SetSymbology(classes);
+            // Half a ribbon is 10 * width * 1.5 / 2 beside its line.
+            Extent ribbons = MainFormTests.Get<MeshLayer>(line, "mesh").Extent;
+            Assert.Equal(new[] { -7.5f, 122.5f }, new[] { ribbons.MinY, ribbons.MaxY });
+        }
+
+        [Fact]
+        public void ImageTilesGoToTheirFacesAndTexturesFollowTheMesh()
+        {
+            // 2 x 2 tiles over X 0..10, Y 0..10: a triangle in the top left tile (0), then one in
+            // the bottom right tile (3).
+            ImageLayer image = new ImageLayer();
+            image.DXDevice = TestEnv.CreateDevice();
+            image.SetImageResolution(2);
+            string tile = TestEnv.WriteImage(PixelFormat.Format24bppRgb);
+            for (int i = 0; i < 4; i++)
+                image.SetImagePartName(i % 2, i / 2, tile);
+            Action<int> fill = triangles =>
+            {
+                foreach (Vector3 v in new[] { new Vector3(0, 10, 0), new Vector3(0, 6, 0), new Vector3(4, 10, 0), new Vector3(6, 0, 0), new Vector3(10, 0, 0), new Vector3(10, 4, 0) }.Take(3 * triangles))
+                    image.AddVertex(v);
+                image.Prepare();
+            };
+            Func<Mesh> mesh = () => MainFormTests.Get<Mesh>(image, "layerMesh");
+            fill(2);
+            // The update builds the mesh, which draws untextured until the symbology loads them.
+            image.BeginUpdate();
+            image.EndUpdate();
+            image.DrawLayer();
+            Assert.Equal(new[] { 0, 3 }, mesh().LockAttributeBufferArray(LockFlags.None));
+            image.SetSymbology(null);
+            Assert.Equal(4, MainFormTests.Get<Texture[][]>(image, "dxTextures").Length);
+
+            // Cleared, the layer is empty, and new vertices make a new mesh.
+            image.Clear();
+            Assert.True(image.IsEmpty);
+            image.DrawLayer();
+            fill(1);
+            image.SetSymbology(null);
+            Assert.Equal(3, image.BufferedData.Indices.Count);
+            Assert.Equal(1, mesh().NumberFaces);
+            Assert.NotNull(MainFormTests.Get<Texture[][]>(image, "dxTextures"));
+        }
+
+        [Fact]
+        public void BufferedHeightsStayWithTheirSortedVertices()
+        {
+            BufferedData data = new BufferedData(true, false);
+            data.AddVertex(new Vector3(10, 0, 3));
+            data.AddVertex(new Vector3(0, 0, 1));
+            data.BuildIndex();
+            Assert.Equal(new[] { 1f, 3f }, data.OriginalZValues);
         }
 
         internal static void WriteDbf(string shapeFile, params double[] heights)
