@@ -228,11 +228,12 @@ namespace LordaTia
             break;
 
           case ShapeTypes.PolygonZ:
-            reader.MoveNext();
-            PolygonZ pol = (PolygonZ)reader.Current;
+            // The file is a terrain only when every record is a triangle.
+            bool triangles = true;
+            while (triangles && reader.MoveNext())
+              triangles = ((PolygonZ)reader.Current).NumPoints == 4;
             reader.Reset();
-            // The layer type for the whole file is decided by the first record only.
-            if (pol.NumPoints == 4)
+            if (triangles)
               Layer = new TerrainLayer();
             else
               Layer = new PolygonLayer(true);

@@ -75,6 +75,17 @@ namespace LordaTia.Tests
         }
 
         [Fact]
+        public void PolygonZFileIsATerrainOnlyWhenEveryRecordIsATriangle()
+        {
+            Action<BinaryWriter> triangle = TestEnv.Parts(true, new[] { 0 }, null, 0, 0, 1, 0, 10, 2, 10, 0, 3, 0, 0, 1);
+            Assert.IsType<TerrainLayer>(LoadShape(TestEnv.WriteShp(15, triangle)));
+            // A square after the first triangle makes the file polygons.
+            PolygonLayer polygons = (PolygonLayer)LoadShape(TestEnv.WriteShp(15, triangle,
+                TestEnv.Parts(true, new[] { 0 }, null, 20, 0, 1, 20, 10, 2, 30, 10, 3, 30, 0, 4, 20, 0, 1)));
+            Assert.Equal(new[] { 4, 5 }, polygons.PolygonRigns.Select(r => r.Count));
+        }
+
+        [Fact]
         public void MultipatchTriangleStripsBecomeAMesh()
         {
             // A strip of four points and a ring part, which is skipped.
