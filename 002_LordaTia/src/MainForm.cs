@@ -684,15 +684,15 @@ namespace LordaTia
             }
             if (rectUnion.Width <= 0 || rectUnion.Height <= 0)
                 return;
-            // terrainLayer is dereferenced here, so a terrain must be loaded.
-            if (observerZ < terrainLayer.Extent.MinZ)
+            // Without a terrain (it was removed) the selected layers alone set the height.
+            if (terrainLayer != null && observerZ < terrainLayer.Extent.MinZ)
                 observerZ = (float)terrainLayer.Extent.MinZ;
             // The start height is half the rectangle height above the highest selected layer.
             // Example: a top of 200 and a height of 1000 give Z 700.
             observerZ += rectUnion.Height / 2.0f;
             // A start height of practically zero would leave MoveInDirection nothing to back away
             // from, so the terrain top is used instead.
-            if (Math.Abs(observerZ) < 0.0001)
+            if (Math.Abs(observerZ) < 0.0001 && terrainLayer != null)
                 observerZ = (float)terrainLayer.Extent.MaxZ;
             spacePosition.X = rectUnion.X + rectUnion.Width / 2.0f;
             spacePosition.Y = rectUnion.Y;
@@ -1799,9 +1799,9 @@ namespace LordaTia
             if (Settings.SkyBox)
             {
                 // The skybox is drawn, and its warning hidden, only while the observer is over the
-                // surface extent.
+                // surface extent. Without a terrain (it was removed) there is no skybox to draw.
                 tsslSkyboxWarning.Visible = !ObserverOverExtent;
-                if (ObserverOverExtent)
+                if (ObserverOverExtent && terrainLayer != null)
                 {
                     // The skybox is created lazily from the terrain extent after a reset or
                     // removal disposed it.

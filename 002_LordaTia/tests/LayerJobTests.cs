@@ -179,6 +179,20 @@ namespace LordaTia.Tests
                 Assert.Null(Get<TerrainLayer>(form, "terrainLayer"));
                 Assert.Null(form.Skybox);
                 Assert.False(Get<ToolStripButton>(form, "tsbWalk").Enabled);
+                // The view still draws, with the skybox option on, and zooms to the points.
+                Settings.SkyBox = true;
+                try
+                {
+                    form.SetObserverPosition(new Vector3(60, 100, 50));
+                    form.RefreshScene();
+                }
+                finally
+                {
+                    Settings.SkyBox = false;
+                }
+                Select(form, points);
+                Call(form, "miZoomToLayer_Click");
+                Assert.Equal(100f, form.SpacePosition.X, 3);
 
                 // The last layer takes the view back to its start.
                 Select(form, points);
