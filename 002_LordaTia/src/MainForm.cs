@@ -586,8 +586,9 @@ namespace LordaTia
                     return;
                 }
             // Only data stored as this list's selected-items collection is accepted as a move.
+            // Other data (a file from outside) gives null, which reads as an empty string.
             String sPType =
-                e.Data.GetData(lvLayers.SelectedItems.GetType()).ToString();
+                Convert.ToString(e.Data.GetData(lvLayers.SelectedItems.GetType()));
             if (sPType.CompareTo(lvLayers.SelectedItems.ToString()) == 0)
             {
                 e.Effect = DragDropEffects.Move;

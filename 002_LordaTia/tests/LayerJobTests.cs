@@ -250,6 +250,10 @@ namespace LordaTia.Tests
                 over = DragAt(list, list.Items[0]);
                 Call(form, "lvLayers_DragOver", list, over);
                 Assert.Equal(DragDropEffects.Move, over.Effect);
+                // A file dragged in from outside is refused.
+                over = new DragEventArgs(new DataObject(DataFormats.FileDrop, new[] { files[0] }), 0, over.X, over.Y, DragDropEffects.Move, DragDropEffects.Move);
+                Call(form, "lvLayers_DragOver", list, over);
+                Assert.Equal(DragDropEffects.None, over.Effect);
                 Call(form, "lvLayers_DragDrop", list, DragAt(list, list.Items[0]));
                 Assert.Equal(new[] { layers[0], layers[2], layers[1] }, list.Items.Cast<ListViewItem>().Select(i => i.Tag));
                 Assert.Equal(new[] { layers[0], layers[2], layers[1] }, list.CheckedItems.Cast<ListViewItem>().Select(i => i.Tag));
