@@ -281,9 +281,10 @@ namespace LordaTia
       // Native separators: the tiles are written by GDI+, which does not map backslashes.
       hash = Path.Combine(cacheHelper.CacheFolder, hash) + Path.DirectorySeparatorChar;
 
-      string finalPath = hash + "00x00.png";
-      // The presence of the first tile is taken to mean the whole cache is present, and all tile
-      // names are reused without checking the others.
+      // The last tile is written last, so its presence is taken to mean the whole cache is
+      // present (a cancelled or failed load leaves it out), and all tile names are reused
+      // without checking the others.
+      string finalPath = hash + (parts - 1).ToString("D2") + "x" + (parts - 1).ToString("D2") + ".png";
       if (File.Exists(finalPath))
       {
         for (int i = 0; i < parts; i++)
@@ -395,6 +396,8 @@ namespace LordaTia
 
                 if (bw.CancellationPending)
                 {
+                  mipMap.UnlockBits(bmpData);
+                  mipMap.Dispose();
                   Layer.Clear();
                   return;
                 }
@@ -411,10 +414,11 @@ namespace LordaTia
 
 
             // Tile file names are column x row, two digits each. The cache check above looks for
-            // 00x00.
+            // the last one.
             finalPath = hash + numW.ToString("D2") + "x" + number.ToString("D2") + ".png";
             // write image to HDD
             mipMap.Save(finalPath, System.Drawing.Imaging.ImageFormat.Png);
+            mipMap.Dispose();
             (Layer as ImageLayer).SetImagePartName(numW, number, finalPath);
           }
         }

@@ -140,6 +140,29 @@ namespace LordaTia.Tests
         }
 
         [Fact]
+        public void ImageCacheLeftIncompleteIsWrittenAgain()
+        {
+            // 512 x 512 pixels make 2 x 2 tiles; an earlier load stopped after the first one.
+            string file = TestEnv.NewFile(".png");
+            using (Bitmap b = new Bitmap(512, 512, PixelFormat.Format24bppRgb))
+                b.Save(file, ImageFormat.Png);
+            FileCacheHelper cache = new FileCacheHelper();
+            string folder = Path.Combine(cache.CacheFolder, cache.GetCacheHashKey(file));
+            Directory.CreateDirectory(folder);
+            File.Copy(file, Path.Combine(folder, "00x00.png"));
+            try
+            {
+                ImageLayer image = (ImageLayer)TestEnv.Load(new LoadRasterLayerTask(file));
+                Assert.Equal(2, image.GridResolution);
+                Assert.All(MainFormTests.Get<string[][]>(image, "mipTexturesFileNames"), t => Assert.True(File.Exists(t[0]), t[0]));
+            }
+            finally
+            {
+                Directory.Delete(folder, true);
+            }
+        }
+
+        [Fact]
         public void RasterWithFourBandsIsRefused()
         {
             LoadRasterLayerTask task = new LoadRasterLayerTask(TestEnv.WriteImage(PixelFormat.Format32bppArgb));
