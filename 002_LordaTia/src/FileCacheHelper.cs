@@ -35,13 +35,17 @@ namespace LordaTia
         #region METHODS
 
         /// <summary>
-        /// The cast to uint keeps the key non-negative, so a hash of -1 becomes "4294967295".
-        /// Distinct names can share a key. A null value throws.
+        /// A 32-bit FNV-1a hash of the name, computed here so that the key stays the same across
+        /// runs and runtimes (String.GetHashCode may not). Distinct names can share a key. A null
+        /// value throws.
         /// </summary>
         public string GetCacheHashKey(string value)
         {
             // Maximum hash is 4,294,967,295
-            return String.Format("{0}", (uint)value.GetHashCode());
+            uint hash = 2166136261;
+            foreach (char c in value)
+                hash = (hash ^ c) * 16777619;
+            return String.Format("{0}", hash);
         }
 
         /// <summary>
