@@ -48,9 +48,9 @@ namespace LordaTia
         {
             Point point = GetPartitionLocation(v);
             int partitionNum = point.Y * resolution + point.X;
-            // Query points outside the extent can give a negative or too-large index; those return
-            // null.
-            if ((partitionNum >= 0) && (partitionNum < partitions.Length))
+            // Query points outside the extent give a column or row outside the grid (the index
+            // alone could land in a neighbouring row); those return null.
+            if ((point.X >= 0) && (point.X < resolution) && (point.Y >= 0) && (point.Y < resolution))
             {
                 return partitions[partitionNum];
             }

@@ -205,6 +205,8 @@ namespace LordaTia.Tests
             Assert.True(terrain.GetZValue(10.4f, 25.2f, out z));
             Assert.Equal(35.84f, z, 3);
             Assert.False(terrain.GetZValue(100, 100, out z));
+            // Beside the extent, level with a row inside it, nothing is found.
+            Assert.False(terrain.GetZValue(41.5f, 19.5f, out z));
         }
     }
 }
