@@ -102,7 +102,7 @@ namespace LordaTia
                 float scale = 0.01f;
                 // The translation is applied before the scale, so the offset shrinks by 0.01 as
                 // well as the box.
-                dxDevice.Transform.World = Matrix.Translation(position.X - extent.DeltaX/2, position.Y - extent.DeltaX/2, extent.MinZ) * Matrix.Scaling(scale, scale, scale);
+                dxDevice.Transform.World = Matrix.Translation(position.X - extent.DeltaX/2, position.Y - extent.DeltaY/2, extent.MinZ) * Matrix.Scaling(scale, scale, scale);
 
                 for (int i = 0; i < skyMesh.GetAttributeTable().Length; i++)
                 {
