@@ -1908,10 +1908,21 @@ namespace LordaTia
             // Grab minimap image from render target
             GraphicsStream imgStr = SurfaceLoader.SaveToStream(ImageFileFormat.Bmp, surfMinimap);
             // miniMapDraft keeps the clean terrain image. miniMap is the copy that receives the
-            // observer marker and is rebuilt from the draft on every update.
-            this.miniMapDraft = (Bitmap)Bitmap.FromStream(imgStr);
+            // observer marker and is rebuilt from the draft on every update. The images they
+            // replace are disposed, the draft unless an open journey window still shows it; the
+            // draft is copied out of the stream, so the stream and the render target go too.
+            if (this.miniMapDraft != null && (frmJourney == null || !frmJourney.Visible))
+                this.miniMapDraft.Dispose();
+            if (this.miniMap != null)
+                this.miniMap.Dispose();
+            using (Image img = Bitmap.FromStream(imgStr))
+                this.miniMapDraft = new Bitmap(img);
             this.miniMap = new Bitmap(this.miniMapDraft);
             this.pbMap.Image = this.miniMap;
+            imgStr.Dispose();
+            surfMinimap.Dispose();
+            original.Dispose();
+            preMinimap.Dispose();
         }
 
         // Draws a green dot in the minimap indicating the observer position and direction

@@ -272,6 +272,13 @@ namespace LordaTia.Tests
                 Call(form, "miMMSetObserver_Click");
                 Assert.Equal(at, form.SpacePosition);
                 form.ManualNavigationEnabled = true;
+
+                // A rebuild, for another terrain, lets go of the images it replaces.
+                Image shown = Get<PictureBox>(form, "pbMap").Image;
+                Image draft = Get<Bitmap>(form, "miniMapDraft");
+                Call(form, "LoadLayer", TestEnv.WriteAsc(5, 5, (r, c) => 60));
+                Assert.Throws<ArgumentException>(() => shown.Width);
+                Assert.Throws<ArgumentException>(() => draft.Width);
             });
         }
 
