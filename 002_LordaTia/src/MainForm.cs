@@ -1687,6 +1687,7 @@ namespace LordaTia
             byte intensity = Settings.DXLightIntensity;
             dxDevice.Lights[0].Diffuse = Color.FromArgb(intensity, intensity, intensity);
             dxDevice.Lights[0].Direction = vecDir;
+            dxDevice.Lights[0].Update();
             dxDevice.Lights[0].Enabled = true;
 
             // Light 1 points the opposite way, with a faint ambient term only. Faces turned away
