@@ -2465,17 +2465,19 @@ namespace LordaTia
 
         private void miMMSetObserver_Click(object sender, EventArgs e)
         {
-            if (!ManualNavigationEnabled) return;
+            // An empty map (no layer) has no extent to place the observer in.
+            if (!ManualNavigationEnabled || layers.Count == 0) return;
             PointF p = MapToSpace(mouseMinimapClicked.X, mouseMinimapClicked.Y);
             spacePosition.X = p.X;
             spacePosition.Y = p.Y;
             // While walking, the zero-length move sets the height from the terrain. Otherwise the
-            // observer is lifted 100 units above the ground only when it would be below it.
+            // observer is lifted 100 units above the ground only when it would be below it, and
+            // kept as it is without a terrain (it was removed).
             if (activeTool == Tools.Walk)
             {
                 MoveAround(Movements.Forward, 0);
             }
-            else
+            else if (terrainLayer != null)
             {
                 float zVal;
                 terrainLayer.GetZValue(spacePosition.X, spacePosition.Y, out zVal);

@@ -193,12 +193,19 @@ namespace LordaTia.Tests
                 Select(form, points);
                 Call(form, "miZoomToLayer_Click");
                 Assert.Equal(100f, form.SpacePosition.X, 3);
+                // The minimap still sets the observer.
+                Call(form, "pbMap_MouseClick", null, new MouseEventArgs(MouseButtons.Left, 1, 10, 10, 0));
+                Call(form, "miMMSetObserver_Click");
+                Assert.Equal(form.MapToSpace(10, 10).X, form.SpacePosition.X);
 
                 // The last layer takes the view back to its start.
                 Select(form, points);
                 Answering(() => Call(form, "tsbDeleteLayer_Click"), Reply(said, "Yes"));
                 Assert.Empty(form.Layers);
                 Assert.Empty(List(form).Items);
+                // On the empty minimap it moves nothing.
+                Call(form, "pbMap_MouseClick", null, new MouseEventArgs(MouseButtons.Left, 1, 10, 10, 0));
+                Call(form, "miMMSetObserver_Click");
                 Assert.Equal(new Vector3(0, 0, 0), Get<Vector3>(form, "spacePosition"));
                 Assert.Equal(0f, Get<float>(form, "maxDeltaX"));
             });
