@@ -586,8 +586,9 @@ namespace LordaTia
                     return;
                 }
             // Only data stored as this list's selected-items collection is accepted as a move.
+            // Other data (a file from outside) gives null, which reads as an empty string.
             String sPType =
-                e.Data.GetData(lvLayers.SelectedItems.GetType()).ToString();
+                Convert.ToString(e.Data.GetData(lvLayers.SelectedItems.GetType()));
             if (sPType.CompareTo(lvLayers.SelectedItems.ToString()) == 0)
             {
                 e.Effect = DragDropEffects.Move;
@@ -684,15 +685,15 @@ namespace LordaTia
             }
             if (rectUnion.Width <= 0 || rectUnion.Height <= 0)
                 return;
-            // terrainLayer is dereferenced here, so a terrain must be loaded.
-            if (observerZ < terrainLayer.Extent.MinZ)
+            // Without a terrain (it was removed) the selected layers alone set the height.
+            if (terrainLayer != null && observerZ < terrainLayer.Extent.MinZ)
                 observerZ = (float)terrainLayer.Extent.MinZ;
             // The start height is half the rectangle height above the highest selected layer.
             // Example: a top of 200 and a height of 1000 give Z 700.
             observerZ += rectUnion.Height / 2.0f;
             // A start height of practically zero would leave MoveInDirection nothing to back away
             // from, so the terrain top is used instead.
-            if (Math.Abs(observerZ) < 0.0001)
+            if (Math.Abs(observerZ) < 0.0001 && terrainLayer != null)
                 observerZ = (float)terrainLayer.Extent.MaxZ;
             spacePosition.X = rectUnion.X + rectUnion.Width / 2.0f;
             spacePosition.Y = rectUnion.Y;
@@ -1686,6 +1687,7 @@ namespace LordaTia
             byte intensity = Settings.DXLightIntensity;
             dxDevice.Lights[0].Diffuse = Color.FromArgb(intensity, intensity, intensity);
             dxDevice.Lights[0].Direction = vecDir;
+            dxDevice.Lights[0].Update();
             dxDevice.Lights[0].Enabled = true;
 
             // Light 1 points the opposite way, with a faint ambient term only. Faces turned away
@@ -1799,9 +1801,9 @@ namespace LordaTia
             if (Settings.SkyBox)
             {
                 // The skybox is drawn, and its warning hidden, only while the observer is over the
-                // surface extent.
+                // surface extent. Without a terrain (it was removed) there is no skybox to draw.
                 tsslSkyboxWarning.Visible = !ObserverOverExtent;
-                if (ObserverOverExtent)
+                if (ObserverOverExtent && terrainLayer != null)
                 {
                     // The skybox is created lazily from the terrain extent after a reset or
                     // removal disposed it.
@@ -1907,10 +1909,21 @@ namespace LordaTia
             // Grab minimap image from render target
             GraphicsStream imgStr = SurfaceLoader.SaveToStream(ImageFileFormat.Bmp, surfMinimap);
             // miniMapDraft keeps the clean terrain image. miniMap is the copy that receives the
-            // observer marker and is rebuilt from the draft on every update.
-            this.miniMapDraft = (Bitmap)Bitmap.FromStream(imgStr);
+            // observer marker and is rebuilt from the draft on every update. The images they
+            // replace are disposed, the draft unless an open journey window still shows it; the
+            // draft is copied out of the stream, so the stream and the render target go too.
+            if (this.miniMapDraft != null && (frmJourney == null || !frmJourney.Visible))
+                this.miniMapDraft.Dispose();
+            if (this.miniMap != null)
+                this.miniMap.Dispose();
+            using (Image img = Bitmap.FromStream(imgStr))
+                this.miniMapDraft = new Bitmap(img);
             this.miniMap = new Bitmap(this.miniMapDraft);
             this.pbMap.Image = this.miniMap;
+            imgStr.Dispose();
+            surfMinimap.Dispose();
+            original.Dispose();
+            preMinimap.Dispose();
         }
 
         // Draws a green dot in the minimap indicating the observer position and direction
@@ -2452,17 +2465,19 @@ namespace LordaTia
 
         private void miMMSetObserver_Click(object sender, EventArgs e)
         {
-            if (!ManualNavigationEnabled) return;
+            // An empty map (no layer) has no extent to place the observer in.
+            if (!ManualNavigationEnabled || layers.Count == 0) return;
             PointF p = MapToSpace(mouseMinimapClicked.X, mouseMinimapClicked.Y);
             spacePosition.X = p.X;
             spacePosition.Y = p.Y;
             // While walking, the zero-length move sets the height from the terrain. Otherwise the
-            // observer is lifted 100 units above the ground only when it would be below it.
+            // observer is lifted 100 units above the ground only when it would be below it, and
+            // kept as it is without a terrain (it was removed).
             if (activeTool == Tools.Walk)
             {
                 MoveAround(Movements.Forward, 0);
             }
-            else
+            else if (terrainLayer != null)
             {
                 float zVal;
                 terrainLayer.GetZValue(spacePosition.X, spacePosition.Y, out zVal);

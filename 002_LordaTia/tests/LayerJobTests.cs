@@ -179,12 +179,33 @@ namespace LordaTia.Tests
                 Assert.Null(Get<TerrainLayer>(form, "terrainLayer"));
                 Assert.Null(form.Skybox);
                 Assert.False(Get<ToolStripButton>(form, "tsbWalk").Enabled);
+                // The view still draws, with the skybox option on, and zooms to the points.
+                Settings.SkyBox = true;
+                try
+                {
+                    form.SetObserverPosition(new Vector3(60, 100, 50));
+                    form.RefreshScene();
+                }
+                finally
+                {
+                    Settings.SkyBox = false;
+                }
+                Select(form, points);
+                Call(form, "miZoomToLayer_Click");
+                Assert.Equal(100f, form.SpacePosition.X, 3);
+                // The minimap still sets the observer.
+                Call(form, "pbMap_MouseClick", null, new MouseEventArgs(MouseButtons.Left, 1, 10, 10, 0));
+                Call(form, "miMMSetObserver_Click");
+                Assert.Equal(form.MapToSpace(10, 10).X, form.SpacePosition.X);
 
                 // The last layer takes the view back to its start.
                 Select(form, points);
                 Answering(() => Call(form, "tsbDeleteLayer_Click"), Reply(said, "Yes"));
                 Assert.Empty(form.Layers);
                 Assert.Empty(List(form).Items);
+                // On the empty minimap it moves nothing.
+                Call(form, "pbMap_MouseClick", null, new MouseEventArgs(MouseButtons.Left, 1, 10, 10, 0));
+                Call(form, "miMMSetObserver_Click");
                 Assert.Equal(new Vector3(0, 0, 0), Get<Vector3>(form, "spacePosition"));
                 Assert.Equal(0f, Get<float>(form, "maxDeltaX"));
             });
@@ -236,6 +257,10 @@ namespace LordaTia.Tests
                 over = DragAt(list, list.Items[0]);
                 Call(form, "lvLayers_DragOver", list, over);
                 Assert.Equal(DragDropEffects.Move, over.Effect);
+                // A file dragged in from outside is refused.
+                over = new DragEventArgs(new DataObject(DataFormats.FileDrop, new[] { files[0] }), 0, over.X, over.Y, DragDropEffects.Move, DragDropEffects.Move);
+                Call(form, "lvLayers_DragOver", list, over);
+                Assert.Equal(DragDropEffects.None, over.Effect);
                 Call(form, "lvLayers_DragDrop", list, DragAt(list, list.Items[0]));
                 Assert.Equal(new[] { layers[0], layers[2], layers[1] }, list.Items.Cast<ListViewItem>().Select(i => i.Tag));
                 Assert.Equal(new[] { layers[0], layers[2], layers[1] }, list.CheckedItems.Cast<ListViewItem>().Select(i => i.Tag));

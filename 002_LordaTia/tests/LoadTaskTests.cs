@@ -75,6 +75,17 @@ namespace LordaTia.Tests
         }
 
         [Fact]
+        public void PolygonZFileIsATerrainOnlyWhenEveryRecordIsATriangle()
+        {
+            Action<BinaryWriter> triangle = TestEnv.Parts(true, new[] { 0 }, null, 0, 0, 1, 0, 10, 2, 10, 0, 3, 0, 0, 1);
+            Assert.IsType<TerrainLayer>(LoadShape(TestEnv.WriteShp(15, triangle)));
+            // A square after the first triangle makes the file polygons.
+            PolygonLayer polygons = (PolygonLayer)LoadShape(TestEnv.WriteShp(15, triangle,
+                TestEnv.Parts(true, new[] { 0 }, null, 20, 0, 1, 20, 10, 2, 30, 10, 3, 30, 0, 4, 20, 0, 1)));
+            Assert.Equal(new[] { 4, 5 }, polygons.PolygonRigns.Select(r => r.Count));
+        }
+
+        [Fact]
         public void MultipatchTriangleStripsBecomeAMesh()
         {
             // A strip of four points and a ring part, which is skipped.
@@ -126,6 +137,29 @@ namespace LordaTia.Tests
             File.SetLastWriteTimeUtc(tile, old);
             TestEnv.Load(new LoadRasterLayerTask(file));
             Assert.Equal(old, File.GetLastWriteTimeUtc(tile));
+        }
+
+        [Fact]
+        public void ImageCacheLeftIncompleteIsWrittenAgain()
+        {
+            // 512 x 512 pixels make 2 x 2 tiles; an earlier load stopped after the first one.
+            string file = TestEnv.NewFile(".png");
+            using (Bitmap b = new Bitmap(512, 512, PixelFormat.Format24bppRgb))
+                b.Save(file, ImageFormat.Png);
+            FileCacheHelper cache = new FileCacheHelper();
+            string folder = Path.Combine(cache.CacheFolder, cache.GetCacheHashKey(file));
+            Directory.CreateDirectory(folder);
+            File.Copy(file, Path.Combine(folder, "00x00.png"));
+            try
+            {
+                ImageLayer image = (ImageLayer)TestEnv.Load(new LoadRasterLayerTask(file));
+                Assert.Equal(2, image.GridResolution);
+                Assert.All(MainFormTests.Get<string[][]>(image, "mipTexturesFileNames"), t => Assert.True(File.Exists(t[0]), t[0]));
+            }
+            finally
+            {
+                Directory.Delete(folder, true);
+            }
         }
 
         [Fact]
