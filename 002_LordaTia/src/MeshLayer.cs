@@ -199,15 +199,15 @@ namespace LordaTia
                         }
                         else
                         {
-                            // use the middle of the face's z range
+                            // use the middle of the face's z range, unscaled as the classes are
                             CustomVertex.PositionTextured positionTextured1 = PositionTexturedVertices[indexBuffer[i * 3]];
                             CustomVertex.PositionTextured positionTextured2 = PositionTexturedVertices[indexBuffer[(i * 3) + 1]];
                             CustomVertex.PositionTextured positionTextured3 = PositionTexturedVertices[indexBuffer[(i * 3) + 2]];
                             float minZVal = Math.Min(positionTextured1.Z, Math.Min(positionTextured2.Z, positionTextured3.Z));
                             float maxZVal = Math.Max(positionTextured1.Z, Math.Max(positionTextured2.Z, positionTextured3.Z));
-                            // A face with z values 2, 5 and 8 gets 5; a face with 2, 3 and 8 also
-                            // gets 5.
-                            data = (maxZVal + minZVal) / 2f;
+                            // At Z scale 1, a face with z values 2, 5 and 8 gets 5; a face with 2,
+                            // 3 and 8 also gets 5.
+                            data = (maxZVal + minZVal) / 2f / ZScale;
                         }
                         // The symbol index becomes the attribute id, so it must be below the
                         // number of entries in SymbologyTextures.
@@ -359,8 +359,11 @@ namespace LordaTia
                 if (EnhancedTextureSymbology != null)
                 {
                     EnhancedTextureSymbology.Dispose();
+                    EnhancedTextureSymbology = null;
                 }
-                if (CreateEnhancedTextureSymbology && symbology.Class == SymbologyClass.Classified)
+                // The enhanced symbology is built from float ranges only, so classes of whole
+                // numbers are drawn as they are.
+                if (CreateEnhancedTextureSymbology && symbology.Class == SymbologyClass.Classified && symbology.RangeDataType == RampRangeDataType.Float)
                 {
                     // enhance symbology so bitmaps have more contrast
                     EnhancedTextureSymbology = this.Symbology.CreateEnhancedTextureSymbology();
@@ -428,6 +431,12 @@ namespace LordaTia
             {
                 CustomVertex.PositionNormalTextured[] textureVertices = (CustomVertex.PositionNormalTextured[])layerMesh.VertexBuffer.Lock(0, typeof(CustomVertex.PositionNormalTextured), 0, new int[] { layerMesh.NumberVertices });
                 PositionTexturedComparer PositionTexturedComparer = new PositionTexturedComparer();
+                // The list keeps bufferedData's order, which height edits (a negative Z scale, for
+                // one) take out of the comparer's order, so the search runs on a sorted copy that
+                // keeps each entry's list index.
+                CustomVertex.PositionTextured[] sortedVertices = positionTextured.ToArray();
+                int[] listIndices = Enumerable.Range(0, sortedVertices.Length).ToArray();
+                Array.Sort(sortedVertices, listIndices, PositionTexturedComparer);
                 for (int i = 0; i < textureVertices.Length; i++)
                 {
                     if (this.Symbology.Type == SymbologyType.Color)
@@ -441,24 +450,16 @@ namespace LordaTia
                             }
                             else
                             {
-                                if (this.Extent.MinZ == 0)
-                                {
-                                    textureVertices[i].Tu = 0;
-                                }
-                                else
-                                {
-                                    textureVertices[i].Tu = ((textureVertices[i].Z / this.ZScale - this.Extent.MinZ) / (deltaZ)) + 0.01f;
-                                }
+                                textureVertices[i].Tu = ((textureVertices[i].Z / this.ZScale - this.Extent.MinZ) / (deltaZ)) + 0.01f;
                             }
                         }
                         else
                         {
                             CustomVertex.PositionTextured searchVertex = new CustomVertex.PositionTextured(textureVertices[i].X, textureVertices[i].Y, textureVertices[i].Z, 0, 0);
                             // The mesh vertex order does not follow the list, so the source entry
-                            // is found by position. List.BinarySearch needs the list sorted in the
-                            // comparer's order, and a vertex with no exact match returns a
-                            // negative index.
-                            textureVertices[i].Tu = GetTextureU(bufferedData.DataIndices[positionTextured.BinarySearch(searchVertex, PositionTexturedComparer)]);
+                            // is found by position in the sorted copy. A vertex with no exact
+                            // match gives a negative index.
+                            textureVertices[i].Tu = GetTextureU(bufferedData.DataIndices[listIndices[Array.BinarySearch(sortedVertices, searchVertex, PositionTexturedComparer)]]);
                         }
                         if (textureVertices[i].Tu >= 0.98)
                         {
@@ -469,11 +470,10 @@ namespace LordaTia
                     {
                         float x = textureVertices[i].X - this.Extent.MinX;
                         float y = textureVertices[i].Y - this.Extent.MinY;
-                        // Tu comes from the x + y offset and Tv from the height, both scaled by
-                        // DeltaZ tiles.
-                        float offset = x + y;
-                        textureVertices[i].Tu = offset / (this.Extent.DeltaZ / TextureTileMeasures[(int)symbology.TextureTileLevel]);
-                        textureVertices[i].Tv = (textureVertices[i].Z - this.Extent.MinZ) / (this.Extent.DeltaZ / TextureTileMeasures[(int)symbology.TextureTileLevel]);
+                        // As in the list: Tv follows the planar distance from the extent's min
+                        // corner and Tu the height.
+                        textureVertices[i].Tv = (float)Math.Sqrt(x * x + y * y) / (((this.Extent.DeltaX + this.Extent.DeltaY) / 2) / TextureTileMeasures[(int)symbology.TextureTileLevel]);
+                        textureVertices[i].Tu = (textureVertices[i].Z - this.Extent.MinZ) / (this.Extent.DeltaZ / TextureTileMeasures[(int)symbology.TextureTileLevel]);
                     }
                     else
                     {
@@ -500,10 +500,11 @@ namespace LordaTia
                                 CustomVertex.PositionNormalTextured textureVertex1 = textureVertices[indexBuffer[i * 3]];
                                 CustomVertex.PositionNormalTextured textureVertex2 = textureVertices[indexBuffer[(i * 3) + 1]];
                                 CustomVertex.PositionNormalTextured textureVertex3 = textureVertices[indexBuffer[(i * 3) + 2]];
-                                // Uses the mean of the three mesh z values, which include scaling;
-                                // 2, 3 and 8 give 4.33.
-                                float averagez = (textureVertex1.Z + textureVertex2.Z + textureVertex3.Z) / 3;
-                                attribBuffer[i] = symbToLoop.GetSymbolForData(averagez);
+                                // The middle of the face's unscaled z range, as in RecreateMeshes;
+                                // 2, 3 and 8 give 5 at Z scale 1.
+                                float minZVal = Math.Min(textureVertex1.Z, Math.Min(textureVertex2.Z, textureVertex3.Z));
+                                float maxZVal = Math.Max(textureVertex1.Z, Math.Max(textureVertex2.Z, textureVertex3.Z));
+                                attribBuffer[i] = symbToLoop.GetSymbolForData((maxZVal + minZVal) / 2f / ZScale);
                             }
                         }
                         else
@@ -511,7 +512,7 @@ namespace LordaTia
                             for (int i = 0; i < attribBuffer.Length; i++)
                             {
                                 CustomVertex.PositionTextured textureVertex = new CustomVertex.PositionTextured(textureVertices[indexBuffer[i * 3]].X, textureVertices[indexBuffer[i * 3]].Y, textureVertices[indexBuffer[i * 3]].Z, 0, 0);
-                                attribBuffer[i] = symbToLoop.GetSymbolForData(GetDataValueForIndex(BufferedData.DataIndices[positionTextured.BinarySearch(textureVertex, PositionTexturedComparer)]));
+                                attribBuffer[i] = symbToLoop.GetSymbolForData(GetDataValueForIndex(BufferedData.DataIndices[listIndices[Array.BinarySearch(sortedVertices, textureVertex, PositionTexturedComparer)]]));
                             }
                         }
                     }

@@ -58,6 +58,103 @@ namespace LordaTia.Tests
             }
         }
 
+        /// <summary>
+        /// Texture symbology on field, one blank image a class; the classes run between bounds.
+        /// </summary>
+        static Symbology2 Textures(SymbologyClass symClass, string field, params float[] bounds)
+        {
+            Symbology2 s = new Symbology2(SymbologyType.Texture, symClass, RampRangeDataType.Float);
+            s.FieldName = field;
+            for (int i = 1; i < bounds.Length; i++)
+            {
+                s.rampRangeFloat.Add(new RampRange<float>(bounds[i - 1], bounds[i], i - 1));
+                s.rampBitmaps.Add(new Bitmap(4, 4));
+            }
+            return s;
+        }
+
+        /// <summary>
+        /// A symbology set on an existing mesh gives it the texture coordinates of the list (the
+        /// stand-in keeps the list's vertex order).
+        /// </summary>
+        static void MeshFollowsList(MeshLayer layer)
+        {
+            CustomVertex.PositionNormalTextured[] mesh = (CustomVertex.PositionNormalTextured[])layer.Mesh.VertexBuffer.Lock(0, typeof(CustomVertex.PositionNormalTextured), 0, layer.Mesh.NumberVertices);
+            Assert.Equal(layer.PositionTexturedVertices.SelectMany(v => new[] { v.Tu, v.Tv }), mesh.SelectMany(v => new[] { v.Tu, v.Tv }));
+        }
+
+        [Fact]
+        public void SymbologyOnAnExistingMeshMatchesTheList()
+        {
+            Device device = TestEnv.CreateDevice();
+            // Heights from 0: the colour ramp follows them.
+            TerrainLayer terrain = (TerrainLayer)TestEnv.Load(new LoadRasterLayerTask(TestEnv.WriteAsc(3, 3, (r, c) => 10 * r + c)));
+            terrain.DXDevice = device;
+            terrain.SetSymbology(Symbology2.CreateSurfaceSymbology(Settings.Ramps[0], 4, terrain));
+            terrain.SetSymbology(Symbology2.CreateSurfaceSymbology(Settings.Ramps[0], 4, terrain));
+            MeshFollowsList(terrain);
+            // Classes by height on the terrain drawn twice as high, on the mesh and rebuilt: its
+            // own heights pick them.
+            terrain.SetZScale(2);
+            terrain.SetSymbology(Textures(SymbologyClass.Classified, BaseLayer.ParameterElevation, 0, 11, 22));
+            Assert.DoesNotContain(-1, terrain.Mesh.LockAttributeBufferArray(LockFlags.None));
+            terrain.Simplify(8);
+            Assert.DoesNotContain(-1, terrain.Mesh.LockAttributeBufferArray(LockFlags.None));
+
+            // A texture on extruded walls.
+            PolygonLayer square = LoadShape<PolygonLayer>(5, TestEnv.Parts(false, new[] { 0 }, null, 0, 0, 0, 0, 10, 0, 10, 10, 0, 10, 0, 0, 0, 0, 0));
+            square.DXDevice = device;
+            square.SetSymbology(Symbology2.CreateSingleColorSymbology(Color.Blue, square));
+            square.AssignZValues(12f);
+            Extrusion.ExtrusionFloor = 0;
+            MeshLayer sides = (MeshLayer)Extrusion.CreateExtrusion(square);
+            sides.SetSymbology(Textures(SymbologyClass.Single, BaseLayer.ParameterElevation, 0, 12));
+            MeshFollowsList(sides);
+
+            // By an attribute, on multipatch walls turned upside down: their heights leave the
+            // list's order.
+            string file = TestEnv.WriteShp(31, TestEnv.Parts(true, new[] { 0 }, new[] { 0 }, 0, 0, 0, 0, 0, 10, 10, 0, 0, 10, 0, 10),
+                TestEnv.Parts(true, new[] { 0 }, new[] { 0 }, 20, 0, 0, 20, 0, 10, 30, 0, 0, 30, 0, 10));
+            WriteDbf(file, 1, 9);
+            MeshLayer walls = (MeshLayer)TestEnv.Load(new LoadShapeLayerTask(file));
+            walls.DXDevice = device;
+            walls.LoadDbfData();
+            Symbology2 colours = Symbology2.CreateSurfaceSymbology(Settings.Ramps[0], 2, walls);
+            colours.FieldName = "height";
+            walls.SetSymbology(colours);
+            walls.SetZScale(-1);
+            walls.SetSymbology(colours);
+            MeshFollowsList(walls);
+            walls.CreateEnhancedTextureSymbology = false;
+            walls.SetSymbology(Textures(SymbologyClass.Classified, "height", 0, 5, 10));
+            Assert.Equal(new[] { 0, 0, 1, 1 }, walls.Mesh.LockAttributeBufferArray(LockFlags.None));
+
+            // Classes of whole numbers.
+            walls.CreateEnhancedTextureSymbology = true;
+            Symbology2 whole = new Symbology2(SymbologyType.Texture, SymbologyClass.Classified, RampRangeDataType.Int);
+            whole.FieldName = "height";
+            for (int i = 0; i < 2; i++)
+            {
+                whole.rampRangeInt.Add(new RampRange<int>(5 * i, 5 * i + 5, i));
+                whole.rampBitmaps.Add(new Bitmap(4, 4));
+            }
+            walls.SetSymbology(whole);
+            Assert.Equal(new[] { 0, 0, 1, 1 }, walls.Mesh.LockAttributeBufferArray(LockFlags.None));
+
+            // Unique values after enhanced classes: a rebuilt mesh takes the unique values.
+            walls.SetSymbology(Textures(SymbologyClass.Classified, "height", 0, 5, 10));
+            Symbology2 names = new Symbology2(SymbologyType.Texture, SymbologyClass.UniqueValues, RampRangeDataType.String);
+            names.FieldName = "name";
+            foreach (string name in new[] { "h1", "h9" })
+            {
+                names.rampRangeString.Add(new RampRange<string>(name, name, names.ClassCount));
+                names.rampBitmaps.Add(new Bitmap(4, 4));
+            }
+            walls.SetSymbology(names);
+            walls.AssignZValues();
+            Assert.Equal(new[] { 0, 0, 1, 1 }, walls.Mesh.LockAttributeBufferArray(LockFlags.None));
+        }
+
         internal static void WriteDbf(string shapeFile, params double[] heights)
         {
             List<DbfField> fields = new List<DbfField> { new DbfNumericDoubleField("height"), new DbfCharacterField("name", 10) };
