@@ -592,8 +592,10 @@ namespace LordaTia
             if (layerMesh != null)
             {
                 layerMesh.Dispose();
+                layerMesh = null;
             }
             this.BufferedData.Dispose();
+            this.positionTextured.Clear();
             DisposeTextures();
             if (this.Symbology != null)
             {

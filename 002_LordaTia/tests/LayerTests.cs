@@ -155,6 +155,23 @@ namespace LordaTia.Tests
             Assert.Equal(new[] { 0, 0, 1, 1 }, walls.Mesh.LockAttributeBufferArray(LockFlags.None));
         }
 
+        [Fact]
+        public void ClearedLayerTakesNewData()
+        {
+            MeshLayer layer = new MeshLayer(true, false);
+            layer.DXDevice = TestEnv.CreateDevice();
+            layer.AddTriangle(new Vector3(0, 0, 0), new Vector3(1, 0, 0), new Vector3(0, 1, 0));
+            layer.Prepare();
+            layer.SetSymbology(Symbology2.CreateSingleColorSymbology(Color.Red, layer));
+            layer.Clear();
+            layer.BeginUpdate();
+            layer.AddTriangle(new Vector3(5, 5, 1), new Vector3(6, 5, 1), new Vector3(5, 6, 1));
+            layer.Prepare();
+            layer.EndUpdate();
+            Assert.Equal(3, layer.PositionTexturedVertices.Count);
+            Assert.True(layer.GetZValue(5.2f, 5.2f, out float z));
+        }
+
         internal static void WriteDbf(string shapeFile, params double[] heights)
         {
             List<DbfField> fields = new List<DbfField> { new DbfNumericDoubleField("height"), new DbfCharacterField("name", 10) };
