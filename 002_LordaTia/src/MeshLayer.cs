@@ -613,12 +613,13 @@ namespace LordaTia
                 // neighbouring colours.
                 if (this.Symbology.Type == SymbologyType.Color)
                 {
-                    DXDevice.SamplerState[0].MinFilter = TextureFilter.None;
-                    DXDevice.SamplerState[0].MagFilter = TextureFilter.None;
+                    DXDevice.SamplerState[0].MinFilter = TextureFilter.Point;
+                    DXDevice.SamplerState[0].MagFilter = TextureFilter.Point;
                 }
-                // One subset per attribute table entry. Subset n is drawn with
-                // SymbologyTextures[n], so the texture list must be at least as long as the table.
-                int attributes = layerMesh.GetAttributeTable().Length;
+                // One subset per texture: subset n is drawn with SymbologyTextures[n]. A class with
+                // no faces leaves its id out of the attribute table, so the table's length can be
+                // less than the highest id in use.
+                int attributes = SymbologyTextures.Count;
                 for (int currentAttribute = 0; currentAttribute < attributes; currentAttribute++)
                 {
                     // symbologytextures.count will take into account the mesh drawing only 1 texture for each attribute...just consider this the texture norm
