@@ -221,10 +221,11 @@ namespace LordaTia
             if (Simplified)
             {
                 Mesh simplifiedMesh = null ;
+                SimplificationMesh simplificationMesh = null;
                 try
                 {
                     newMesh.GenerateAdjacency(0, adjBuffer);
-                    SimplificationMesh simplificationMesh = new SimplificationMesh(newMesh, adjBuffer);
+                    simplificationMesh = new SimplificationMesh(newMesh, adjBuffer);
 
                     simplificationMesh.ReduceFaces(SimplifiedCount);
 
@@ -238,6 +239,13 @@ namespace LordaTia
                     // On any failure the target is dropped, so Simplified turns false and the
                     // unsimplified mesh is kept.
                     maxFaces = -1;
+                }
+                finally
+                {
+                    if (simplificationMesh != null)
+                    {
+                        simplificationMesh.Dispose();
+                    }
                 }
 
                 if (simplifiedMesh != null)
@@ -257,7 +265,9 @@ namespace LordaTia
             // The clone adds a normal element, which ComputeNormals then fills. SetSymbology and
             // the height edits read the vertex buffer as PositionNormalTextured, so they rely on
             // this format.
-            newMesh = newMesh.Clone(newMesh.Options.Value, VertexFormats.Normal | VertexFormats.Position | VertexFormats.Texture1, DXDevice);
+            Mesh clonedMesh = newMesh.Clone(newMesh.Options.Value, VertexFormats.Normal | VertexFormats.Position | VertexFormats.Texture1, DXDevice);
+            newMesh.Dispose();
+            newMesh = clonedMesh;
             newMesh.ComputeNormals();
             layerMesh = newMesh;
         }
@@ -352,7 +362,10 @@ namespace LordaTia
             if (this.Symbology.Type == SymbologyType.Color)
             {
                 // A single painted ramp: Tu picks the colour along its width and Tv stays 0.
-                SymbologyTextures.Add(new Texture(DXDevice, (Bitmap)this.Symbology.Paint(256,256), Usage.None, Pool.Managed));
+                using (Bitmap ramp = this.Symbology.Paint(256, 256))
+                {
+                    SymbologyTextures.Add(new Texture(DXDevice, ramp, Usage.None, Pool.Managed));
+                }
             }
             else
             {
