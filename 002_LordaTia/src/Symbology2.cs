@@ -140,6 +140,10 @@ namespace LordaTia
             {
                 case SymbologyType.Color:
                     result.rampColors.AddRange(rampColors);
+                    if (rampColorsTemplate != null)
+                    {
+                        result.rampColorsTemplate = (Color[])rampColorsTemplate.Clone();
+                    }
                     break;
                 case SymbologyType.Texture:
                     result.rampBitmaps = new List<Bitmap>();
@@ -766,7 +770,12 @@ namespace LordaTia
                     reader.ReadEndElement();
                     break;
                 case SymbologyType.Texture:
-                    reader.ReadToFollowing(XMLTagNames.rampBitmaps);
+                    // The bitmaps element is optional, as SerializeToString writes it only when
+                    // there are file names.
+                    if (!reader.ReadToFollowing(XMLTagNames.rampBitmaps))
+                    {
+                        break;
+                    }
                     count = int.Parse(reader.GetAttribute(XMLTagNames.rampCount));
                     reader.ReadStartElement(XMLTagNames.rampBitmaps);
                     for (int i = 0; i < count; i++)
@@ -862,8 +871,15 @@ namespace LordaTia
             }
             else if (symType == "texture")
             {
-                // Only the texture path is stored in this format.
+                // Only the texture path is stored in this format: one class over the whole
+                // elevation range, as for a single colour.
                 symbology = new Symbology2(SymbologyType.Texture, SymbologyClass.Single, RampRangeDataType.Float);
+                symbology.FieldName = FieldNameElevation;
+                symbology.rampRangeFloat.Add(new RampRange<float>(layer.Extent.MinZ, layer.Extent.MaxZ, 0));
+                if (layer is LineLayer2)
+                {
+                    symbology.rampLineWidths.Add(1);
+                }
                 string textureImage = reader.ReadString();
                 symbology.rampBitmapFileNames.Add(textureImage);
                 symbology.rampBitmaps.Add((Bitmap)Bitmap.FromFile(textureImage));

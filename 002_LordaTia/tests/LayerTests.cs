@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Drawing;
+using System.Drawing.Imaging;
 using System.IO;
 using System.Linq;
 using Microsoft.DirectX;
@@ -56,6 +57,20 @@ namespace LordaTia.Tests
                 Assert.Equal(s.Type, back.Type);
                 Assert.Equal(xml, back.SerializeToString());
             }
+        }
+
+        [Fact]
+        public void TextureSymbologyOfAnOlderProjectOrWithoutFilesSurvivesSerialization()
+        {
+            TerrainLayer terrain = TestEnv.LoadTerrain(TestEnv.CreateDevice());
+            string image = TestEnv.WriteImage(PixelFormat.Format24bppRgb);
+            // An older project stores only the texture's path.
+            Symbology2 older = Symbology2.CreateFromXML_10("<texture>" + image + "</texture>", terrain);
+            Assert.Equal(1, older.ClassCount);
+            Assert.Equal(new[] { image }, Symbology2.CreateFromXML(older.SerializeToString()).rampBitmapFileNames);
+            // An enhanced texture symbology has no file names, so no bitmaps are written.
+            Symbology2 enhanced = older.CreateEnhancedTextureSymbology();
+            Assert.Equal(enhanced.SerializeToString(), Symbology2.CreateFromXML(enhanced.SerializeToString()).SerializeToString());
         }
 
         /// <summary>
