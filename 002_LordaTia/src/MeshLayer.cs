@@ -199,15 +199,15 @@ namespace LordaTia
                         }
                         else
                         {
-                            // use the middle of the face's z range
+                            // use the middle of the face's z range, unscaled as the classes are
                             CustomVertex.PositionTextured positionTextured1 = PositionTexturedVertices[indexBuffer[i * 3]];
                             CustomVertex.PositionTextured positionTextured2 = PositionTexturedVertices[indexBuffer[(i * 3) + 1]];
                             CustomVertex.PositionTextured positionTextured3 = PositionTexturedVertices[indexBuffer[(i * 3) + 2]];
                             float minZVal = Math.Min(positionTextured1.Z, Math.Min(positionTextured2.Z, positionTextured3.Z));
                             float maxZVal = Math.Max(positionTextured1.Z, Math.Max(positionTextured2.Z, positionTextured3.Z));
-                            // A face with z values 2, 5 and 8 gets 5; a face with 2, 3 and 8 also
-                            // gets 5.
-                            data = (maxZVal + minZVal) / 2f;
+                            // At Z scale 1, a face with z values 2, 5 and 8 gets 5; a face with 2,
+                            // 3 and 8 also gets 5.
+                            data = (maxZVal + minZVal) / 2f / ZScale;
                         }
                         // The symbol index becomes the attribute id, so it must be below the
                         // number of entries in SymbologyTextures.
@@ -221,10 +221,11 @@ namespace LordaTia
             if (Simplified)
             {
                 Mesh simplifiedMesh = null ;
+                SimplificationMesh simplificationMesh = null;
                 try
                 {
                     newMesh.GenerateAdjacency(0, adjBuffer);
-                    SimplificationMesh simplificationMesh = new SimplificationMesh(newMesh, adjBuffer);
+                    simplificationMesh = new SimplificationMesh(newMesh, adjBuffer);
 
                     simplificationMesh.ReduceFaces(SimplifiedCount);
 
@@ -238,6 +239,13 @@ namespace LordaTia
                     // On any failure the target is dropped, so Simplified turns false and the
                     // unsimplified mesh is kept.
                     maxFaces = -1;
+                }
+                finally
+                {
+                    if (simplificationMesh != null)
+                    {
+                        simplificationMesh.Dispose();
+                    }
                 }
 
                 if (simplifiedMesh != null)
@@ -257,7 +265,9 @@ namespace LordaTia
             // The clone adds a normal element, which ComputeNormals then fills. SetSymbology and
             // the height edits read the vertex buffer as PositionNormalTextured, so they rely on
             // this format.
-            newMesh = newMesh.Clone(newMesh.Options.Value, VertexFormats.Normal | VertexFormats.Position | VertexFormats.Texture1, DXDevice);
+            Mesh clonedMesh = newMesh.Clone(newMesh.Options.Value, VertexFormats.Normal | VertexFormats.Position | VertexFormats.Texture1, DXDevice);
+            newMesh.Dispose();
+            newMesh = clonedMesh;
             newMesh.ComputeNormals();
             layerMesh = newMesh;
         }
@@ -352,15 +362,21 @@ namespace LordaTia
             if (this.Symbology.Type == SymbologyType.Color)
             {
                 // A single painted ramp: Tu picks the colour along its width and Tv stays 0.
-                SymbologyTextures.Add(new Texture(DXDevice, (Bitmap)this.Symbology.Paint(256,256), Usage.None, Pool.Managed));
+                using (Bitmap ramp = this.Symbology.Paint(256, 256))
+                {
+                    SymbologyTextures.Add(new Texture(DXDevice, ramp, Usage.None, Pool.Managed));
+                }
             }
             else
             {
                 if (EnhancedTextureSymbology != null)
                 {
                     EnhancedTextureSymbology.Dispose();
+                    EnhancedTextureSymbology = null;
                 }
-                if (CreateEnhancedTextureSymbology && symbology.Class == SymbologyClass.Classified)
+                // The enhanced symbology is built from float ranges only, so classes of whole
+                // numbers are drawn as they are.
+                if (CreateEnhancedTextureSymbology && symbology.Class == SymbologyClass.Classified && symbology.RangeDataType == RampRangeDataType.Float)
                 {
                     // enhance symbology so bitmaps have more contrast
                     EnhancedTextureSymbology = this.Symbology.CreateEnhancedTextureSymbology();
@@ -428,6 +444,12 @@ namespace LordaTia
             {
                 CustomVertex.PositionNormalTextured[] textureVertices = (CustomVertex.PositionNormalTextured[])layerMesh.VertexBuffer.Lock(0, typeof(CustomVertex.PositionNormalTextured), 0, new int[] { layerMesh.NumberVertices });
                 PositionTexturedComparer PositionTexturedComparer = new PositionTexturedComparer();
+                // The list keeps bufferedData's order, which height edits (a negative Z scale, for
+                // one) take out of the comparer's order, so the search runs on a sorted copy that
+                // keeps each entry's list index.
+                CustomVertex.PositionTextured[] sortedVertices = positionTextured.ToArray();
+                int[] listIndices = Enumerable.Range(0, sortedVertices.Length).ToArray();
+                Array.Sort(sortedVertices, listIndices, PositionTexturedComparer);
                 for (int i = 0; i < textureVertices.Length; i++)
                 {
                     if (this.Symbology.Type == SymbologyType.Color)
@@ -441,24 +463,16 @@ namespace LordaTia
                             }
                             else
                             {
-                                if (this.Extent.MinZ == 0)
-                                {
-                                    textureVertices[i].Tu = 0;
-                                }
-                                else
-                                {
-                                    textureVertices[i].Tu = ((textureVertices[i].Z / this.ZScale - this.Extent.MinZ) / (deltaZ)) + 0.01f;
-                                }
+                                textureVertices[i].Tu = ((textureVertices[i].Z / this.ZScale - this.Extent.MinZ) / (deltaZ)) + 0.01f;
                             }
                         }
                         else
                         {
                             CustomVertex.PositionTextured searchVertex = new CustomVertex.PositionTextured(textureVertices[i].X, textureVertices[i].Y, textureVertices[i].Z, 0, 0);
                             // The mesh vertex order does not follow the list, so the source entry
-                            // is found by position. List.BinarySearch needs the list sorted in the
-                            // comparer's order, and a vertex with no exact match returns a
-                            // negative index.
-                            textureVertices[i].Tu = GetTextureU(bufferedData.DataIndices[positionTextured.BinarySearch(searchVertex, PositionTexturedComparer)]);
+                            // is found by position in the sorted copy. A vertex with no exact
+                            // match gives a negative index.
+                            textureVertices[i].Tu = GetTextureU(bufferedData.DataIndices[listIndices[Array.BinarySearch(sortedVertices, searchVertex, PositionTexturedComparer)]]);
                         }
                         if (textureVertices[i].Tu >= 0.98)
                         {
@@ -469,11 +483,10 @@ namespace LordaTia
                     {
                         float x = textureVertices[i].X - this.Extent.MinX;
                         float y = textureVertices[i].Y - this.Extent.MinY;
-                        // Tu comes from the x + y offset and Tv from the height, both scaled by
-                        // DeltaZ tiles.
-                        float offset = x + y;
-                        textureVertices[i].Tu = offset / (this.Extent.DeltaZ / TextureTileMeasures[(int)symbology.TextureTileLevel]);
-                        textureVertices[i].Tv = (textureVertices[i].Z - this.Extent.MinZ) / (this.Extent.DeltaZ / TextureTileMeasures[(int)symbology.TextureTileLevel]);
+                        // As in the list: Tv follows the planar distance from the extent's min
+                        // corner and Tu the height.
+                        textureVertices[i].Tv = (float)Math.Sqrt(x * x + y * y) / (((this.Extent.DeltaX + this.Extent.DeltaY) / 2) / TextureTileMeasures[(int)symbology.TextureTileLevel]);
+                        textureVertices[i].Tu = (textureVertices[i].Z - this.Extent.MinZ) / (this.Extent.DeltaZ / TextureTileMeasures[(int)symbology.TextureTileLevel]);
                     }
                     else
                     {
@@ -500,10 +513,11 @@ namespace LordaTia
                                 CustomVertex.PositionNormalTextured textureVertex1 = textureVertices[indexBuffer[i * 3]];
                                 CustomVertex.PositionNormalTextured textureVertex2 = textureVertices[indexBuffer[(i * 3) + 1]];
                                 CustomVertex.PositionNormalTextured textureVertex3 = textureVertices[indexBuffer[(i * 3) + 2]];
-                                // Uses the mean of the three mesh z values, which include scaling;
-                                // 2, 3 and 8 give 4.33.
-                                float averagez = (textureVertex1.Z + textureVertex2.Z + textureVertex3.Z) / 3;
-                                attribBuffer[i] = symbToLoop.GetSymbolForData(averagez);
+                                // The middle of the face's unscaled z range, as in RecreateMeshes;
+                                // 2, 3 and 8 give 5 at Z scale 1.
+                                float minZVal = Math.Min(textureVertex1.Z, Math.Min(textureVertex2.Z, textureVertex3.Z));
+                                float maxZVal = Math.Max(textureVertex1.Z, Math.Max(textureVertex2.Z, textureVertex3.Z));
+                                attribBuffer[i] = symbToLoop.GetSymbolForData((maxZVal + minZVal) / 2f / ZScale);
                             }
                         }
                         else
@@ -511,7 +525,7 @@ namespace LordaTia
                             for (int i = 0; i < attribBuffer.Length; i++)
                             {
                                 CustomVertex.PositionTextured textureVertex = new CustomVertex.PositionTextured(textureVertices[indexBuffer[i * 3]].X, textureVertices[indexBuffer[i * 3]].Y, textureVertices[indexBuffer[i * 3]].Z, 0, 0);
-                                attribBuffer[i] = symbToLoop.GetSymbolForData(GetDataValueForIndex(BufferedData.DataIndices[positionTextured.BinarySearch(textureVertex, PositionTexturedComparer)]));
+                                attribBuffer[i] = symbToLoop.GetSymbolForData(GetDataValueForIndex(BufferedData.DataIndices[listIndices[Array.BinarySearch(sortedVertices, textureVertex, PositionTexturedComparer)]]));
                             }
                         }
                     }
@@ -591,8 +605,10 @@ namespace LordaTia
             if (layerMesh != null)
             {
                 layerMesh.Dispose();
+                layerMesh = null;
             }
             this.BufferedData.Dispose();
+            this.positionTextured.Clear();
             DisposeTextures();
             if (this.Symbology != null)
             {
@@ -610,12 +626,13 @@ namespace LordaTia
                 // neighbouring colours.
                 if (this.Symbology.Type == SymbologyType.Color)
                 {
-                    DXDevice.SamplerState[0].MinFilter = TextureFilter.None;
-                    DXDevice.SamplerState[0].MagFilter = TextureFilter.None;
+                    DXDevice.SamplerState[0].MinFilter = TextureFilter.Point;
+                    DXDevice.SamplerState[0].MagFilter = TextureFilter.Point;
                 }
-                // One subset per attribute table entry. Subset n is drawn with
-                // SymbologyTextures[n], so the texture list must be at least as long as the table.
-                int attributes = layerMesh.GetAttributeTable().Length;
+                // One subset per texture: subset n is drawn with SymbologyTextures[n]. A class with
+                // no faces leaves its id out of the attribute table, so the table's length can be
+                // less than the highest id in use.
+                int attributes = SymbologyTextures.Count;
                 for (int currentAttribute = 0; currentAttribute < attributes; currentAttribute++)
                 {
                     // symbologytextures.count will take into account the mesh drawing only 1 texture for each attribute...just consider this the texture norm
