@@ -592,12 +592,8 @@ namespace LordaTia.Tests
                     EditClass(page, 0, edit =>
                     {
                         // The path typed into Mono's file dialog, then Open.
-                        Answering(() => Call(edit, "bLoad_Click"), chooser =>
-                        {
-                            OpenFileDialog dialog = Get<OpenFileDialog>(edit, "openFileDialog");
-                            Get<ComboBox>(dialog, "fileNameComboBox").Text = texture;
-                            Get<Button>(dialog, "openSaveButton").PerformClick();
-                        });
+                        Answering(() => Call(edit, "bLoad_Click"), Click("Open", chooser =>
+                            Get<ComboBox>(Get<OpenFileDialog>(edit, "openFileDialog"), "fileNameComboBox").Text = texture));
                         Call(edit, "bOK_Click");
                     });
                 });
@@ -653,12 +649,8 @@ namespace LordaTia.Tests
                     Get<ComboBox>(page, "cbSymbologyClass").SelectedValue = SymbologyClass.Single;
                     EditClass(page, 0, edit =>
                     {
-                        Answering(() => Call(edit, "bLoad_Click"), chooser =>
-                        {
-                            OpenFileDialog dialog = Get<OpenFileDialog>(edit, "openFileDialog");
-                            Get<ComboBox>(dialog, "fileNameComboBox").Text = broken;
-                            Get<Button>(dialog, "openSaveButton").PerformClick();
-                        }, Reply(said, "OK"));
+                        Answering(() => Call(edit, "bLoad_Click"), Click("Open", chooser =>
+                            Get<ComboBox>(Get<OpenFileDialog>(edit, "openFileDialog"), "fileNameComboBox").Text = broken), Reply(said, "OK"));
                         edit.DialogResult = DialogResult.Cancel;
                     });
                     d.DialogResult = DialogResult.Cancel;
