@@ -63,6 +63,7 @@ Partial Public Class clsTin
                If trienum Mod skip = 0 Then
                   If frmProg.cancelPressed Then
                      tCommon.ET_WriteLogEntry("User interrupt", "wTriangles", False)
+                     wTri.Close()
                      Return 1000001
                   Else
                      frmProg.updateProgress("", "", trienum)
@@ -94,6 +95,7 @@ Partial Public Class clsTin
          Return 0 - trienum
       Catch ex As Exception
          tCommon.ET_WriteLogEntry("!" & ex.Message & tCommon.ET_GetVerString(), "wTriangles", False)
+         wTri.Close()
          Return 1000099
       End Try
    End Function
@@ -432,7 +434,7 @@ Partial Public Class clsTin
       Dim showProgress As Boolean = False
       Dim dDistSq As Double, dMaxSide As Double
       Dim i As Integer
-      Dim wClst As System.IO.BinaryWriter
+      Dim wClst As System.IO.BinaryWriter = Nothing
       Dim ed As clsHEdge, dLen As Double, aLen As Double
       Dim bDone As Boolean
       Dim outerRings As Dictionary(Of Integer, List(Of clsHEdge))
@@ -585,6 +587,7 @@ Partial Public Class clsTin
             'Check for cancel
             If frmProg.cancelPressed Then
                tCommon.ET_WriteLogEntry("User interrupt", "wClusterPolygons", False)
+               wClst.Close()
                Return 1000001
             Else
                frmProg.updateProgress("Creating Cluster Polygons - step 2 of 3", "", 2)
@@ -1029,6 +1032,7 @@ Partial Public Class clsTin
             'Check for cancel
             If frmProg.cancelPressed Then
                tCommon.ET_WriteLogEntry("User interrupt", "wClusterPolygons", False)
+               wClst.Close()
                Return 1000001
             Else
                frmProg.updateProgress("Creating Cluster Polygons - step 3 of 3", "", 3)
@@ -1052,6 +1056,7 @@ Partial Public Class clsTin
          Return 0 - ringCnt
       Catch ex As Exception
          tCommon.ET_WriteLogEntry("!" & ex.Message & tCommon.ET_GetVerString(), "wClusterPolygons", False)
+         If wClst IsNot Nothing Then wClst.Close()
          Return 1000099
       End Try
    End Function

@@ -137,6 +137,7 @@ Partial Public Class clsTin
             Exit Function
         Catch ex As Exception
             ET_WriteLogEntry("!" + ex.Message + ET_GetVerString(), "wThiessenPolygons", False)
+            writer.Close()
             wThiessenPolygons = 1000099
             Exit Function
         End Try

@@ -961,6 +961,7 @@ Partial Public Class clsTin
             ' returned.
             Dim Msg As String = "!" & ex.Message & ET_GetVerString()
             Call ET_WriteLogEntry(Msg, "wCenterlinesIn", False)
+            writer.Close()
             Return 1000099
         End Try
     End Function

@@ -234,6 +234,7 @@ Partial Public Class clsTin
                 ' Cancel is polled only between steps, so a press takes effect at the next check.
                 If frmProg.cancelPressed = True Then
                     tCommon.ET_WriteLogEntry("User interrupt", "wCenterLinesOut", False)
+                    binWriter.Close()
                     wCenterlinesOut = 1000001
                     Exit Function
                 Else
@@ -608,6 +609,7 @@ Partial Public Class clsTin
 
                 If frmProg.cancelPressed = True Then
                     tCommon.ET_WriteLogEntry("User interrupt", "wCenterLinesOut", False)
+                    binWriter.Close()
                     wCenterlinesOut = 1000001
                     Exit Function
                 Else
@@ -805,6 +807,7 @@ Partial Public Class clsTin
 
                 If frmProg.cancelPressed = True Then
                     tCommon.ET_WriteLogEntry("User interrupt", "wCenterLinesOut", False)
+                    binWriter.Close()
                     wCenterlinesOut = 1000001
                     Exit Function
                 Else
@@ -928,6 +931,7 @@ Partial Public Class clsTin
 
                 If frmProg.cancelPressed = True Then
                     tCommon.ET_WriteLogEntry("User interrupt", "wCenterLinesOut", False)
+                    binWriter.Close()
                     wCenterlinesOut = 1000001
                     Exit Function
                 Else
@@ -977,6 +981,7 @@ Partial Public Class clsTin
             ' The exception message is logged together with the version string, and 1000099 is
             ' returned.
             tCommon.ET_WriteLogEntry("!" & Exp.Message & tCommon.ET_GetVerString(), "wCenterlinesOut", False)
+            binWriter.Close()
             wCenterlinesOut = 1000099
         End Try
     End Function

@@ -234,6 +234,7 @@ Partial Public Class clsTin
                 ' first.
                 If frmProg.cancelPressed Then
                     ET_WriteLogEntry("User interrupt", "wAggregatePolygons", False)
+                    outF.Close()
                     Return 1000001
                 End If
 
@@ -459,6 +460,7 @@ Partial Public Class clsTin
             If bStandAlone Then
                 If frmProg.cancelPressed Then
                     ET_WriteLogEntry("User interrupt", "wAggregatePolygons", False)
+                    outF.Close()
                     Return 1000001
                 End If
 
@@ -545,6 +547,7 @@ Partial Public Class clsTin
             If bStandAlone Then
                 If frmProg.cancelPressed Then
                     ET_WriteLogEntry("User interrupt", "wAggregatePolygons", False)
+                    outF.Close()
                     Return 1000001
                 End If
 
@@ -934,6 +937,7 @@ Partial Public Class clsTin
             If bStandAlone Then
                 If frmProg.cancelPressed Then
                     ET_WriteLogEntry("User interrupt", "wAggregatePolygons", False)
+                    outF.Close()
                     Return 1000001
                 End If
 
@@ -997,6 +1001,7 @@ Partial Public Class clsTin
             ' Any exception, including a missing twin or a duplicate chain key, is logged with the
             ' version string and reported as 1000099.
             ET_WriteLogEntry("!" & exc.Message & ET_GetVerString(), "wAggregatePolygons", False)
+            outF.Close()
             Return 1000099
 
         End Try

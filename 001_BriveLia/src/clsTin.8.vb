@@ -19,7 +19,7 @@ Partial Public Class clsTin
         '--------------------------------------------------------------------
 
         Dim showProgress As Boolean = False
-        Dim writer As BinaryWriter
+        Dim writer As BinaryWriter = Nothing
         Dim startHE As clsHEdge
         Dim tempHE As clsHEdge
         Dim currentTriangle As clsTriangle
@@ -110,6 +110,7 @@ Partial Public Class clsTin
                 ' finishes first.
                 If frmProg.cancelPressed = True Then
                     ET_WriteLogEntry("User interrupt", "wBuildPolygons", False)
+                    writer.Close()
                     wBuildPolygons = 1000001
                     Exit Function
                 End If
@@ -167,6 +168,7 @@ Partial Public Class clsTin
                 frmProg.Hide()
                 If frmProg.cancelPressed = True Then
                     ET_WriteLogEntry("User interrupt", "wBuildPolygons", False)
+                    writer.Close()
                     wBuildPolygons = 1000001
                     Exit Function
                 End If
@@ -497,6 +499,7 @@ Partial Public Class clsTin
             If showProgress = True Then
                 If frmProg.cancelPressed = True Then
                     ET_WriteLogEntry("User interrupt", "wBuildPolygons", False)
+                    writer.Close()
                     wBuildPolygons = 1000001
                     Exit Function
                 End If
@@ -529,6 +532,7 @@ Partial Public Class clsTin
 
         Catch ex As Exception
             ET_WriteLogEntry("!" & ex.Message & ET_GetVerString, "wBuildPolygons", False)
+            If writer IsNot Nothing Then writer.Close()
             wBuildPolygons = 1000099
         End Try
 

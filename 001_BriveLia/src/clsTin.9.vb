@@ -15,6 +15,7 @@ Partial Public Class clsTin
         'Each hole found is written as a polygon to the output file.
         Dim ringNo As Integer
         Dim displayProgress As Boolean
+        Dim writer As BinaryWriter = Nothing
 
         ringNo = 0
         displayProgress = False
@@ -46,8 +47,6 @@ Partial Public Class clsTin
             Dim ringList As Dictionary(Of Integer, List(Of clsHEdge))
             Dim v1 As clsVertex
             Dim tVertexes As Boolean
-
-            Dim writer As BinaryWriter
 
             'Mark as not In any DA
             For i = 0 To _tList.Count - 1
@@ -436,6 +435,7 @@ Partial Public Class clsTin
             If displayProgress Then
                 If frmProg.cancelPressed Then
                     ET_WriteLogEntry("User interrupt", "wPolygonGaps", False)
+                    writer.Close()
                     wPolygonGaps = -101 'User cancelled
                     Exit Function
                 End If
@@ -459,6 +459,7 @@ Partial Public Class clsTin
             Exit Function
         Catch excep As Exception
             ET_WriteLogEntry("!" & excep.Message & ET_GetVerString(), "wPolygonGaps", False)
+            If writer IsNot Nothing Then writer.Close()
             wPolygonGaps = -99
         End Try
     End Function

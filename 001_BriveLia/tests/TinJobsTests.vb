@@ -295,6 +295,42 @@ Public Class TinJobsTests
     End Sub
 
     <Fact>
+    Public Sub CancelledJobsCloseTheirFiles()
+        ' Cancel is pressed before the jobs, so each stops at its first check with its file open.
+        Dim t As New clsTin()
+        t.createNBPolys(FeatureFile(Box, Annulus), 0.001, "Both", "hard", fr)
+        Dim form As New frmRun()
+        form.Show()
+        form.Controls.OfType(Of System.Windows.Forms.Button)().Single().PerformClick()
+        For Each job As Func(Of String, Integer) In New Func(Of String, Integer)() {
+                Function(o) t.wTriangles(o, form), Function(o) t.wClusterPolygons(20, o, False, form),
+                Function(o) t.wCenterlinesOut(o, 1, 100, form), Function(o) t.wAggregatePolygons(o, 45, form),
+                Function(o) t.wBuildPolygons(o, form)}
+            Dim f As String = Out()
+            Assert.Equal(1000001, job(f))
+            File.Open(f, FileMode.Open).Close()
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub FailedJobsCloseTheirFiles()
+        Dim t As New clsTin()
+        t.createNPoints(PointFile(New Double(,) {{100, 100, 1}, {200, 100, 1}, {150, 180, 1}}), 0.001, fr)
+        ' A distance longer than the frame's sides lets a cluster reach the frame's open edges.
+        Dim f As String = Out()
+        Assert.Equal(1000099, t.wClusterPolygons(1000000, f, False, fr))
+        File.Open(f, FileMode.Open).Close()
+        ' On a released TIN these jobs fail once their file is open.
+        t.releaseTIN()
+        For Each job As Func(Of String, Integer) In New Func(Of String, Integer)() {
+                Function(o) t.wTriangles(o, fr), Function(o) t.wAggregatePolygons(o, 45, fr), Function(o) t.wBuildPolygons(o, fr)}
+            f = Out()
+            Assert.Equal(1000099, job(f))
+            File.Open(f, FileMode.Open).Close()
+        Next
+    End Sub
+
+    <Fact>
     Public Sub MissingInputAndReleaseTin()
         Dim missing As String = Path.Combine(NewFolder(), "none.bin")
         Dim t As New clsTin()
