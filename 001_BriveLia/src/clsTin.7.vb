@@ -523,7 +523,7 @@ Partial Public Class clsTin
 
                             currTriangle.he.twinHE.edgeType = 2
                             currTriangle.he.nextHE.twinHE.edgeType = 2
-                            currTriangle.he.nextHE.nextHE.twinHE.edgeType = 0
+                            currTriangle.he.nextHE.nextHE.edgeType = 0
 
                         ElseIf currTriangle.he.twinHE.triangle.inDA = 0 And currTriangle.he.nextHE.twinHE.triangle.inDA = 1 And currTriangle.he.nextHE.nextHE.twinHE.triangle.inDA = 1 Then
                             currTriangle.inDA = 0

@@ -263,6 +263,41 @@ Public Class TinJobsTests
     End Sub
 
     <Fact>
+    Public Sub WAggregatePolygonsUntagsTheNotchesItGivesBack()
+        ' A square with cut corners and narrow notches, four up from the bottom and four down
+        ' from the top; the last row of the ring stays the invalid (0, 0) point.
+        Dim pl As New List(Of Double()) From {New Double() {105, 100}}
+        For k As Integer = 0 To 3
+            pl.AddRange({New Double() {110 + 22 * k, 100}, New Double() {112.5 + 22 * k, 140}, New Double() {115 + 22 * k, 100}})
+        Next
+        pl.AddRange({New Double() {195, 100}, New Double() {200, 105}, New Double() {200, 195}, New Double() {195, 200}})
+        For k As Integer = 3 To 0 Step -1
+            pl.AddRange({New Double() {115 + 22 * k, 200}, New Double() {112.5 + 22 * k, 160}, New Double() {110 + 22 * k, 200}})
+        Next
+        pl.AddRange({New Double() {105, 200}, New Double() {100, 195}, New Double() {100, 105}})
+        Dim comb(pl.Count, 2) As Double
+        For i As Integer = 0 To pl.Count - 1
+            comb(i, 0) = pl(i)(0) : comb(i, 1) = pl(i)(1) : comb(i, 2) = 1
+        Next
+        Dim t As New clsTin()
+        t.createNBPolys(FeatureFile(comb), 0.001, "In", "hard", fr)
+        Assert.Equal(-1, t.wAggregatePolygons(Out(), 45, fr))
+        ' A notch triangle the polygon does not take goes back with its edges as they were: only
+        ' the polygon's own edges keep a tag on one half alone.
+        For Each tri As clsTriangle In t.tList
+            Dim h As clsHEdge = tri.he
+            For i As Integer = 1 To 3
+                If h.twinHE IsNot Nothing AndAlso h.edgeType <> h.twinHE.edgeType Then
+                    Dim s As clsVertex = t.vList(h.twinHE.v2 - 1), e As clsVertex = t.vList(h.v2 - 1)
+                    Assert.Contains(Enumerable.Range(0, pl.Count), Function(k) {s, e}.All(Function(v) (v.x = pl(k)(0) And v.y = pl(k)(1)) Or
+                        (v.x = pl((k + 1) Mod pl.Count)(0) And v.y = pl((k + 1) Mod pl.Count)(1))))
+                End If
+                h = h.nextHE
+            Next
+        Next
+    End Sub
+
+    <Fact>
     Public Sub WBuildPolygonsAndWPolygonGapsFindRegionsAndHoles()
         ' Hard edges on both sides: three regions, the outer two with a hole each.
         Dim t As New clsTin()
