@@ -758,6 +758,8 @@ Partial Public Class clsTin
                 End If
                 eLastEdge = startVertex.he.twinHE
                 sLastEdge = startVertex.he.nextHE
+                eFirstEdge = eLastEdge
+                sFirstEdge = sLastEdge
                 lastLoop = False
             Loop
             insertSegment = 1
