@@ -478,8 +478,8 @@ Partial Public Class clsTin
                                 Next
                                 ' By default the centre is the mean of the start midpoints counted
                                 ' in cntGood. For example, (0,0), (4,0) and (2,3) give (2,1). When
-                                ' only one edge was counted, the midpoints of all interList edges
-                                ' are averaged instead.
+                                ' one edge or none was counted, the midpoints of all interList
+                                ' edges are averaged instead.
                                 If finished3 And cntGood = 3 Then
                                     'A close branching in a ditch
                                     LineEndPt = findCenterTjunction(interList, ptList, dict)
@@ -505,7 +505,7 @@ Partial Public Class clsTin
                                         LineEndPt = New clsPoint(sumX, sumY, 0)
                                     End If
                                 Else
-                                    If cntGood = 1 Then
+                                    If cntGood <= 1 Then
                                         sx = 0
                                         sy = 0
                                         cntGood = 0

@@ -435,7 +435,7 @@ Partial Public Class clsTin
                                     pntCenter = findCenterTjunction(interList, pntList, dictCenterLines)
                                     If pntCenter Is Nothing Then
                                         'Some should be a cul-de-sac added for 1 start edges
-                                        If nInterCnt = 1 Then
+                                        If nInterCnt <= 1 Then
                                             xTotal = 0
                                             yTotal = 0
                                             nInterCnt = 0
@@ -461,7 +461,7 @@ Partial Public Class clsTin
                                 Else
                                     'Get average avePntY = valid point
                                     'Some should be a cul-de-sac added for 1 start edges
-                                    If nInterCnt = 1 Then
+                                    If nInterCnt <= 1 Then
                                         xTotal = 0
                                         yTotal = 0
                                         nInterCnt = 0
