@@ -9,6 +9,7 @@ Partial Public Class clsTin
     ''' Point where segment startVertex to endPoint meets the line of intEdge (from
     ''' intEdge.twinHE.v2 to intEdge.v2), with z interpolated along the segment. Example: start
     ''' (0,0,10), end (10,0,20), edge (5,-1) to (5,1) gives denumerator 0.5 and point (5,0,15).
+    ''' A segment parallel to the edge gives Nothing.
     ''' </summary>
     Private Function intersect(ByRef startVertex As clsVertex, ByRef endPoint As clsPoint, ByRef intEdge As clsHEdge) As clsPoint
         Dim divisor, xDiff1, yDiff1, xDiff2, yDiff2 As Double
@@ -25,6 +26,7 @@ Partial Public Class clsTin
             yDiff1 = startVertex.y - _vList(intEdge.v2 - 1).y
             If divisor = 0 Then
                 Debug.Print("Error in calculating intersection")
+                Return Nothing
             Else
                 denumerator = (yDiff2 * xDiff1 - xDiff2 * yDiff1) / divisor
             End If
