@@ -636,6 +636,7 @@ Public Class clsTopology
             Dim iProgMaxStep As Integer
             Dim iProgSteps As Integer
 
+            If (Not frmProg Is Nothing) Then bShowProg = True
             If (bShowProg) Then
                 getProgressParam(_pList.Count, iProgMaxStep, iProgSteps)
                 frmProg.initStep("Constructing polygons - step 5", "", 0, iProgMaxStep, iProgSteps)
