@@ -451,6 +451,7 @@ Partial Public Class clsTin
       Dim pStart As clsVertex = Nothing
       Dim dictRings As Dictionary(Of Integer, List(Of clsHEdge))
       Dim rList As List(Of clsHEdge)
+      Dim edgeTypes As New Dictionary(Of clsHEdge, Integer)
 
       Try
          'If frmProg exists, show progress
@@ -781,6 +782,7 @@ Partial Public Class clsTin
                   'Set EdgeType for each edge in this list
                   For v2ID = 0 To bdryList.Count - 1
                      ed = bdryList(v2ID)
+                     edgeTypes(ed) = ed.edgeType
                      ed.edgeType = i
                   Next
 
@@ -1027,6 +1029,12 @@ Partial Public Class clsTin
             Next
 
          End If
+
+         ' The boundary edges get back the types they had, so that a later export, this one
+         ' included, does not take an old cluster ID for one of its own.
+         For Each kv As KeyValuePair(Of clsHEdge, Integer) In edgeTypes
+            kv.Key.edgeType = kv.Value
+         Next
 
          If showProgress Then
             'Check for cancel

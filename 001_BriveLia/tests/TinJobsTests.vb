@@ -172,6 +172,21 @@ Public Class TinJobsTests
     End Sub
 
     <Fact>
+    Public Sub WClusterPolygonsRunAgainWritesWhatAFreshTinGives()
+        Dim pts As Double(,) = {{168, 140, 1}, {147, 149, 1}, {161, 139, 1}, {168, 138, 1},
+                                {192, 163, 1}, {182, 133, 1}, {158, 164, 1}, {179, 154, 1}}
+        Dim fresh As New clsTin(), t As New clsTin()
+        fresh.createNPoints(PointFile(pts), 0.001, fr)
+        t.createNPoints(PointFile(pts), 0.001, fr)
+        Dim f As String = Out(), g As String = Out()
+        Assert.Equal(-1, fresh.wClusterPolygons(16, f, False, fr))
+        ' An export with a longer distance first: one cluster of all eight points.
+        Assert.Equal(-1, t.wClusterPolygons(29, Out(), False, fr))
+        Assert.Equal(-1, t.wClusterPolygons(16, g, False, fr))
+        Assert.Equal(File.ReadAllBytes(f), File.ReadAllBytes(g))
+    End Sub
+
+    <Fact>
     Public Sub WThiessenPolygonsTileTheBufferedExtent()
         Dim pts As Double(,) = {{100, 100, 1}, {150, 102, 1}, {200, 100, 1}, {103, 150, 1}, {148, 147, 1},
                                 {197, 152, 1}, {100, 200, 1}, {152, 198, 1}, {200, 200, 1}}
