@@ -63,6 +63,7 @@ Partial Public Class clsTin
                If trienum Mod skip = 0 Then
                   If frmProg.cancelPressed Then
                      tCommon.ET_WriteLogEntry("User interrupt", "wTriangles", False)
+                     wTri.Close()
                      Return 1000001
                   Else
                      frmProg.updateProgress("", "", trienum)
@@ -94,6 +95,7 @@ Partial Public Class clsTin
          Return 0 - trienum
       Catch ex As Exception
          tCommon.ET_WriteLogEntry("!" & ex.Message & tCommon.ET_GetVerString(), "wTriangles", False)
+         wTri.Close()
          Return 1000099
       End Try
    End Function
@@ -432,7 +434,7 @@ Partial Public Class clsTin
       Dim showProgress As Boolean = False
       Dim dDistSq As Double, dMaxSide As Double
       Dim i As Integer
-      Dim wClst As System.IO.BinaryWriter
+      Dim wClst As System.IO.BinaryWriter = Nothing
       Dim ed As clsHEdge, dLen As Double, aLen As Double
       Dim bDone As Boolean
       Dim outerRings As Dictionary(Of Integer, List(Of clsHEdge))
@@ -449,6 +451,7 @@ Partial Public Class clsTin
       Dim pStart As clsVertex = Nothing
       Dim dictRings As Dictionary(Of Integer, List(Of clsHEdge))
       Dim rList As List(Of clsHEdge)
+      Dim edgeTypes As New Dictionary(Of clsHEdge, Integer)
 
       Try
          'If frmProg exists, show progress
@@ -585,6 +588,7 @@ Partial Public Class clsTin
             'Check for cancel
             If frmProg.cancelPressed Then
                tCommon.ET_WriteLogEntry("User interrupt", "wClusterPolygons", False)
+               wClst.Close()
                Return 1000001
             Else
                frmProg.updateProgress("Creating Cluster Polygons - step 2 of 3", "", 2)
@@ -778,6 +782,7 @@ Partial Public Class clsTin
                   'Set EdgeType for each edge in this list
                   For v2ID = 0 To bdryList.Count - 1
                      ed = bdryList(v2ID)
+                     edgeTypes(ed) = ed.edgeType
                      ed.edgeType = i
                   Next
 
@@ -1025,10 +1030,17 @@ Partial Public Class clsTin
 
          End If
 
+         ' The boundary edges get back the types they had, so that a later export, this one
+         ' included, does not take an old cluster ID for one of its own.
+         For Each kv As KeyValuePair(Of clsHEdge, Integer) In edgeTypes
+            kv.Key.edgeType = kv.Value
+         Next
+
          If showProgress Then
             'Check for cancel
             If frmProg.cancelPressed Then
                tCommon.ET_WriteLogEntry("User interrupt", "wClusterPolygons", False)
+               wClst.Close()
                Return 1000001
             Else
                frmProg.updateProgress("Creating Cluster Polygons - step 3 of 3", "", 3)
@@ -1052,6 +1064,7 @@ Partial Public Class clsTin
          Return 0 - ringCnt
       Catch ex As Exception
          tCommon.ET_WriteLogEntry("!" & ex.Message & tCommon.ET_GetVerString(), "wClusterPolygons", False)
+         If wClst IsNot Nothing Then wClst.Close()
          Return 1000099
       End Try
    End Function

@@ -234,6 +234,7 @@ Partial Public Class clsTin
                 ' Cancel is polled only between steps, so a press takes effect at the next check.
                 If frmProg.cancelPressed = True Then
                     tCommon.ET_WriteLogEntry("User interrupt", "wCenterLinesOut", False)
+                    binWriter.Close()
                     wCenterlinesOut = 1000001
                     Exit Function
                 Else
@@ -434,7 +435,7 @@ Partial Public Class clsTin
                                     pntCenter = findCenterTjunction(interList, pntList, dictCenterLines)
                                     If pntCenter Is Nothing Then
                                         'Some should be a cul-de-sac added for 1 start edges
-                                        If nInterCnt = 1 Then
+                                        If nInterCnt <= 1 Then
                                             xTotal = 0
                                             yTotal = 0
                                             nInterCnt = 0
@@ -460,7 +461,7 @@ Partial Public Class clsTin
                                 Else
                                     'Get average avePntY = valid point
                                     'Some should be a cul-de-sac added for 1 start edges
-                                    If nInterCnt = 1 Then
+                                    If nInterCnt <= 1 Then
                                         xTotal = 0
                                         yTotal = 0
                                         nInterCnt = 0
@@ -608,6 +609,7 @@ Partial Public Class clsTin
 
                 If frmProg.cancelPressed = True Then
                     tCommon.ET_WriteLogEntry("User interrupt", "wCenterLinesOut", False)
+                    binWriter.Close()
                     wCenterlinesOut = 1000001
                     Exit Function
                 Else
@@ -805,6 +807,7 @@ Partial Public Class clsTin
 
                 If frmProg.cancelPressed = True Then
                     tCommon.ET_WriteLogEntry("User interrupt", "wCenterLinesOut", False)
+                    binWriter.Close()
                     wCenterlinesOut = 1000001
                     Exit Function
                 Else
@@ -928,6 +931,7 @@ Partial Public Class clsTin
 
                 If frmProg.cancelPressed = True Then
                     tCommon.ET_WriteLogEntry("User interrupt", "wCenterLinesOut", False)
+                    binWriter.Close()
                     wCenterlinesOut = 1000001
                     Exit Function
                 Else
@@ -977,6 +981,7 @@ Partial Public Class clsTin
             ' The exception message is logged together with the version string, and 1000099 is
             ' returned.
             tCommon.ET_WriteLogEntry("!" & Exp.Message & tCommon.ET_GetVerString(), "wCenterlinesOut", False)
+            binWriter.Close()
             wCenterlinesOut = 1000099
         End Try
     End Function

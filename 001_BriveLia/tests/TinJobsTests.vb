@@ -172,6 +172,21 @@ Public Class TinJobsTests
     End Sub
 
     <Fact>
+    Public Sub WClusterPolygonsRunAgainWritesWhatAFreshTinGives()
+        Dim pts As Double(,) = {{168, 140, 1}, {147, 149, 1}, {161, 139, 1}, {168, 138, 1},
+                                {192, 163, 1}, {182, 133, 1}, {158, 164, 1}, {179, 154, 1}}
+        Dim fresh As New clsTin(), t As New clsTin()
+        fresh.createNPoints(PointFile(pts), 0.001, fr)
+        t.createNPoints(PointFile(pts), 0.001, fr)
+        Dim f As String = Out(), g As String = Out()
+        Assert.Equal(-1, fresh.wClusterPolygons(16, f, False, fr))
+        ' An export with a longer distance first: one cluster of all eight points.
+        Assert.Equal(-1, t.wClusterPolygons(29, Out(), False, fr))
+        Assert.Equal(-1, t.wClusterPolygons(16, g, False, fr))
+        Assert.Equal(File.ReadAllBytes(f), File.ReadAllBytes(g))
+    End Sub
+
+    <Fact>
     Public Sub WThiessenPolygonsTileTheBufferedExtent()
         Dim pts As Double(,) = {{100, 100, 1}, {150, 102, 1}, {200, 100, 1}, {103, 150, 1}, {148, 147, 1},
                                 {197, 152, 1}, {100, 200, 1}, {152, 198, 1}, {200, 200, 1}}
@@ -263,6 +278,41 @@ Public Class TinJobsTests
     End Sub
 
     <Fact>
+    Public Sub WAggregatePolygonsUntagsTheNotchesItGivesBack()
+        ' A square with cut corners and narrow notches, four up from the bottom and four down
+        ' from the top; the last row of the ring stays the invalid (0, 0) point.
+        Dim pl As New List(Of Double()) From {New Double() {105, 100}}
+        For k As Integer = 0 To 3
+            pl.AddRange({New Double() {110 + 22 * k, 100}, New Double() {112.5 + 22 * k, 140}, New Double() {115 + 22 * k, 100}})
+        Next
+        pl.AddRange({New Double() {195, 100}, New Double() {200, 105}, New Double() {200, 195}, New Double() {195, 200}})
+        For k As Integer = 3 To 0 Step -1
+            pl.AddRange({New Double() {115 + 22 * k, 200}, New Double() {112.5 + 22 * k, 160}, New Double() {110 + 22 * k, 200}})
+        Next
+        pl.AddRange({New Double() {105, 200}, New Double() {100, 195}, New Double() {100, 105}})
+        Dim comb(pl.Count, 2) As Double
+        For i As Integer = 0 To pl.Count - 1
+            comb(i, 0) = pl(i)(0) : comb(i, 1) = pl(i)(1) : comb(i, 2) = 1
+        Next
+        Dim t As New clsTin()
+        t.createNBPolys(FeatureFile(comb), 0.001, "In", "hard", fr)
+        Assert.Equal(-1, t.wAggregatePolygons(Out(), 45, fr))
+        ' A notch triangle the polygon does not take goes back with its edges as they were: only
+        ' the polygon's own edges keep a tag on one half alone.
+        For Each tri As clsTriangle In t.tList
+            Dim h As clsHEdge = tri.he
+            For i As Integer = 1 To 3
+                If h.twinHE IsNot Nothing AndAlso h.edgeType <> h.twinHE.edgeType Then
+                    Dim s As clsVertex = t.vList(h.twinHE.v2 - 1), e As clsVertex = t.vList(h.v2 - 1)
+                    Assert.Contains(Enumerable.Range(0, pl.Count), Function(k) {s, e}.All(Function(v) (v.x = pl(k)(0) And v.y = pl(k)(1)) Or
+                        (v.x = pl((k + 1) Mod pl.Count)(0) And v.y = pl((k + 1) Mod pl.Count)(1))))
+                End If
+                h = h.nextHE
+            Next
+        Next
+    End Sub
+
+    <Fact>
     Public Sub WBuildPolygonsAndWPolygonGapsFindRegionsAndHoles()
         ' Hard edges on both sides: three regions, the outer two with a hole each.
         Dim t As New clsTin()
@@ -292,6 +342,42 @@ Public Class TinJobsTests
         form.Controls.OfType(Of System.Windows.Forms.Button)().Single().PerformClick()
         Assert.Equal(1000001, t.wTriangles(Out(), form))
         Assert.True(form.cancelPressed)
+    End Sub
+
+    <Fact>
+    Public Sub CancelledJobsCloseTheirFiles()
+        ' Cancel is pressed before the jobs, so each stops at its first check with its file open.
+        Dim t As New clsTin()
+        t.createNBPolys(FeatureFile(Box, Annulus), 0.001, "Both", "hard", fr)
+        Dim form As New frmRun()
+        form.Show()
+        form.Controls.OfType(Of System.Windows.Forms.Button)().Single().PerformClick()
+        For Each job As Func(Of String, Integer) In New Func(Of String, Integer)() {
+                Function(o) t.wTriangles(o, form), Function(o) t.wClusterPolygons(20, o, False, form),
+                Function(o) t.wCenterlinesOut(o, 1, 100, form), Function(o) t.wAggregatePolygons(o, 45, form),
+                Function(o) t.wBuildPolygons(o, form)}
+            Dim f As String = Out()
+            Assert.Equal(1000001, job(f))
+            File.Open(f, FileMode.Open).Close()
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub FailedJobsCloseTheirFiles()
+        Dim t As New clsTin()
+        t.createNPoints(PointFile(New Double(,) {{100, 100, 1}, {200, 100, 1}, {150, 180, 1}}), 0.001, fr)
+        ' A distance longer than the frame's sides lets a cluster reach the frame's open edges.
+        Dim f As String = Out()
+        Assert.Equal(1000099, t.wClusterPolygons(1000000, f, False, fr))
+        File.Open(f, FileMode.Open).Close()
+        ' On a released TIN these jobs fail once their file is open.
+        t.releaseTIN()
+        For Each job As Func(Of String, Integer) In New Func(Of String, Integer)() {
+                Function(o) t.wTriangles(o, fr), Function(o) t.wAggregatePolygons(o, 45, fr), Function(o) t.wBuildPolygons(o, fr)}
+            f = Out()
+            Assert.Equal(1000099, job(f))
+            File.Open(f, FileMode.Open).Close()
+        Next
     End Sub
 
     <Fact>
