@@ -549,6 +549,8 @@ namespace LordaTia.Tests
         {
             string[] files = { Terrain(), Squares(), PointsZ() };
             string texture = TestEnv.WriteImage(PixelFormat.Format24bppRgb);
+            string broken = TestEnv.NewFile(".png");
+            File.WriteAllText(broken, "not an image");
             List<string> said = new List<string>();
             OnMainForm(form =>
             {
@@ -582,6 +584,14 @@ namespace LordaTia.Tests
                 Assert.Equal(new[] { 10f, 15f, 35f }, s.rampRangeFloat.Select(r => r.ValueFrom));
                 Assert.Equal(new[] { 15f, 35f, 40f }, s.rampRangeFloat.Select(r => r.ValueTo));
                 Assert.Equal(Color.FromArgb(255, 1, 2, 3), s.rampColors[1]);
+                // The edit left the custom ramp chosen; classifying again takes the first ramp once.
+                Properties(form, d =>
+                {
+                    SymbologyControl page = Symbology(d);
+                    Get<NumericUpDown>(page, "nudClasses").Value = 4;
+                    Get<Button>(page, "bClassify").PerformClick();
+                });
+                Assert.Equal(Toolbox.CreateGradient(Settings.Ramps[0], 4), squares.Symbology.rampColors);
 
                 // One texture from a file; its folder is where the next one is looked for.
                 Properties(form, d =>
@@ -591,7 +601,10 @@ namespace LordaTia.Tests
                     Get<ComboBox>(page, "cbSymbologyClass").SelectedValue = SymbologyClass.Single;
                     EditClass(page, 0, edit =>
                     {
-                        // The path typed into Mono's file dialog, then Open.
+                        // The path typed into Mono's file dialog, then Open; a file that is no
+                        // image is refused first.
+                        Answering(() => Call(edit, "bLoad_Click"), Click("Open", chooser =>
+                            Get<ComboBox>(Get<OpenFileDialog>(edit, "openFileDialog"), "fileNameComboBox").Text = broken), Reply(said, "OK"));
                         Answering(() => Call(edit, "bLoad_Click"), Click("Open", chooser =>
                             Get<ComboBox>(Get<OpenFileDialog>(edit, "openFileDialog"), "fileNameComboBox").Text = texture));
                         Call(edit, "bOK_Click");
@@ -612,51 +625,7 @@ namespace LordaTia.Tests
                 Assert.Equal(new[] { 0 }, points.Symbology.rampPointMarkers);
                 Assert.Equal(new[] { 7 }, points.Symbology.rampPointMarkerSizes);
             });
-            Assert.Equal(new[] { "Please enter a valid range!" }, said);
-        }
-
-        [Fact]
-        public void ClassifyingAfterALegendEditOrAnUnreadableTextureKeepsOneSymbolAClass()
-        {
-            string[] files = { Terrain(), Squares() };
-            string broken = TestEnv.NewFile(".png");
-            File.WriteAllText(broken, "not an image");
-            List<string> said = new List<string>();
-            OnMainForm(form =>
-            {
-                foreach (string file in files)
-                    Load(form, file);
-                BaseLayer squares = Select(form, form.Layers[1]);
-                Properties(form, d =>
-                {
-                    SymbologyControl page = Symbology(d);
-                    Get<ComboBox>(page, "cbSymbologyClass").SelectedValue = SymbologyClass.Classified;
-                    Get<ComboBox>(page, "cbRampField").SelectedItem = "height";
-                    Get<NumericUpDown>(page, "nudClasses").Value = 3;
-                    Get<Button>(page, "bClassify").PerformClick();
-                    // The edit leaves the custom ramp chosen; classifying again takes the first ramp.
-                    EditClass(page, 1, edit => Call(edit, "bOK_Click"));
-                    Get<NumericUpDown>(page, "nudClasses").Value = 4;
-                    Get<Button>(page, "bClassify").PerformClick();
-                });
-                Assert.Equal(Toolbox.CreateGradient(Settings.Ramps[0], 4), squares.Symbology.rampColors);
-
-                // A file that is no image is refused and the class keeps no texture.
-                Answering(() => Call(form, "miLayerProperties_Click"), d =>
-                {
-                    SymbologyControl page = Symbology((LayerPropertiesForm)d);
-                    Get<ComboBox>(page, "cbSymbologyType").SelectedValue = SymbologyType.Texture;
-                    Get<ComboBox>(page, "cbSymbologyClass").SelectedValue = SymbologyClass.Single;
-                    EditClass(page, 0, edit =>
-                    {
-                        Answering(() => Call(edit, "bLoad_Click"), Click("Open", chooser =>
-                            Get<ComboBox>(Get<OpenFileDialog>(edit, "openFileDialog"), "fileNameComboBox").Text = broken), Reply(said, "OK"));
-                        edit.DialogResult = DialogResult.Cancel;
-                    });
-                    d.DialogResult = DialogResult.Cancel;
-                });
-            });
-            Assert.Equal(new[] { "Could not load the image!  Please select a valid image file." }, said);
+            Assert.Equal(new[] { "Please enter a valid range!", "Could not load the image!  Please select a valid image file." }, said);
         }
     }
 }
