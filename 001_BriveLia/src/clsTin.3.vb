@@ -962,14 +962,14 @@ Partial Public Class clsTin
                   Else
                      'Keep only the exterior ring of this island
                      If dictRings.Count > 1 Then
-                        ' With bRemoveHoles the exterior rings are kept by cluster ID and written
-                        ' only after all clusters are traced.
+                        ' With bRemoveHoles the exterior rings are kept by trace (ringCnt), so a cluster
+                        ' that seeds a second trace keeps both, and written only after all are traced.
                         rList = dictRings(v2ID)
-                        outerRings.Add(i, rList)
+                        outerRings.Add(ringCnt, rList)
                      Else
                         For Each ring As KeyValuePair(Of Integer, List(Of clsHEdge)) In dictRings
                            rList = ring.Value
-                           outerRings.Add(i, rList)
+                           outerRings.Add(ringCnt, rList)
                         Next
                      End If
 
@@ -987,7 +987,7 @@ Partial Public Class clsTin
             'Write only the exterior rings that do not fall inside another exterior ring
             For Each ring As KeyValuePair(Of Integer, List(Of clsHEdge)) In outerRings
                ' A ring is dropped when its last vertex lies inside another kept exterior ring.
-               ' ringCnt was counted per cluster above, so the return value can exceed the rings
+               ' ringCnt was counted per trace above, so the return value can exceed the rings
                ' written here.
                totPts = 0
                ringIsClosed = False
