@@ -1171,91 +1171,49 @@ Partial Public Class clsTin
         'If a,b,c not counter clockwise, sign of answer gets flipped.
         'a,b,c must be in counter clockwise order
 
-        Dim v0 As Decimal
-        Dim v1 As Decimal
-        Dim v2 As Decimal
-        Dim v3 As Decimal
-        Dim v4 As Decimal
-        Dim v5 As Decimal
-        Dim v6 As Decimal
-        Dim v7 As Decimal
-        Dim v8 As Decimal
-        Dim v9 As Decimal
-        Dim v10 As Decimal
-        Dim v11 As Decimal
-        Dim v12 As Decimal
-        Dim v13 As Decimal
-        Dim v14 As Decimal
-        Dim v15 As Decimal
-        Dim v16 As Decimal
-        Dim v17 As Decimal
+        Dim m11, m12, m13, m21, m22, m23, m31, m32, m33 As Decimal
+        Dim m41, m42, m43 As Decimal
         Dim thresh As Decimal
         Dim answer As Double
 
         Try
 
-            v0 = New Decimal(pa.x)
-            v1 = New Decimal(pd.x)
-            v2 = (v0 - v1)
+            m11 = New Decimal(pa.x) - New Decimal(pd.x)
 
-            v3 = New Decimal(pa.y)
-            v4 = New Decimal(pd.y)
-            v5 = (v3 - v4)
+            m12 = New Decimal(pa.y) - New Decimal(pd.y)
 
-            v6 = New Decimal(pb.x)
-            v7 = New Decimal(pd.x)
-            v8 = (v6 - v7)
+            m21 = New Decimal(pb.x) - New Decimal(pd.x)
 
-            v9 = New Decimal(pb.y)
-            v10 = New Decimal(pd.y)
-            v11 = (v9 - v10)
+            m22 = New Decimal(pb.y) - New Decimal(pd.y)
 
-            v12 = New Decimal(pc.x)
-            v13 = New Decimal(pd.x)
-            v14 = (v12 - v13)
+            m31 = New Decimal(pc.x) - New Decimal(pd.x)
 
-            v15 = New Decimal(pc.y)
-            v16 = New Decimal(pd.y)
-            v17 = (v15 - v16)
+            m32 = New Decimal(pc.y) - New Decimal(pd.y)
 
-            Dim temp11 As Decimal = v2
-            Dim temp22 As Decimal = v5
-            Dim temp33 As Decimal = (temp11 * temp11) + (temp22 * temp22)
+            m13 = (m11 * m11) + (m12 * m12)
 
-            Dim temp44 As Decimal = v8
-            Dim temp55 As Decimal = v11
-            Dim temp66 As Decimal = (temp44 * temp44) + (temp55 * temp55)
+            m23 = (m21 * m21) + (m22 * m22)
 
-            Dim temp77 As Decimal = v14
-            Dim temp88 As Decimal = v17
-            Dim temp99 As Decimal = (temp77 * temp77) + (temp88 * temp88)
+            m33 = (m31 * m31) + (m32 * m32)
 
-            Dim temp1010 As Decimal = v8 * v17
-            Dim temp1111 As Decimal = v14 * v11
-            Dim temp1212 As Decimal = temp1010 - temp1111
+            m41 = m21 * m32 - m31 * m22
 
-            Dim temp1313 As Decimal = v2 * v17
-            Dim temp1414 As Decimal = v14 * v5
-            Dim temp1515 As Decimal = temp1313 - temp1414
+            m42 = m11 * m32 - m31 * m12
 
-            Dim temp1616 As Decimal = v2 * v11
-            Dim temp1717 As Decimal = v8 * v5
-            Dim temp1818 As Decimal = temp1616 - temp1717
+            m43 = m11 * m22 - m21 * m12
 
             'Scale the nums to keep the numbers from getting too big when squared - prevents overflow
-            thresh = Math.Min(Math.Min(temp33, temp66), temp99)
+            thresh = Math.Min(Math.Min(m13, m23), m33)
             ' Dividing the three squared lengths by the same positive thresh scales the answer
             ' without changing its sign, so only the sign is meaningful. E.g. 4, 9, 16 become 1,
             ' 2.25, 4. The 2x2 minors are not scaled.
             If thresh > 1 Then
-                temp33 = temp33 / thresh
-                temp66 = temp66 / thresh
-                temp99 = temp99 / thresh
+                m13 = m13 / thresh
+                m23 = m23 / thresh
+                m33 = m33 / thresh
             End If
 
-            Dim temp1919 As Decimal = (temp33 * temp1212) - (temp66 * temp1515) + (temp99 * temp1818)
-
-            answer = Convert.ToDouble(temp1919)
+            answer = Convert.ToDouble((m13 * m41) - (m23 * m42) + (m33 * m43))
 
             Return answer
 
