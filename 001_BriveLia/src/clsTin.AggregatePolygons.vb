@@ -5,12 +5,6 @@ Imports System.IO
 
 Partial Public Class clsTin
 
-#Region "Variables"
-
-    '  data structures used to store the tin and greatly facilitate processing of the tin
-
-#End Region
-
 #Region "Aggregate Polygons Execution Function"
     ' used to automatically convert to polygon format with triangles
 

@@ -3,10 +3,6 @@ Option Explicit On
 
 Partial Public Class clsTin
 
-#Region "Global Variables"
-
-#End Region
-
 #Region "Class Methods"
 
     ''' <summary>

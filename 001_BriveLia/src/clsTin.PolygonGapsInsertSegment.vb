@@ -1,12 +1,6 @@
 Imports System.IO
 
 Partial Public Class clsTin
-    'Data structure for an Enhanced TIN
-
-    'list of Vertexes 
-    'list of Triangles
-
-    'Small values used in floating point comparisons
 
     Public Function wPolygonGaps(ByVal outFileName As String, ByRef frmProg As BriveLia.frmRun) As Integer
         'This function looks for holes in the TIN without islands in the holes.
