@@ -186,40 +186,40 @@ Partial Public Class clsTin
 
                 Dim oldTriangle As clsTriangle
                 Dim newTriangle As clsTriangle
-                Dim twinTriangle As clsHEdge
+                Dim farEdge As clsHEdge
                 Dim newApex As Integer
                 Dim opposite As Integer
                 Dim oldApex As Integer
                 Dim oppositeEdge As clsHEdge
                 Dim newOpposite As Integer
 
-                twinTriangle = curEdge.nextHE
+                farEdge = curEdge.nextHE
                 ' A hull edge has no twin, so there is nothing to flip across.
-                If twinTriangle.twinHE Is Nothing Then
+                If farEdge.twinHE Is Nothing Then
 
-                    curEdge = twinTriangle.nextHE.twinHE
+                    curEdge = farEdge.nextHE.twinHE
                     If curEdge Is firstEdge Then endOfLoop = True
 
                 Else
 
                     ' Edges with a nonzero edgeType or index on either half are never flipped, so
                     ' marked lines keep their edges through the insertion.
-                    If Not twinTriangle.edgeType = 0 Or Not twinTriangle.twinHE.edgeType = 0 Then
-                        curEdge = twinTriangle.nextHE.twinHE
+                    If Not farEdge.edgeType = 0 Or Not farEdge.twinHE.edgeType = 0 Then
+                        curEdge = farEdge.nextHE.twinHE
                         If curEdge Is firstEdge Then endOfLoop = True
                     Else
-                        If Not twinTriangle.index = 0 Or Not twinTriangle.twinHE.index = 0 Then
-                            curEdge = twinTriangle.nextHE.twinHE
+                        If Not farEdge.index = 0 Or Not farEdge.twinHE.index = 0 Then
+                            curEdge = farEdge.nextHE.twinHE
                             If curEdge Is firstEdge Then endOfLoop = True
                         Else
 
                             newTriangle = curEdge.triangle
-                            newApex = twinTriangle.nextHE.nextHE.v2
-                            oldApex = twinTriangle.v2
-                            opposite = twinTriangle.nextHE.v2
-                            oppositeEdge = twinTriangle.twinHE
+                            newApex = farEdge.nextHE.nextHE.v2
+                            oldApex = farEdge.v2
+                            opposite = farEdge.nextHE.v2
+                            oppositeEdge = farEdge.twinHE
                             oldTriangle = oppositeEdge.triangle
-                            newOpposite = twinTriangle.twinHE.nextHE.v2
+                            newOpposite = farEdge.twinHE.nextHE.v2
 
                             ' The arguments are the two ends of the opposite edge, then the new
                             ' vertex, then the far vertex of the neighbouring triangle. Only a
@@ -232,27 +232,27 @@ Partial Public Class clsTin
                                 Dim prevHE As clsHEdge
                                 Dim prevTwin As clsHEdge
 
-                                nextHE = twinTriangle.nextHE
+                                nextHE = farEdge.nextHE
                                 nextTwin = nextHE.nextHE
                                 prevHE = oppositeEdge.nextHE
                                 prevTwin = prevHE.nextHE
 
-                                'Check whether twinTriangle or oppositeEdge are starting points of their vertices - if so, assign new starting points
+                                'Check whether farEdge or oppositeEdge are starting points of their vertices - if so, assign new starting points
 
-                                If _vList(twinTriangle.v2 - 1).he Is twinTriangle Then _vList(twinTriangle.v2 - 1).he = twinTriangle.nextHE.twinHE
+                                If _vList(farEdge.v2 - 1).he Is farEdge Then _vList(farEdge.v2 - 1).he = farEdge.nextHE.twinHE
                                 If _vList(oppositeEdge.v2 - 1).he Is oppositeEdge Then _vList(oppositeEdge.v2 - 1).he = oppositeEdge.nextHE.twinHE
 
                                 ' Both edges change their end vertex below, which is why the start
                                 ' pointers had to be moved first. A vertex whose he still named
                                 ' one of them would point at an edge that no longer ends there.
-                                twinTriangle.v2 = opposite
-                                twinTriangle.nextHE = nextTwin
+                                farEdge.v2 = opposite
+                                farEdge.nextHE = nextTwin
 
                                 nextTwin.nextHE = prevHE
-                                prevHE.nextHE = twinTriangle
+                                prevHE.nextHE = farEdge
 
                                 prevHE.triangle = newTriangle
-                                newTriangle.he = twinTriangle
+                                newTriangle.he = farEdge
 
                                 oppositeEdge.v2 = newOpposite
                                 oppositeEdge.nextHE = prevTwin
@@ -263,7 +263,7 @@ Partial Public Class clsTin
                                 oldTriangle.he = nextHE
 
                             Else
-                                curEdge = twinTriangle.nextHE.twinHE
+                                curEdge = farEdge.nextHE.twinHE
                                 If curEdge Is firstEdge Then endOfLoop = True
 
                             End If
@@ -774,8 +774,8 @@ Partial Public Class clsTin
     ''' or flip a nonzero value, but never makes a zero nonzero.
     ''' </summary>
     Private Function RightOfDec(ByRef edge As clsHEdge, ByRef x As Double, ByRef y As Double) As Double
-        Dim v0 As Integer
-        Dim v1 As Integer
+        Dim xa As Integer
+        Dim xb As Integer
         Dim term1, res1 As Double
         Dim term2, res2 As Double
         Dim term3 As Decimal
@@ -784,19 +784,19 @@ Partial Public Class clsTin
         'Returns something > 0 if x,y is to the right of edge,<0 if to the left,
         'and 0 if on line
 
-        v0 = edge.nextHE.nextHE.v2
-        v1 = edge.v2
+        xa = edge.nextHE.nextHE.v2
+        xb = edge.v2
 
-        term1 = (_vList(v0 - 1).x - x) * (_vList(v1 - 1).y - y)
-        term2 = (_vList(v0 - 1).y - y) * (_vList(v1 - 1).x - x)
+        term1 = (_vList(xa - 1).x - x) * (_vList(xb - 1).y - y)
+        term2 = (_vList(xa - 1).y - y) * (_vList(xb - 1).x - x)
 
         res1 = term1 - term2
 
         If res1 = 0 Then
             Return res1
         Else
-            term3 = (CDec(_vList(v0 - 1).x) - CDec(x)) * (CDec(_vList(v1 - 1).y) - CDec(y))
-            term4 = (CDec(_vList(v0 - 1).y) - CDec(y)) * (CDec(_vList(v1 - 1).x) - CDec(x))
+            term3 = (CDec(_vList(xa - 1).x) - CDec(x)) * (CDec(_vList(xb - 1).y) - CDec(y))
+            term4 = (CDec(_vList(xa - 1).y) - CDec(y)) * (CDec(_vList(xb - 1).x) - CDec(x))
 
             res2 = term3 - term4
 
