@@ -9,14 +9,14 @@ Partial Public Class clsTin
         Dim curHE As clsHEdge = Nothing
         Dim twinHE As clsHEdge = Nothing
         Dim startHE As clsHEdge
-        Dim v0 As clsVertex = Nothing
+        Dim site As clsVertex = Nothing
 
         Dim vList As List(Of clsPoint)
         Dim pL As clsPoint
         Dim poly As clsPoint = Nothing
         Dim clipBox As List(Of Double) = New List(Of Double)
-        Dim inTriangles As Boolean
-        Dim vArray As Integer
+        Dim clipNeeded As Boolean
+        Dim iVertex As Integer
         Dim writer As System.IO.BinaryWriter
         Dim indPoly As Integer
         Dim bFrmProg As Boolean
@@ -55,7 +55,7 @@ Partial Public Class clsTin
 
             ' Only vertices from index 4 onward get a polygon; the first four in _vList are never
             ' written.
-            For vArray = 4 To _vList.Count - 1
+            For iVertex = 4 To _vList.Count - 1
                 If (bFrmProg) Then
                     ' Cancel is polled and progress updated only every frmNumSteps polygons.
                     If (indPoly Mod frmNumSteps) = 0 Then
@@ -69,11 +69,11 @@ Partial Public Class clsTin
                     End If
                 End If
 
-                v0 = _vList.Item(vArray)
+                site = _vList.Item(iVertex)
                 vList.Clear()
-                inTriangles = False
+                clipNeeded = False
                 poly = Nothing
-                startHE = v0.he
+                startHE = site.he
                 curHE = startHE
                 center = curHE.triangle
                 center.getCenter(_vList, xCenter, yCenter)
@@ -87,9 +87,9 @@ Partial Public Class clsTin
                     ' sends the polygon through clipPolygon.
                     poly = New clsPoint(xCenter, yCenter, -1)
                     vList.Add(poly)
-                    inTriangles = True
+                    clipNeeded = True
                 End If
-                ' Twin then next twice steps to the next triangle around v0; the loop ends on
+                ' Twin then next twice steps to the next triangle around site; the loop ends on
                 ' returning to the start half-edge, so each triangle center becomes one polygon
                 ' corner.
                 twinHE = curHE.twinHE.nextHE.nextHE
@@ -102,31 +102,31 @@ Partial Public Class clsTin
                     Else
                         poly = New clsPoint(xCenter, yCenter, -1)
                         vList.Add(poly)
-                        inTriangles = True
+                        clipNeeded = True
                     End If
 
                     twinHE = twinHE.twinHE.nextHE.nextHE
                 End While
-                If (inTriangles) Then
+                If (clipNeeded) Then
                     clipPolygon(vList, clipBox)
                 End If
 
                 ' output the polys to the files
                 Dim npolyLen As Integer
 
-                ' The count includes v0, which is written ahead of the corners; 5 corners give 6
+                ' The count includes site, which is written ahead of the corners; 5 corners give 6
                 ' coordinate pairs.
                 npolyLen = vList.Count + 1
                 writer.Write(npolyLen)
-                writer.Write(v0.x)
-                writer.Write(v0.y)
+                writer.Write(site.x)
+                writer.Write(site.y)
                 For Each pL In vList
                     writer.Write(pL.x)
                     writer.Write(pL.y)
                 Next pL
 
                 indPoly += 1
-            Next vArray
+            Next iVertex
             If (bFrmProg) Then
                 frmProg.Hide()
             End If
