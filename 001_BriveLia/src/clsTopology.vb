@@ -38,7 +38,7 @@ Public Class clsTopology
                 iFileLen = ptFile.Length
                 fsIn = New FileStream(binFileName, FileMode.Open, FileAccess.Read)
                 brIn = New BinaryReader(fsIn)
-                Dim num As Long = 0
+                Dim bytesRead As Long = 0
                 Dim iProgMaxStep As Integer
                 Dim iProgSteps As Integer
                 Dim iCurrentBucket As Integer
@@ -59,9 +59,9 @@ Public Class clsTopology
                 Dim keyStr1 As String
                 Dim keyStr2 As String
                 'Read file
-                While num < iFileLen
+                While bytesRead < iFileLen
                     If (bShowProg) Then
-                        Dim iProgressPerc As Integer = CInt(num * 100 \ iFileLen)
+                        Dim iProgressPerc As Integer = CInt(bytesRead * 100 \ iFileLen)
                         If (iProgressPerc - iCurrentBucket >= iProgSteps) Then
                             If (frmProg.cancelPressed) Then
                                 ET_WriteLogEntry("User interrupt", "constructPolygons", False)
@@ -77,16 +77,16 @@ Public Class clsTopology
                     End If
                     ' Each record holds an Int32 segment ID, an Int32 point count, and then for
                     ' each point a Double x, a Double y and an Int16 type. That is 8 bytes plus 18
-                    ' per point, and num sums these to stop at the end of the file.
+                    ' per point, and bytesRead sums these to stop at the end of the file.
                     segID = brIn.ReadInt32
                     iCurPnts = brIn.ReadInt32
-                    num += 8 'new MFile pointer
+                    bytesRead += 8 'new MFile pointer
                     ln = New List(Of clsTopPnt)
                     For i As Integer = 0 To iCurPnts - 1
                         x = brIn.ReadDouble
                         y = brIn.ReadDouble
                         [cType] = brIn.ReadInt16
-                        num += 18 'new MFile pointer
+                        bytesRead += 18 'new MFile pointer
                         ' A point is kept only when x and y are both nonzero and its type is not
                         ' -1. A segment left with no points fails at ln(0), and the load returns
                         ' 1000099.
@@ -108,22 +108,22 @@ Public Class clsTopology
                     twE2.twinE = twE1
                     twE1.edgeDirection = True
                     twE2.edgeDirection = False
-                    Dim key As List(Of clsTopEdge)
-                    If (Me._nDict.ContainsKey(keyStr1)) Then
-                        key = _nDict.Item(keyStr1)
-                        key.Add(twE1)
+                    Dim nodeEdges As List(Of clsTopEdge)
+                    If (_nDict.ContainsKey(keyStr1)) Then
+                        nodeEdges = _nDict.Item(keyStr1)
+                        nodeEdges.Add(twE1)
                     Else
-                        key = New List(Of clsTopEdge)
-                        key.Add(twE1)
-                        Me._nDict.Add(keyStr1, key)
+                        nodeEdges = New List(Of clsTopEdge)
+                        nodeEdges.Add(twE1)
+                        _nDict.Add(keyStr1, nodeEdges)
                     End If
-                    If (Me._nDict.ContainsKey(keyStr2)) Then
-                        key = _nDict.Item(keyStr2)
-                        key.Add(twE2)
+                    If (_nDict.ContainsKey(keyStr2)) Then
+                        nodeEdges = _nDict.Item(keyStr2)
+                        nodeEdges.Add(twE2)
                     Else
-                        key = New List(Of clsTopEdge)
-                        key.Add(twE2)
-                        Me._nDict.Add(keyStr2, key)
+                        nodeEdges = New List(Of clsTopEdge)
+                        nodeEdges.Add(twE2)
+                        _nDict.Add(keyStr2, nodeEdges)
                     End If
                 End While
                 ' Success returns the negated node count, and an empty file returns 0. Errors are
@@ -626,7 +626,7 @@ Public Class clsTopology
         Dim nOuter As Integer = 0
         Dim bShowProg As Boolean = False
         Try
-            For Each uRing As clsTopRing In Me._pList
+            For Each uRing As clsTopRing In _pList
                 If (uRing.ringOrientation = -1) Then nOuter = nOuter + 1
             Next
             ' The header is the number of outer rings. It must equal the number of records written
