@@ -60,12 +60,12 @@ Partial Public Class clsTin
         Dim cnt As Integer
         Dim searchDist As Double = 0
         cnt = 0
-        Dim isDisplay2 As Boolean = False
+        Dim showProgress As Boolean = False
         Try
-            If Not (frmProg Is Nothing) Then isDisplay2 = True
+            If Not (frmProg Is Nothing) Then showProgress = True
 
             ' When frmProg is Nothing, the run has no progress display and no cancellation checks.
-            If isDisplay2 Then
+            If showProgress Then
                 frmProg.initStep("Creating Centerlines - step 1 of 5", "Processing", 1, 5, 1)
                 frmProg.Show()
                 Application.DoEvents()
@@ -231,7 +231,7 @@ Partial Public Class clsTin
             ptList = New List(Of List(Of clsPoint))
             isCenter = New List(Of Boolean)
 
-            If isDisplay2 Then
+            If showProgress Then
                 ' Cancellation is checked only between steps. Returning here leaves the inDA
                 ' values and edge types changed by earlier steps in place, because only the final
                 ' pass restores them.
@@ -262,7 +262,7 @@ Partial Public Class clsTin
                         t1a = _tList(intI2)
                         t = t1a
                         Dim interList As New List(Of clsHEdge)
-                        Dim finished3 As Boolean = False
+                        Dim processAsInterior As Boolean = False
                         Dim nhe1 As clsHEdge
                         Dim nhe2 As clsHEdge
                         Dim nhe3 As clsHEdge
@@ -271,24 +271,24 @@ Partial Public Class clsTin
                         ' The first edge, in the order he, nextHE, nextHE.nextHE, whose neighbour
                         ' is across a type 0 edge and already above 0 is passed to processInter.
                         ' If no edge qualifies, interList stays empty and the triangle is skipped.
-                        ' finished3 is used only after this call, when the centre is chosen.
+                        ' processAsInterior is used only after this call, when the centre is chosen.
                         If t1a.he.twinHE.edgeType = 0 And t1a.he.twinHE.triangle.inDA > 0 Then
                             'Bypass the works
                             t1a.inDA = 1    'Flags as processed.
                             nhe1 = t1a.he
-                            interList = processInter(nhe1, finished3)
+                            interList = processInter(nhe1, processAsInterior)
                         Else
                             If t1a.he.nextHE.twinHE.edgeType = 0 And t1a.he.nextHE.twinHE.triangle.inDA > 0 Then
                                 'Bypass this triangle
                                 t1a.inDA = 1
                                 nhe2 = t1a.he.nextHE
-                                interList = processInter(nhe2, finished3)
+                                interList = processInter(nhe2, processAsInterior)
                             Else
                                 If t1a.he.nextHE.nextHE.twinHE.edgeType = 0 And t1a.he.nextHE.nextHE.twinHE.triangle.inDA > 0 Then
                                     'Bypass this triangle
                                     t1a.inDA = 1
                                     nhe3 = t1a.he.nextHE.nextHE
-                                    interList = processInter(nhe3, finished3)
+                                    interList = processInter(nhe3, processAsInterior)
                                 End If
                             End If
                         End If
@@ -480,7 +480,7 @@ Partial Public Class clsTin
                                 ' in cntGood. For example, (0,0), (4,0) and (2,3) give (2,1). When
                                 ' one edge or none was counted, the midpoints of all interList
                                 ' edges are averaged instead.
-                                If finished3 And cntGood = 3 Then
+                                If processAsInterior And cntGood = 3 Then
                                     'A close branching in a ditch
                                     LineEndPt = findCenterTjunction(interList, ptList, dict)
                                     If LineEndPt Is Nothing Then
@@ -648,7 +648,7 @@ Partial Public Class clsTin
             ptList.Clear()
 
 
-            If isDisplay2 Then
+            If showProgress Then
                 If frmProg.cancelPressed = True Then
                     Call ET_WriteLogEntry("User interrupt", "wCenterLinesIn", False)
                     writer.Close()
@@ -809,7 +809,7 @@ Partial Public Class clsTin
             ptList.Clear()
 
 
-            If isDisplay2 Then
+            If showProgress Then
                 If frmProg.cancelPressed = True Then
                     Call ET_WriteLogEntry("User interrupt", "wCenterLinesIn", False)
                     writer.Close()
@@ -905,7 +905,7 @@ Partial Public Class clsTin
             Next
 
 
-            If isDisplay2 Then
+            If showProgress Then
                 If frmProg.cancelPressed = True Then
                     Call ET_WriteLogEntry("User interrupt", "wCenterLinesIn", False)
                     writer.Close()
@@ -949,7 +949,7 @@ Partial Public Class clsTin
             Next
 
             writer.Close()
-            If isDisplay2 Then frmProg.Hide()
+            If showProgress Then frmProg.Hide()
 
             ' Success returns the number of polylines written as a negative value, so it cannot be
             ' confused with the positive status codes 1000001 (cancelled) and 1000099 (exception).
