@@ -40,10 +40,7 @@ Partial Public Class clsTin
 
             z = startVertex.z + denumerator * (endPoint.z - startVertex.z)
 
-            Dim intPoint As New clsPoint(x, y, z)
-
-
-            intersect = intPoint
+            intersect = New clsPoint(x, y, z)
         Catch ex As Exception
             intersect = Nothing
         End Try
