@@ -569,8 +569,7 @@ Partial Public Class clsTin
                                                 Dim pi As clsPoint = ptList.Item(intI)(1)
                                                 index = pi.x.ToString("F10") + "|" + pi.y.ToString("F10")
                                                 If Not dict.ContainsKey(index) Then
-                                                    Dim list1 As List(Of clsPoint) = ptList.Item(intI)
-                                                    dict.Add(index, list1)
+                                                    dict.Add(index, ptList.Item(intI))
                                                 Else
                                                     'This can happen when the O-2.5 (half distance)
                                                     '   trick is used.
@@ -584,8 +583,7 @@ Partial Public Class clsTin
                                                 Dim pi As clsPoint = ptList.Item(intI)(ptList.Item(intI).Count - 1)
                                                 index = pi.x.ToString("F10") + "|" + pi.y.ToString("F10")
                                                 If Not dict.ContainsKey(index) Then
-                                                    Dim list2 As List(Of clsPoint) = ptList.Item(intI)
-                                                    dict.Add(index, list2)
+                                                    dict.Add(index, ptList.Item(intI))
                                                 Else
                                                     'This can happen due to the 0-2.5 trick.
                                                 End If
