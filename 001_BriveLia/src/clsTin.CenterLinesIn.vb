@@ -18,8 +18,8 @@ Partial Public Class clsTin
         '   (e.g. centerlines for relatively consistent-width ditches will occur
         '   at various tributary ditch intersections with the main ditch.)
 
-        Dim i As Double
-        Dim j As Double
+        Dim x2 As Double
+        Dim y2 As Double
         Dim x1 As Double
         Dim y1 As Double
         Dim intI As Integer
@@ -412,12 +412,12 @@ Partial Public Class clsTin
                                             End If
                                             If newIntersection = False Then
                                                 'Save midpoint information
-                                                i = (_vList(hedge1.v2 - 1).x + _vList(hedge1.twinHE.v2 - 1).x) / 2
-                                                j = (_vList(hedge1.v2 - 1).y + _vList(hedge1.twinHE.v2 - 1).y) / 2
-                                                dl = Math.Sqrt((i - x1) * (i - x1) + (j - y1) * (j - y1))
-                                                pnts.Add(New clsPoint(i, j, 0))
-                                                x1 = i  'The calculated concenter point is the new start.
-                                                y1 = j
+                                                x2 = (_vList(hedge1.v2 - 1).x + _vList(hedge1.twinHE.v2 - 1).x) / 2
+                                                y2 = (_vList(hedge1.v2 - 1).y + _vList(hedge1.twinHE.v2 - 1).y) / 2
+                                                dl = Math.Sqrt((x2 - x1) * (x2 - x1) + (y2 - y1) * (y2 - y1))
+                                                pnts.Add(New clsPoint(x2, y2, 0))
+                                                x1 = x2  'The calculated concenter point is the new start.
+                                                y1 = y2
                                                 ' searchDist adds up the straight distances between
                                                 ' consecutive points, so it is the polyline length
                                                 ' measured from LineStart.
@@ -428,19 +428,19 @@ Partial Public Class clsTin
                                                     'Terminate at the centerpoint 
                                                     '   of the last triangle's edge.
                                                     LineEnd = findEndPoint(hedge1, pnts)
-                                                    i = LineEnd.x
-                                                    j = LineEnd.y
+                                                    x2 = LineEnd.x
+                                                    y2 = LineEnd.y
                                                 Else
                                                     ' With only the start point, the line ends at vertex
                                                     ' hedge1.v2 instead of at a point from findEndPoint.
-                                                    i = _vList(hedge1.v2 - 1).x
-                                                    j = _vList(hedge1.v2 - 1).y
-                                                    LineEnd = New clsPoint(i, j, 0)
+                                                    x2 = _vList(hedge1.v2 - 1).x
+                                                    y2 = _vList(hedge1.v2 - 1).y
+                                                    LineEnd = New clsPoint(x2, y2, 0)
                                                 End If
                                                 ' The dead-end triangle is marked 1, so later steps
                                                 ' treat it as having inDA above 0.
                                                 hedge1.triangle.inDA = 1
-                                                dl = Math.Sqrt((i - x1) * (i - x1) + (j - y1) * (j - y1))
+                                                dl = Math.Sqrt((x2 - x1) * (x2 - x1) + (y2 - y1) * (y2 - y1))
                                                 pnts.Add(LineEnd)
                                                 searchDist += dl
                                             End If
@@ -449,7 +449,7 @@ Partial Public Class clsTin
                                         If searchDist < maxLength And lineFinished = True Then
                                             'Likely on a crane-foot intersection
                                             pnts.Clear()
-                                            pnts.Add(New clsPoint(i, j, 0))
+                                            pnts.Add(New clsPoint(x2, y2, 0))
                                             ptList.Add(pnts)
                                             isCenter.Add(True)
                                         Else
@@ -712,9 +712,9 @@ Partial Public Class clsTin
                                 If Not dict.ContainsKey(index) Then
                                     center = New List(Of clsPoint)
                                     center.Add(lineEndPtX)  'The start clickpoint (on the edge midpoint of the DA triangle)
-                                    i = (_vList(he1.v2 - 1).x + _vList(he1.twinHE.v2 - 1).x) / 2
-                                    j = (_vList(he1.v2 - 1).y + _vList(he1.twinHE.v2 - 1).y) / 2
-                                    center.Add(New clsPoint(i, j, 0))
+                                    x2 = (_vList(he1.v2 - 1).x + _vList(he1.twinHE.v2 - 1).x) / 2
+                                    y2 = (_vList(he1.v2 - 1).y + _vList(he1.twinHE.v2 - 1).y) / 2
+                                    center.Add(New clsPoint(x2, y2, 0))
                                     poly = False
                                     finished = False
                                     ' This uses the same walk rule as step 2. It continues through
@@ -746,9 +746,9 @@ Partial Public Class clsTin
                                         If poly = False Then
                                             'Add a point at the center of the triangle (center of the triangle's edge.)
                                             'Far-ish part of the DA triangle (not this DA triangle).
-                                            i = (_vList(he1.v2 - 1).x + _vList(he1.twinHE.v2 - 1).x) / 2
-                                            j = (_vList(he1.v2 - 1).y + _vList(he1.twinHE.v2 - 1).y) / 2
-                                            center.Add(New clsPoint(i, j, 0))
+                                            x2 = (_vList(he1.v2 - 1).x + _vList(he1.twinHE.v2 - 1).x) / 2
+                                            y2 = (_vList(he1.v2 - 1).y + _vList(he1.twinHE.v2 - 1).y) / 2
+                                            center.Add(New clsPoint(x2, y2, 0))
                                             If center.Count = 2 Then
                                                 lineEndPtX = findStartPoint(lineEndHE1, center)
                                                 center.RemoveAt(0)
@@ -759,7 +759,7 @@ Partial Public Class clsTin
                                                 If center.Count > 1 Then
                                                     lineEndPt = findEndPoint(he1, center)
                                                 Else
-                                                    lineEndPt = New clsPoint(i, j, 0)
+                                                    lineEndPt = New clsPoint(x2, y2, 0)
                                                 End If
                                                 center.Add(lineEndPt)
                                             End If
@@ -855,9 +855,9 @@ Partial Public Class clsTin
                             y1 = (_vList(he2.v2 - 1).y + _vList(he2.twinHE.v2 - 1).y) / 2
                             pair.Add(New clsPoint(x1, y1, 0))
                             p1 = he2.nextHE
-                            i = (_vList(p1.v2 - 1).x + _vList(p1.twinHE.v2 - 1).x) / 2
-                            j = (_vList(p1.v2 - 1).y + _vList(p1.twinHE.v2 - 1).y) / 2
-                            pair.Add(New clsPoint(i, j, 0))
+                            x2 = (_vList(p1.v2 - 1).x + _vList(p1.twinHE.v2 - 1).x) / 2
+                            y2 = (_vList(p1.v2 - 1).y + _vList(p1.twinHE.v2 - 1).y) / 2
+                            pair.Add(New clsPoint(x2, y2, 0))
                             closeJct = False
                             ' A dead end gets no special ending here, and there is no length
                             ' filter. Every pair with at least two points is written.
@@ -874,10 +874,10 @@ Partial Public Class clsTin
                                     End If
                                 End If
                                 If closeJct = False Then
-                                    i = (_vList(p1.v2 - 1).x + _vList(p1.twinHE.v2 - 1).x) / 2
-                                    j = (_vList(p1.v2 - 1).y + _vList(p1.twinHE.v2 - 1).y) / 2
+                                    x2 = (_vList(p1.v2 - 1).x + _vList(p1.twinHE.v2 - 1).x) / 2
+                                    y2 = (_vList(p1.v2 - 1).y + _vList(p1.twinHE.v2 - 1).y) / 2
                                     'Save the next edge's midpoint
-                                    pair.Add(New clsPoint(i, j, 0))
+                                    pair.Add(New clsPoint(x2, y2, 0))
                                 End If
                             Loop
                             ptList.Add(pair)
