@@ -15,7 +15,6 @@ using MessageBoxIcon = System.Windows.Forms.MessageBoxIcon;
 using MessageBoxButtons = System.Windows.Forms.MessageBoxButtons;
 using Path = System.IO.Path;
 using Application = System.Windows.Forms.Application;
-using Util = LordaTia.Toolbox;
 
 namespace LordaTia
 {
@@ -1080,22 +1079,22 @@ namespace LordaTia
                 // Set observer information
                 XmlNode observerElement = xmlDoc.CreateNode(XmlNodeType.Element, ProjectsXmlObserver, "");
                 XmlAttribute observerValue = xmlDoc.CreateAttribute(ProjectsXmlObserverXAttr);
-                // Coordinates and angles are stored as integers produced by Util.FloatToInt.
-                // LoadProject reads them back with Util.IntToFloat, so both helpers must stay
+                // Coordinates and angles are stored as integers produced by Toolbox.FloatToInt.
+                // LoadProject reads them back with Toolbox.IntToFloat, so both helpers must stay
                 // inverse to each other.
-                observerValue.Value = Util.FloatToInt(spacePosition.X).ToString();
+                observerValue.Value = Toolbox.FloatToInt(spacePosition.X).ToString();
                 observerElement.Attributes.Append(observerValue);
                 observerValue = xmlDoc.CreateAttribute(ProjectsXmlObserverYAttr);
-                observerValue.Value = Util.FloatToInt(spacePosition.Y).ToString();
+                observerValue.Value = Toolbox.FloatToInt(spacePosition.Y).ToString();
                 observerElement.Attributes.Append(observerValue);
                 observerValue = xmlDoc.CreateAttribute(ProjectsXmlObserverZAttr);
-                observerValue.Value = Util.FloatToInt(spacePosition.Z).ToString();
+                observerValue.Value = Toolbox.FloatToInt(spacePosition.Z).ToString();
                 observerElement.Attributes.Append(observerValue);
                 observerValue = xmlDoc.CreateAttribute(ProjectsXmlObserverAngleYAttr);
-                observerValue.Value = Util.FloatToInt(spaceAngles.Y).ToString();
+                observerValue.Value = Toolbox.FloatToInt(spaceAngles.Y).ToString();
                 observerElement.Attributes.Append(observerValue);
                 observerValue = xmlDoc.CreateAttribute(ProjectsXmlObserverAngleZAttr);
-                observerValue.Value = Util.FloatToInt(spaceAngles.Z).ToString();
+                observerValue.Value = Toolbox.FloatToInt(spaceAngles.Z).ToString();
                 observerElement.Attributes.Append(observerValue);
                 projElement.AppendChild(observerElement);
 
@@ -1148,12 +1147,12 @@ namespace LordaTia
                             zOriginFromLayerName.InnerText = layer.ZFromLayer.ToString();
                             zOriginNode.AppendChild(zOriginFromLayerName);
                             XmlNode zOriginFromLayerOffset = xmlDoc.CreateNode(XmlNodeType.Element, ProjectsXmlLayerZOriginFromLayerOffset, "");
-                            zOriginFromLayerOffset.InnerText = Util.FloatToInt(layer.ZOffset).ToString();
+                            zOriginFromLayerOffset.InnerText = Toolbox.FloatToInt(layer.ZOffset).ToString();
                             zOriginNode.AppendChild(zOriginFromLayerOffset);
                             break;
                         case ZValues.UserDefined:
                             XmlNode zUserDefinedValue = xmlDoc.CreateNode(XmlNodeType.Element, ProjectsXmlLayerZOriginUserValue, "");
-                            zUserDefinedValue.InnerText = Util.FloatToInt(layer.ZUserDefined).ToString();
+                            zUserDefinedValue.InnerText = Toolbox.FloatToInt(layer.ZUserDefined).ToString();
                             zOriginNode.AppendChild(zUserDefinedValue);
                             break;
                     }
@@ -1174,7 +1173,7 @@ namespace LordaTia
 
                     // Save Z Scale
                     XmlNode zScale = xmlDoc.CreateNode(XmlNodeType.Element, ProjectsXmlLayerZScale, "");
-                    zScale.InnerText = Util.FloatToInt(layer.ZScale).ToString();
+                    zScale.InnerText = Toolbox.FloatToInt(layer.ZScale).ToString();
                     layerNode.AppendChild(zScale);
 
                     // Save surface simplification
@@ -1406,14 +1405,14 @@ namespace LordaTia
                                         {
                                             layer.AssignZValues(zOriginFromLayer as MeshLayer);
                                             if (zOriginFromLayerOffsetNode != null)
-                                                layer.AddZOffset(Util.IntToFloat(int.Parse(zOriginFromLayerOffsetNode.InnerText)));
+                                                layer.AddZOffset(Toolbox.IntToFloat(int.Parse(zOriginFromLayerOffsetNode.InnerText)));
                                         }
                                     }
                                     else if (zOriginMethod.Value == ZValues.UserDefined.ToString())
                                     {
                                         XmlNode zOriginUserDefinedValueNode = zOriginNode.SelectSingleNode(ProjectsXmlLayerZOriginUserValue);
                                         if (zOriginUserDefinedValueNode != null)
-                                            layer.AssignZValues(Util.IntToFloat(int.Parse(zOriginUserDefinedValueNode.InnerText)));
+                                            layer.AssignZValues(Toolbox.IntToFloat(int.Parse(zOriginUserDefinedValueNode.InnerText)));
                                     }
                                 }
 
@@ -1437,7 +1436,7 @@ namespace LordaTia
                                 // The stored integer 1000 leaves the layer's Z scale untouched.
                                 // Any other value is converted back with IntToFloat and applied.
                                 if (zScale != 1000)
-                                    layer.SetZScale(Util.IntToFloat(zScale));
+                                    layer.SetZScale(Toolbox.IntToFloat(zScale));
                                 layer.EndUpdate();
                                 layerIndex++;
                             }
@@ -1462,9 +1461,9 @@ namespace LordaTia
                     {
                         if (pointNode.Name != GraphPointLayer.XMLTagNames.Point)
                             continue;
-                        float x = Util.IntToFloat(long.Parse(pointNode.Attributes[GraphPointLayer.XMLTagNames.PointAttrX].Value));
-                        float y = Util.IntToFloat(long.Parse(pointNode.Attributes[GraphPointLayer.XMLTagNames.PointAttrY].Value));
-                        float z = Util.IntToFloat(long.Parse(pointNode.Attributes[GraphPointLayer.XMLTagNames.PointAttrZ].Value));
+                        float x = Toolbox.IntToFloat(long.Parse(pointNode.Attributes[GraphPointLayer.XMLTagNames.PointAttrX].Value));
+                        float y = Toolbox.IntToFloat(long.Parse(pointNode.Attributes[GraphPointLayer.XMLTagNames.PointAttrY].Value));
+                        float z = Toolbox.IntToFloat(long.Parse(pointNode.Attributes[GraphPointLayer.XMLTagNames.PointAttrZ].Value));
                         string group = pointNode.Attributes[GraphPointLayer.XMLTagNames.PointAttrGroup].Value;
                         graphLayer.AddPointMarkerBatch(new Vector3(x, y, z), group);
                     }
@@ -1520,15 +1519,15 @@ namespace LordaTia
                 if (observerNode != null)
                 {
                     XmlAttribute AXml = observerNode.Attributes[ProjectsXmlObserverXAttr];
-                    spacePosition.X = Util.IntToFloat(long.Parse(AXml.Value));
+                    spacePosition.X = Toolbox.IntToFloat(long.Parse(AXml.Value));
                     AXml = observerNode.Attributes[ProjectsXmlObserverYAttr];
-                    spacePosition.Y = Util.IntToFloat(long.Parse(AXml.Value));
+                    spacePosition.Y = Toolbox.IntToFloat(long.Parse(AXml.Value));
                     AXml = observerNode.Attributes[ProjectsXmlObserverZAttr];
-                    spacePosition.Z = Util.IntToFloat(long.Parse(AXml.Value));
+                    spacePosition.Z = Toolbox.IntToFloat(long.Parse(AXml.Value));
                     AXml = observerNode.Attributes[ProjectsXmlObserverAngleYAttr];
-                    spaceAngles.Y = Util.IntToFloat(long.Parse(AXml.Value));
+                    spaceAngles.Y = Toolbox.IntToFloat(long.Parse(AXml.Value));
                     AXml = observerNode.Attributes[ProjectsXmlObserverAngleZAttr];
-                    spaceAngles.Z = Util.IntToFloat(long.Parse(AXml.Value));
+                    spaceAngles.Z = Toolbox.IntToFloat(long.Parse(AXml.Value));
                     newProject = false;
                 }
 
