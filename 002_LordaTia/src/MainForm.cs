@@ -680,20 +680,20 @@ namespace LordaTia
                     rectUnion = RectangleF.Union(rectUnion, new RectangleF(layer.Extent.MinX, layer.Extent.MinY, width, height));
                 }
                 if (observerZ < layer.Extent.MaxZ)
-                    observerZ = (float)layer.Extent.MaxZ;
+                    observerZ = layer.Extent.MaxZ;
             }
             if (rectUnion.Width <= 0 || rectUnion.Height <= 0)
                 return;
             // Without a terrain (it was removed) the selected layers alone set the height.
             if (terrainLayer != null && observerZ < terrainLayer.Extent.MinZ)
-                observerZ = (float)terrainLayer.Extent.MinZ;
+                observerZ = terrainLayer.Extent.MinZ;
             // The start height is half the rectangle height above the highest selected layer.
             // Example: a top of 200 and a height of 1000 give Z 700.
             observerZ += rectUnion.Height / 2.0f;
             // A start height of practically zero would leave MoveInDirection nothing to back away
             // from, so the terrain top is used instead.
             if (Math.Abs(observerZ) < 0.0001 && terrainLayer != null)
-                observerZ = (float)terrainLayer.Extent.MaxZ;
+                observerZ = terrainLayer.Extent.MaxZ;
             spacePosition.X = rectUnion.X + rectUnion.Width / 2.0f;
             spacePosition.Y = rectUnion.Y;
             spacePosition.Z = observerZ;
@@ -870,7 +870,7 @@ namespace LordaTia
                 layers.Remove(graphLayer);
                 for (int i = 0; i < lvLayers.Items.Count; i++)
                 {
-                    if (lvLayers.Items[i].Tag == (object)graphLayer)
+                    if (lvLayers.Items[i].Tag == graphLayer)
                     {
                         lvLayers.Items.RemoveAt(i);
                         break;
@@ -1772,7 +1772,7 @@ namespace LordaTia
             // The right-handed view and projection match the winding that Cull.Counterclockwise
             // removes.
             dxDevice.Transform.View = Matrix.LookAtRH(cameraPos, target, rotUp);
-            dxDevice.Transform.Projection = Matrix.PerspectiveFovRH((float)Math.PI / 4, (float)pDX.Width / (float)pDX.Height, (float)nearPlane, (float)farPlane);
+            dxDevice.Transform.Projection = Matrix.PerspectiveFovRH((float)Math.PI / 4, (float)pDX.Width / pDX.Height, nearPlane, farPlane);
         }
 
         // Sets the object transformations
@@ -1872,7 +1872,7 @@ namespace LordaTia
             dxDevice.Transform.View = Matrix.LookAtLH(new Vector3(0.0f, 0.0f, -10.0f),
                 new Vector3(0.0f, 0.0f, 0.0f),
                 new Vector3(0.0f, 1.0f, 0.0f));
-            dxDevice.Transform.Projection = Matrix.PerspectiveFovLH((float)(Math.PI / 4), (float)width / (float)height, 0.1f, 1000.0f);
+            dxDevice.Transform.Projection = Matrix.PerspectiveFovLH((float)(Math.PI / 4), (float)width / height, 0.1f, 1000.0f);
             // Moving the centre of the boundary union to the origin centres the map in the image.
             dxDevice.Transform.World = Matrix.Translation(-((float)minBoundary.X+maxDeltaX/2.0f),-((float)minBoundary.Y+maxDeltaY/2.0f),0);
 
@@ -2331,7 +2331,7 @@ namespace LordaTia
             // Vector3.Empty is the zero vector and serves as the "no hit" marker.
             if (observerTarget == Vector3.Empty)
             {
-                float a = (float)spaceAngles.Z;
+                float a = spaceAngles.Z;
                 // The fallback lies one extent-width or extent-height ahead at the observer's
                 // height. Heading 0 gives a point maxDeltaY north, and heading PI/2 gives a point
                 // maxDeltaX west, matching the camera's heading convention.
@@ -2373,12 +2373,12 @@ namespace LordaTia
             // width. Example: deltas 2000 by 1000 on a 230 px map give yratio 0.5, so Y uses 115
             // px with a 57 px band on each side.
             outPoint.X = Convert.ToInt32(this.miniMap.Width * ((spacePosX - (float)(minBoundary.X)) / maxDeltaX) * xratio) +
-                (this.miniMap.Width - Convert.ToInt32((float)this.miniMap.Width * xratio)) / 2;
+                (this.miniMap.Width - Convert.ToInt32(this.miniMap.Width * xratio)) / 2;
             // Image rows grow downward, so Y is flipped: minimum Y falls at the bottom of the used
             // band. Both deltas must be non-zero, because a zero delta gives NaN and
             // Convert.ToInt32 throws on it.
-            outPoint.Y = this.miniMap.Height - Convert.ToInt32((float)this.miniMap.Height * ((spacePosY - (float)(minBoundary.Y)) / maxDeltaY) * yratio) -
-                (this.miniMap.Height - Convert.ToInt32((float)this.miniMap.Height * yratio)) / 2;
+            outPoint.Y = this.miniMap.Height - Convert.ToInt32(this.miniMap.Height * ((spacePosY - (float)(minBoundary.Y)) / maxDeltaY) * yratio) -
+                (this.miniMap.Height - Convert.ToInt32(this.miniMap.Height * yratio)) / 2;
             return outPoint;
         }
 
@@ -2509,13 +2509,13 @@ namespace LordaTia
                         int dx = e.X - mouseLeftClicked.X;
                         int dy = e.Y - mouseLeftClicked.Y;
                         if (dx < 0)
-                            MoveAround(Movements.TurnLeft, (float)Math.Abs(dx / 300.0f));
+                            MoveAround(Movements.TurnLeft, Math.Abs(dx / 300.0f));
                         else
-                            MoveAround(Movements.TurnRight, (float)Math.Abs(dx / 300.0f));
+                            MoveAround(Movements.TurnRight, Math.Abs(dx / 300.0f));
                         if (dy < 0)
-                            MoveAround(Movements.LookUp, (float)Math.Abs(dy / 300.0f));
+                            MoveAround(Movements.LookUp, Math.Abs(dy / 300.0f));
                         else
-                            MoveAround(Movements.LookDown, (float)Math.Abs(dy / 300.0f));
+                            MoveAround(Movements.LookDown, Math.Abs(dy / 300.0f));
                         // The anchor moves with the mouse, so each event applies only the delta
                         // since the previous one.
                         mouseLeftClicked = e.Location;
