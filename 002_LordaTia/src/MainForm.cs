@@ -176,8 +176,7 @@ namespace LordaTia
         {
             get
             {
-                PointF p = Surface2DMinimum;
-                return RectangleF.FromLTRB(p.X, Surface2DMinimum.Y, Surface2DMaxmium.X, Surface2DMaxmium.Y);
+                return RectangleF.FromLTRB(Surface2DMinimum.X, Surface2DMinimum.Y, Surface2DMaxmium.X, Surface2DMaxmium.Y);
             }
         }
 
@@ -570,28 +569,28 @@ namespace LordaTia
         private void lvLayers_DragOver(object sender, DragEventArgs e)
         {
             Point p = lvLayers.PointToClient(new Point(e.X, e.Y));
-            ListViewItem test = lvLayers.GetItemAt(p.X, p.Y);
-            if (test == null)
+            ListViewItem target = lvLayers.GetItemAt(p.X, p.Y);
+            if (target == null)
             {
                 e.Effect = DragDropEffects.None;
                 return;
             }
             // Dropping onto one of the dragged items is refused.
             foreach (ListViewItem lvi in lvLayers.SelectedItems)
-                if (lvi.Index == test.Index)
+                if (lvi.Index == target.Index)
                 {
                     e.Effect = DragDropEffects.None;
-                    test.EnsureVisible();
+                    target.EnsureVisible();
                     return;
                 }
             // Only data stored as this list's selected-items collection is accepted as a move.
             // Other data (a file from outside) gives null, which reads as an empty string.
-            String sPType =
+            String draggedData =
                 Convert.ToString(e.Data.GetData(lvLayers.SelectedItems.GetType()));
-            if (sPType.CompareTo(lvLayers.SelectedItems.ToString()) == 0)
+            if (draggedData.CompareTo(lvLayers.SelectedItems.ToString()) == 0)
             {
                 e.Effect = DragDropEffects.Move;
-                test.EnsureVisible();
+                target.EnsureVisible();
             }
             else
                 e.Effect = DragDropEffects.None;
@@ -1518,16 +1517,16 @@ namespace LordaTia
                 // automatic zoom-to-layer in the finally block.
                 if (observerNode != null)
                 {
-                    XmlAttribute AXml = observerNode.Attributes[ProjectsXmlObserverXAttr];
-                    spacePosition.X = Toolbox.IntToFloat(long.Parse(AXml.Value));
-                    AXml = observerNode.Attributes[ProjectsXmlObserverYAttr];
-                    spacePosition.Y = Toolbox.IntToFloat(long.Parse(AXml.Value));
-                    AXml = observerNode.Attributes[ProjectsXmlObserverZAttr];
-                    spacePosition.Z = Toolbox.IntToFloat(long.Parse(AXml.Value));
-                    AXml = observerNode.Attributes[ProjectsXmlObserverAngleYAttr];
-                    spaceAngles.Y = Toolbox.IntToFloat(long.Parse(AXml.Value));
-                    AXml = observerNode.Attributes[ProjectsXmlObserverAngleZAttr];
-                    spaceAngles.Z = Toolbox.IntToFloat(long.Parse(AXml.Value));
+                    XmlAttribute observerAttr = observerNode.Attributes[ProjectsXmlObserverXAttr];
+                    spacePosition.X = Toolbox.IntToFloat(long.Parse(observerAttr.Value));
+                    observerAttr = observerNode.Attributes[ProjectsXmlObserverYAttr];
+                    spacePosition.Y = Toolbox.IntToFloat(long.Parse(observerAttr.Value));
+                    observerAttr = observerNode.Attributes[ProjectsXmlObserverZAttr];
+                    spacePosition.Z = Toolbox.IntToFloat(long.Parse(observerAttr.Value));
+                    observerAttr = observerNode.Attributes[ProjectsXmlObserverAngleYAttr];
+                    spaceAngles.Y = Toolbox.IntToFloat(long.Parse(observerAttr.Value));
+                    observerAttr = observerNode.Attributes[ProjectsXmlObserverAngleZAttr];
+                    spaceAngles.Z = Toolbox.IntToFloat(long.Parse(observerAttr.Value));
                     newProject = false;
                 }
 
@@ -1819,11 +1818,11 @@ namespace LordaTia
             // sized for viewing from above the terrain.
             dxDevice.RenderState.FogEnable = Settings.Fog && ObserverOverExtent;
             // Render in reverse order
-            for (int layerCount = lvLayers.CheckedItems.Count-1; layerCount >=0; layerCount--)
+            for (int i = lvLayers.CheckedItems.Count-1; i >=0; i--)
             {
                 // Checked items are walked from last to first, so the item at the top of the list
                 // is drawn last and appears over the others.
-                BaseLayer layer = (BaseLayer)lvLayers.CheckedItems[layerCount].Tag;
+                BaseLayer layer = (BaseLayer)lvLayers.CheckedItems[i].Tag;
                 layer.DrawLayer();
             }
 
@@ -2063,7 +2062,7 @@ namespace LordaTia
         }
 
         // Loads a new layer into the active project
-        private void LoadLayer(string shapeFile)
+        private void LoadLayer(string layerFile)
         {
             BaseLayer layer = null;
             // RenderScene returns early while this flag is set, so paints during the wait dialog
@@ -2072,22 +2071,22 @@ namespace LordaTia
             try
             {
                 WaitForm frm = new WaitForm();
-                String fileName = Path.GetFileName(shapeFile);
-                String fileExtension = Path.GetExtension(shapeFile).ToUpper();
+                String fileName = Path.GetFileName(layerFile);
+                String fileExtension = Path.GetExtension(layerFile).ToUpper();
                 LoadLayerTask taskLoadFile;
                 if (fileExtension == ".SHP")
                 {
-                    taskLoadFile = new LoadShapeLayerTask(shapeFile);
+                    taskLoadFile = new LoadShapeLayerTask(layerFile);
                 }
                 else
                     if ("\\" + fileName == OpenLayerDialog.ETTinDataFile)
                     {
                         // ET TIN data is recognised by its file name, compared with a leading
                         // backslash, rather than by extension.
-                        taskLoadFile = new LoadETTinLayerTask(shapeFile);
+                        taskLoadFile = new LoadETTinLayerTask(layerFile);
                     }
                     else
-                        taskLoadFile = new LoadRasterLayerTask(shapeFile);
+                        taskLoadFile = new LoadRasterLayerTask(layerFile);
                 frm.AddTask(taskLoadFile);
 
                 // Aftermath treatment
@@ -2147,7 +2146,7 @@ namespace LordaTia
                     return;
                 }
 
-                RectangleF thisLayer = RectangleF.FromLTRB(layer.Extent.MinX, layer.Extent.MinY,
+                RectangleF layerRect = RectangleF.FromLTRB(layer.Extent.MinX, layer.Extent.MinY,
                                                            layer.Extent.MaxX, layer.Extent.MaxY);
                 // A new layer must overlap the union of the loaded layers. Intersect returns Empty
                 // only when they do not touch, so layers sharing just an edge are still accepted.
@@ -2155,7 +2154,7 @@ namespace LordaTia
                 {
                     RectangleF prevUnion = RectangleF.FromLTRB((float)minBoundary.X, (float)minBoundary.Y,
                                                                (float)maxBoundary.X, (float)maxBoundary.Y);
-                    RectangleF interBox = RectangleF.Intersect(prevUnion, thisLayer);
+                    RectangleF interBox = RectangleF.Intersect(prevUnion, layerRect);
                     if (interBox == RectangleF.Empty)
                     {
                         MessageBox.Show("Inconsistent extent!", Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Warning);
@@ -2619,11 +2618,7 @@ namespace LordaTia
             // A right click in the remaining tools turns the observer to face the clicked point.
             if (e.Button == MouseButtons.Right)
             {
-                float zAngle;
-                float xyAngle;
-                Toolbox.TurnToTarget(this.spacePosition, q, out zAngle, out xyAngle);
-                this.spaceAngles.Z = zAngle;
-                this.spaceAngles.Y = xyAngle;
+                Toolbox.TurnToTarget(this.spacePosition, q, out spaceAngles.Z, out spaceAngles.Y);
             }
             if (activeTool == Tools.IdentifyElevation && e.Button == MouseButtons.Left)
             {
