@@ -15,7 +15,6 @@ using MessageBoxIcon = System.Windows.Forms.MessageBoxIcon;
 using MessageBoxButtons = System.Windows.Forms.MessageBoxButtons;
 using Path = System.IO.Path;
 using Application = System.Windows.Forms.Application;
-using Util = LordaTia.Toolbox;
 
 namespace LordaTia
 {
@@ -177,8 +176,7 @@ namespace LordaTia
         {
             get
             {
-                PointF p = Surface2DMinimum;
-                return RectangleF.FromLTRB(p.X, Surface2DMinimum.Y, Surface2DMaxmium.X, Surface2DMaxmium.Y);
+                return RectangleF.FromLTRB(Surface2DMinimum.X, Surface2DMinimum.Y, Surface2DMaxmium.X, Surface2DMaxmium.Y);
             }
         }
 
@@ -571,28 +569,28 @@ namespace LordaTia
         private void lvLayers_DragOver(object sender, DragEventArgs e)
         {
             Point p = lvLayers.PointToClient(new Point(e.X, e.Y));
-            ListViewItem test = lvLayers.GetItemAt(p.X, p.Y);
-            if (test == null)
+            ListViewItem target = lvLayers.GetItemAt(p.X, p.Y);
+            if (target == null)
             {
                 e.Effect = DragDropEffects.None;
                 return;
             }
             // Dropping onto one of the dragged items is refused.
             foreach (ListViewItem lvi in lvLayers.SelectedItems)
-                if (lvi.Index == test.Index)
+                if (lvi.Index == target.Index)
                 {
                     e.Effect = DragDropEffects.None;
-                    test.EnsureVisible();
+                    target.EnsureVisible();
                     return;
                 }
             // Only data stored as this list's selected-items collection is accepted as a move.
             // Other data (a file from outside) gives null, which reads as an empty string.
-            String sPType =
+            String draggedData =
                 Convert.ToString(e.Data.GetData(lvLayers.SelectedItems.GetType()));
-            if (sPType.CompareTo(lvLayers.SelectedItems.ToString()) == 0)
+            if (draggedData.CompareTo(lvLayers.SelectedItems.ToString()) == 0)
             {
                 e.Effect = DragDropEffects.Move;
-                test.EnsureVisible();
+                target.EnsureVisible();
             }
             else
                 e.Effect = DragDropEffects.None;
@@ -681,20 +679,20 @@ namespace LordaTia
                     rectUnion = RectangleF.Union(rectUnion, new RectangleF(layer.Extent.MinX, layer.Extent.MinY, width, height));
                 }
                 if (observerZ < layer.Extent.MaxZ)
-                    observerZ = (float)layer.Extent.MaxZ;
+                    observerZ = layer.Extent.MaxZ;
             }
             if (rectUnion.Width <= 0 || rectUnion.Height <= 0)
                 return;
             // Without a terrain (it was removed) the selected layers alone set the height.
             if (terrainLayer != null && observerZ < terrainLayer.Extent.MinZ)
-                observerZ = (float)terrainLayer.Extent.MinZ;
+                observerZ = terrainLayer.Extent.MinZ;
             // The start height is half the rectangle height above the highest selected layer.
             // Example: a top of 200 and a height of 1000 give Z 700.
             observerZ += rectUnion.Height / 2.0f;
             // A start height of practically zero would leave MoveInDirection nothing to back away
             // from, so the terrain top is used instead.
             if (Math.Abs(observerZ) < 0.0001 && terrainLayer != null)
-                observerZ = (float)terrainLayer.Extent.MaxZ;
+                observerZ = terrainLayer.Extent.MaxZ;
             spacePosition.X = rectUnion.X + rectUnion.Width / 2.0f;
             spacePosition.Y = rectUnion.Y;
             spacePosition.Z = observerZ;
@@ -871,7 +869,7 @@ namespace LordaTia
                 layers.Remove(graphLayer);
                 for (int i = 0; i < lvLayers.Items.Count; i++)
                 {
-                    if (lvLayers.Items[i].Tag == (object)graphLayer)
+                    if (lvLayers.Items[i].Tag == graphLayer)
                     {
                         lvLayers.Items.RemoveAt(i);
                         break;
@@ -1080,22 +1078,22 @@ namespace LordaTia
                 // Set observer information
                 XmlNode observerElement = xmlDoc.CreateNode(XmlNodeType.Element, ProjectsXmlObserver, "");
                 XmlAttribute observerValue = xmlDoc.CreateAttribute(ProjectsXmlObserverXAttr);
-                // Coordinates and angles are stored as integers produced by Util.FloatToInt.
-                // LoadProject reads them back with Util.IntToFloat, so both helpers must stay
+                // Coordinates and angles are stored as integers produced by Toolbox.FloatToInt.
+                // LoadProject reads them back with Toolbox.IntToFloat, so both helpers must stay
                 // inverse to each other.
-                observerValue.Value = Util.FloatToInt(spacePosition.X).ToString();
+                observerValue.Value = Toolbox.FloatToInt(spacePosition.X).ToString();
                 observerElement.Attributes.Append(observerValue);
                 observerValue = xmlDoc.CreateAttribute(ProjectsXmlObserverYAttr);
-                observerValue.Value = Util.FloatToInt(spacePosition.Y).ToString();
+                observerValue.Value = Toolbox.FloatToInt(spacePosition.Y).ToString();
                 observerElement.Attributes.Append(observerValue);
                 observerValue = xmlDoc.CreateAttribute(ProjectsXmlObserverZAttr);
-                observerValue.Value = Util.FloatToInt(spacePosition.Z).ToString();
+                observerValue.Value = Toolbox.FloatToInt(spacePosition.Z).ToString();
                 observerElement.Attributes.Append(observerValue);
                 observerValue = xmlDoc.CreateAttribute(ProjectsXmlObserverAngleYAttr);
-                observerValue.Value = Util.FloatToInt(spaceAngles.Y).ToString();
+                observerValue.Value = Toolbox.FloatToInt(spaceAngles.Y).ToString();
                 observerElement.Attributes.Append(observerValue);
                 observerValue = xmlDoc.CreateAttribute(ProjectsXmlObserverAngleZAttr);
-                observerValue.Value = Util.FloatToInt(spaceAngles.Z).ToString();
+                observerValue.Value = Toolbox.FloatToInt(spaceAngles.Z).ToString();
                 observerElement.Attributes.Append(observerValue);
                 projElement.AppendChild(observerElement);
 
@@ -1148,12 +1146,12 @@ namespace LordaTia
                             zOriginFromLayerName.InnerText = layer.ZFromLayer.ToString();
                             zOriginNode.AppendChild(zOriginFromLayerName);
                             XmlNode zOriginFromLayerOffset = xmlDoc.CreateNode(XmlNodeType.Element, ProjectsXmlLayerZOriginFromLayerOffset, "");
-                            zOriginFromLayerOffset.InnerText = Util.FloatToInt(layer.ZOffset).ToString();
+                            zOriginFromLayerOffset.InnerText = Toolbox.FloatToInt(layer.ZOffset).ToString();
                             zOriginNode.AppendChild(zOriginFromLayerOffset);
                             break;
                         case ZValues.UserDefined:
                             XmlNode zUserDefinedValue = xmlDoc.CreateNode(XmlNodeType.Element, ProjectsXmlLayerZOriginUserValue, "");
-                            zUserDefinedValue.InnerText = Util.FloatToInt(layer.ZUserDefined).ToString();
+                            zUserDefinedValue.InnerText = Toolbox.FloatToInt(layer.ZUserDefined).ToString();
                             zOriginNode.AppendChild(zUserDefinedValue);
                             break;
                     }
@@ -1174,7 +1172,7 @@ namespace LordaTia
 
                     // Save Z Scale
                     XmlNode zScale = xmlDoc.CreateNode(XmlNodeType.Element, ProjectsXmlLayerZScale, "");
-                    zScale.InnerText = Util.FloatToInt(layer.ZScale).ToString();
+                    zScale.InnerText = Toolbox.FloatToInt(layer.ZScale).ToString();
                     layerNode.AppendChild(zScale);
 
                     // Save surface simplification
@@ -1406,14 +1404,14 @@ namespace LordaTia
                                         {
                                             layer.AssignZValues(zOriginFromLayer as MeshLayer);
                                             if (zOriginFromLayerOffsetNode != null)
-                                                layer.AddZOffset(Util.IntToFloat(int.Parse(zOriginFromLayerOffsetNode.InnerText)));
+                                                layer.AddZOffset(Toolbox.IntToFloat(int.Parse(zOriginFromLayerOffsetNode.InnerText)));
                                         }
                                     }
                                     else if (zOriginMethod.Value == ZValues.UserDefined.ToString())
                                     {
                                         XmlNode zOriginUserDefinedValueNode = zOriginNode.SelectSingleNode(ProjectsXmlLayerZOriginUserValue);
                                         if (zOriginUserDefinedValueNode != null)
-                                            layer.AssignZValues(Util.IntToFloat(int.Parse(zOriginUserDefinedValueNode.InnerText)));
+                                            layer.AssignZValues(Toolbox.IntToFloat(int.Parse(zOriginUserDefinedValueNode.InnerText)));
                                     }
                                 }
 
@@ -1437,7 +1435,7 @@ namespace LordaTia
                                 // The stored integer 1000 leaves the layer's Z scale untouched.
                                 // Any other value is converted back with IntToFloat and applied.
                                 if (zScale != 1000)
-                                    layer.SetZScale(Util.IntToFloat(zScale));
+                                    layer.SetZScale(Toolbox.IntToFloat(zScale));
                                 layer.EndUpdate();
                                 layerIndex++;
                             }
@@ -1462,9 +1460,9 @@ namespace LordaTia
                     {
                         if (pointNode.Name != GraphPointLayer.XMLTagNames.Point)
                             continue;
-                        float x = Util.IntToFloat(long.Parse(pointNode.Attributes[GraphPointLayer.XMLTagNames.PointAttrX].Value));
-                        float y = Util.IntToFloat(long.Parse(pointNode.Attributes[GraphPointLayer.XMLTagNames.PointAttrY].Value));
-                        float z = Util.IntToFloat(long.Parse(pointNode.Attributes[GraphPointLayer.XMLTagNames.PointAttrZ].Value));
+                        float x = Toolbox.IntToFloat(long.Parse(pointNode.Attributes[GraphPointLayer.XMLTagNames.PointAttrX].Value));
+                        float y = Toolbox.IntToFloat(long.Parse(pointNode.Attributes[GraphPointLayer.XMLTagNames.PointAttrY].Value));
+                        float z = Toolbox.IntToFloat(long.Parse(pointNode.Attributes[GraphPointLayer.XMLTagNames.PointAttrZ].Value));
                         string group = pointNode.Attributes[GraphPointLayer.XMLTagNames.PointAttrGroup].Value;
                         graphLayer.AddPointMarkerBatch(new Vector3(x, y, z), group);
                     }
@@ -1519,16 +1517,16 @@ namespace LordaTia
                 // automatic zoom-to-layer in the finally block.
                 if (observerNode != null)
                 {
-                    XmlAttribute AXml = observerNode.Attributes[ProjectsXmlObserverXAttr];
-                    spacePosition.X = Util.IntToFloat(long.Parse(AXml.Value));
-                    AXml = observerNode.Attributes[ProjectsXmlObserverYAttr];
-                    spacePosition.Y = Util.IntToFloat(long.Parse(AXml.Value));
-                    AXml = observerNode.Attributes[ProjectsXmlObserverZAttr];
-                    spacePosition.Z = Util.IntToFloat(long.Parse(AXml.Value));
-                    AXml = observerNode.Attributes[ProjectsXmlObserverAngleYAttr];
-                    spaceAngles.Y = Util.IntToFloat(long.Parse(AXml.Value));
-                    AXml = observerNode.Attributes[ProjectsXmlObserverAngleZAttr];
-                    spaceAngles.Z = Util.IntToFloat(long.Parse(AXml.Value));
+                    XmlAttribute observerAttr = observerNode.Attributes[ProjectsXmlObserverXAttr];
+                    spacePosition.X = Toolbox.IntToFloat(long.Parse(observerAttr.Value));
+                    observerAttr = observerNode.Attributes[ProjectsXmlObserverYAttr];
+                    spacePosition.Y = Toolbox.IntToFloat(long.Parse(observerAttr.Value));
+                    observerAttr = observerNode.Attributes[ProjectsXmlObserverZAttr];
+                    spacePosition.Z = Toolbox.IntToFloat(long.Parse(observerAttr.Value));
+                    observerAttr = observerNode.Attributes[ProjectsXmlObserverAngleYAttr];
+                    spaceAngles.Y = Toolbox.IntToFloat(long.Parse(observerAttr.Value));
+                    observerAttr = observerNode.Attributes[ProjectsXmlObserverAngleZAttr];
+                    spaceAngles.Z = Toolbox.IntToFloat(long.Parse(observerAttr.Value));
                     newProject = false;
                 }
 
@@ -1773,7 +1771,7 @@ namespace LordaTia
             // The right-handed view and projection match the winding that Cull.Counterclockwise
             // removes.
             dxDevice.Transform.View = Matrix.LookAtRH(cameraPos, target, rotUp);
-            dxDevice.Transform.Projection = Matrix.PerspectiveFovRH((float)Math.PI / 4, (float)pDX.Width / (float)pDX.Height, (float)nearPlane, (float)farPlane);
+            dxDevice.Transform.Projection = Matrix.PerspectiveFovRH((float)Math.PI / 4, (float)pDX.Width / pDX.Height, nearPlane, farPlane);
         }
 
         // Sets the object transformations
@@ -1820,11 +1818,11 @@ namespace LordaTia
             // sized for viewing from above the terrain.
             dxDevice.RenderState.FogEnable = Settings.Fog && ObserverOverExtent;
             // Render in reverse order
-            for (int layerCount = lvLayers.CheckedItems.Count-1; layerCount >=0; layerCount--)
+            for (int i = lvLayers.CheckedItems.Count-1; i >=0; i--)
             {
                 // Checked items are walked from last to first, so the item at the top of the list
                 // is drawn last and appears over the others.
-                BaseLayer layer = (BaseLayer)lvLayers.CheckedItems[layerCount].Tag;
+                BaseLayer layer = (BaseLayer)lvLayers.CheckedItems[i].Tag;
                 layer.DrawLayer();
             }
 
@@ -1873,7 +1871,7 @@ namespace LordaTia
             dxDevice.Transform.View = Matrix.LookAtLH(new Vector3(0.0f, 0.0f, -10.0f),
                 new Vector3(0.0f, 0.0f, 0.0f),
                 new Vector3(0.0f, 1.0f, 0.0f));
-            dxDevice.Transform.Projection = Matrix.PerspectiveFovLH((float)(Math.PI / 4), (float)width / (float)height, 0.1f, 1000.0f);
+            dxDevice.Transform.Projection = Matrix.PerspectiveFovLH((float)(Math.PI / 4), (float)width / height, 0.1f, 1000.0f);
             // Moving the centre of the boundary union to the origin centres the map in the image.
             dxDevice.Transform.World = Matrix.Translation(-((float)minBoundary.X+maxDeltaX/2.0f),-((float)minBoundary.Y+maxDeltaY/2.0f),0);
 
@@ -2064,7 +2062,7 @@ namespace LordaTia
         }
 
         // Loads a new layer into the active project
-        private void LoadLayer(string shapeFile)
+        private void LoadLayer(string layerFile)
         {
             BaseLayer layer = null;
             // RenderScene returns early while this flag is set, so paints during the wait dialog
@@ -2073,22 +2071,22 @@ namespace LordaTia
             try
             {
                 WaitForm frm = new WaitForm();
-                String fileName = Path.GetFileName(shapeFile);
-                String fileExtension = Path.GetExtension(shapeFile).ToUpper();
+                String fileName = Path.GetFileName(layerFile);
+                String fileExtension = Path.GetExtension(layerFile).ToUpper();
                 LoadLayerTask taskLoadFile;
                 if (fileExtension == ".SHP")
                 {
-                    taskLoadFile = new LoadShapeLayerTask(shapeFile);
+                    taskLoadFile = new LoadShapeLayerTask(layerFile);
                 }
                 else
                     if ("\\" + fileName == OpenLayerDialog.ETTinDataFile)
                     {
                         // ET TIN data is recognised by its file name, compared with a leading
                         // backslash, rather than by extension.
-                        taskLoadFile = new LoadETTinLayerTask(shapeFile);
+                        taskLoadFile = new LoadETTinLayerTask(layerFile);
                     }
                     else
-                        taskLoadFile = new LoadRasterLayerTask(shapeFile);
+                        taskLoadFile = new LoadRasterLayerTask(layerFile);
                 frm.AddTask(taskLoadFile);
 
                 // Aftermath treatment
@@ -2148,7 +2146,7 @@ namespace LordaTia
                     return;
                 }
 
-                RectangleF thisLayer = RectangleF.FromLTRB(layer.Extent.MinX, layer.Extent.MinY,
+                RectangleF layerRect = RectangleF.FromLTRB(layer.Extent.MinX, layer.Extent.MinY,
                                                            layer.Extent.MaxX, layer.Extent.MaxY);
                 // A new layer must overlap the union of the loaded layers. Intersect returns Empty
                 // only when they do not touch, so layers sharing just an edge are still accepted.
@@ -2156,7 +2154,7 @@ namespace LordaTia
                 {
                     RectangleF prevUnion = RectangleF.FromLTRB((float)minBoundary.X, (float)minBoundary.Y,
                                                                (float)maxBoundary.X, (float)maxBoundary.Y);
-                    RectangleF interBox = RectangleF.Intersect(prevUnion, thisLayer);
+                    RectangleF interBox = RectangleF.Intersect(prevUnion, layerRect);
                     if (interBox == RectangleF.Empty)
                     {
                         MessageBox.Show("Inconsistent extent!", Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Warning);
@@ -2332,7 +2330,7 @@ namespace LordaTia
             // Vector3.Empty is the zero vector and serves as the "no hit" marker.
             if (observerTarget == Vector3.Empty)
             {
-                float a = (float)spaceAngles.Z;
+                float a = spaceAngles.Z;
                 // The fallback lies one extent-width or extent-height ahead at the observer's
                 // height. Heading 0 gives a point maxDeltaY north, and heading PI/2 gives a point
                 // maxDeltaX west, matching the camera's heading convention.
@@ -2374,12 +2372,12 @@ namespace LordaTia
             // width. Example: deltas 2000 by 1000 on a 230 px map give yratio 0.5, so Y uses 115
             // px with a 57 px band on each side.
             outPoint.X = Convert.ToInt32(this.miniMap.Width * ((spacePosX - (float)(minBoundary.X)) / maxDeltaX) * xratio) +
-                (this.miniMap.Width - Convert.ToInt32((float)this.miniMap.Width * xratio)) / 2;
+                (this.miniMap.Width - Convert.ToInt32(this.miniMap.Width * xratio)) / 2;
             // Image rows grow downward, so Y is flipped: minimum Y falls at the bottom of the used
             // band. Both deltas must be non-zero, because a zero delta gives NaN and
             // Convert.ToInt32 throws on it.
-            outPoint.Y = this.miniMap.Height - Convert.ToInt32((float)this.miniMap.Height * ((spacePosY - (float)(minBoundary.Y)) / maxDeltaY) * yratio) -
-                (this.miniMap.Height - Convert.ToInt32((float)this.miniMap.Height * yratio)) / 2;
+            outPoint.Y = this.miniMap.Height - Convert.ToInt32(this.miniMap.Height * ((spacePosY - (float)(minBoundary.Y)) / maxDeltaY) * yratio) -
+                (this.miniMap.Height - Convert.ToInt32(this.miniMap.Height * yratio)) / 2;
             return outPoint;
         }
 
@@ -2510,13 +2508,13 @@ namespace LordaTia
                         int dx = e.X - mouseLeftClicked.X;
                         int dy = e.Y - mouseLeftClicked.Y;
                         if (dx < 0)
-                            MoveAround(Movements.TurnLeft, (float)Math.Abs(dx / 300.0f));
+                            MoveAround(Movements.TurnLeft, Math.Abs(dx / 300.0f));
                         else
-                            MoveAround(Movements.TurnRight, (float)Math.Abs(dx / 300.0f));
+                            MoveAround(Movements.TurnRight, Math.Abs(dx / 300.0f));
                         if (dy < 0)
-                            MoveAround(Movements.LookUp, (float)Math.Abs(dy / 300.0f));
+                            MoveAround(Movements.LookUp, Math.Abs(dy / 300.0f));
                         else
-                            MoveAround(Movements.LookDown, (float)Math.Abs(dy / 300.0f));
+                            MoveAround(Movements.LookDown, Math.Abs(dy / 300.0f));
                         // The anchor moves with the mouse, so each event applies only the delta
                         // since the previous one.
                         mouseLeftClicked = e.Location;
@@ -2620,11 +2618,7 @@ namespace LordaTia
             // A right click in the remaining tools turns the observer to face the clicked point.
             if (e.Button == MouseButtons.Right)
             {
-                float zAngle;
-                float xyAngle;
-                Toolbox.TurnToTarget(this.spacePosition, q, out zAngle, out xyAngle);
-                this.spaceAngles.Z = zAngle;
-                this.spaceAngles.Y = xyAngle;
+                Toolbox.TurnToTarget(this.spacePosition, q, out spaceAngles.Z, out spaceAngles.Y);
             }
             if (activeTool == Tools.IdentifyElevation && e.Button == MouseButtons.Left)
             {
