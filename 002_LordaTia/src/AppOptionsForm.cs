@@ -131,17 +131,17 @@ namespace LordaTia
 
         }
 
-        private void lbUnique_DrawItem(object sender, DrawItemEventArgs e) {
+        private void lbColorRamps_DrawItem(object sender, DrawItemEventArgs e) {
             e.DrawBackground();
             // An empty list with the focus is drawn with index -1, which names no ramp.
             if (e.Index == -1) {
                 return;
             }
             // This leaves a 2-pixel margin. With ItemHeight 24, the ramp image is 20 pixels tall.
-            Rectangle r3 = Rectangle.Inflate(e.Bounds, -2, -2);
-            Bitmap img = colorRamps[e.Index].Paint(r3.Width, r3.Height);
-            e.Graphics.DrawImage(img, r3.Location);
-            e.Graphics.DrawRectangle(Pens.Black, r3);
+            Rectangle rampBounds = Rectangle.Inflate(e.Bounds, -2, -2);
+            Bitmap img = colorRamps[e.Index].Paint(rampBounds.Width, rampBounds.Height);
+            e.Graphics.DrawImage(img, rampBounds.Location);
+            e.Graphics.DrawRectangle(Pens.Black, rampBounds);
             // A new bitmap is painted on every redraw and is released here.
             img.Dispose();
             e.DrawFocusRectangle();
@@ -486,7 +486,7 @@ namespace LordaTia
             this.lbColorRamps.Name = "lbColorRamps";
             this.lbColorRamps.Size = new System.Drawing.Size(395, 316);
             this.lbColorRamps.TabIndex = 6;
-            this.lbColorRamps.DrawItem += new System.Windows.Forms.DrawItemEventHandler(this.lbUnique_DrawItem);
+            this.lbColorRamps.DrawItem += new System.Windows.Forms.DrawItemEventHandler(this.lbColorRamps_DrawItem);
             // 
             // bSymDelete
             // 

@@ -686,7 +686,7 @@ namespace LordaTia.Tests
                 Assert.Equal(1, list.Items.Count);
                 // Windows asks an owner-drawn list that has the focus and no rows to draw row -1.
                 using (Graphics g = list.CreateGraphics())
-                    Call(dialog, "lbUnique_DrawItem", list, new DrawItemEventArgs(g, list.Font, list.ClientRectangle, -1, DrawItemState.Focus));
+                    Call(dialog, "lbColorRamps_DrawItem", list, new DrawItemEventArgs(g, list.Font, list.ClientRectangle, -1, DrawItemState.Focus));
                 MarkerLibraryUC library = Get<MarkerLibraryUC>(dialog, "markerLibraryUC1");
                 Get<OpenFileDialog>(library, "openFileDialog").FileName = broken;
                 Answering(() => Call(library, "bAdd_Click"), Click("Open"), Reply(said, "OK"));
