@@ -753,14 +753,12 @@ namespace LordaTia
         {
             // Height is ignored, so a difference in Z alone does not keep a checkpoint from being
             // reached.
-            float d;
             Microsoft.DirectX.Vector2 origin = new Vector2(mainForm.SpacePosition.X, mainForm.SpacePosition.Y);
             Microsoft.DirectX.Vector2 destination = new Vector2(vectorCheckpoints[currentCheckpointIndex + 1].X,
                                                                 vectorCheckpoints[currentCheckpointIndex + 1].Y);
             float dx = origin.X - destination.X;
             float dy = origin.Y - destination.Y;
-            d = (float)Math.Sqrt(dx * dx + dy * dy);
-            return d;
+            return (float)Math.Sqrt(dx * dx + dy * dy);
 
         }
 
@@ -1024,23 +1022,23 @@ namespace LordaTia
         private void timerVideo_Tick(object sender, EventArgs e)
         {
             var gs = SurfaceLoader.SaveToStream(ImageFileFormat.Bmp, this.backbuffer);
-            using (var b = (Bitmap)Bitmap.FromStream(gs))            
+            using (var screen = (Bitmap)Bitmap.FromStream(gs))            
             {
-                using (var b2 = new Bitmap(320, 240))
+                using (var frame = new Bitmap(320, 240))
                 {
-                    using (var g = Graphics.FromImage(b2))
+                    using (var g = Graphics.FromImage(frame))
                     {
-                        g.DrawImage(b, 0, 0, 320, 240);
+                        g.DrawImage(screen, 0, 0, 320, 240);
                     }
                     if (this.vidStream == null)
                     {
                         // The first captured frame creates the stream, and every later frame is
                         // appended. All frames are scaled to 320 x 240.
-                        this.vidStream = this.aviMan.AddVideoStream(false, 15, b2);
+                        this.vidStream = this.aviMan.AddVideoStream(false, 15, frame);
                     }
                     else
                     {
-                        this.vidStream.AddFrame(b2);
+                        this.vidStream.AddFrame(frame);
                     }
                 }
             }
