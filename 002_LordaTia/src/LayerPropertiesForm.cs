@@ -162,13 +162,13 @@ namespace LordaTia
 
             try
             {
-                foreach (string n in reader.Fields)
+                foreach (string fieldName in reader.Fields)
                 {
                     // Only numeric and float fields are listed because their values are converted
                     // to float.
-                    char t = reader.GetFieldType(n);
-                    if (t == 'N' || t == 'F')
-                        cbZFromAttributeName.Items.Add(n);
+                    char fieldType = reader.GetFieldType(fieldName);
+                    if (fieldType == 'N' || fieldType == 'F')
+                        cbZFromAttributeName.Items.Add(fieldName);
                 }
             }
             finally
