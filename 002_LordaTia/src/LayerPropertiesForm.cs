@@ -131,7 +131,7 @@ namespace LordaTia
                     // faces shows 25.
                     nudMaxFaces.Value =
                         Convert.ToInt32(Math.Round((
-                        ((float)(layer as MeshLayer).SimplifiedCount / (float)layerNumFaces) * 100)));
+                        ((float)(layer as MeshLayer).SimplifiedCount / layerNumFaces) * 100)));
                 }
                 else
                 {
@@ -235,8 +235,7 @@ namespace LordaTia
                 // features.
                 while (reader.MoveNext())
                 {
-                    float v = Convert.ToSingle(reader.GetValue(fieldIndex));
-                    values.Add(v);
+                    values.Add(Convert.ToSingle(reader.GetValue(fieldIndex)));
                 }
 
                 layer.AssignZValues(attrName, values);
