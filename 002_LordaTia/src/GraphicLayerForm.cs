@@ -33,9 +33,9 @@ namespace LordaTia
         /// <summary>
         /// Places the chosen marker at the given point of the terrain.
         /// </summary>
-        public void AddMarker(Vector3 q)
+        public void AddMarker(Vector3 point)
         {
-            graphLayer.AddPointMarker(q, markerLibrary.SelectedIndex, tbSize.Value);
+            graphLayer.AddPointMarker(point, markerLibrary.SelectedIndex, tbSize.Value);
         }
 
         #region Windows Form Designer generated code
