@@ -131,7 +131,7 @@ namespace LordaTia
                     // faces shows 25.
                     nudMaxFaces.Value =
                         Convert.ToInt32(Math.Round((
-                        ((float)(layer as MeshLayer).SimplifiedCount / (float)layerNumFaces) * 100)));
+                        ((float)(layer as MeshLayer).SimplifiedCount / layerNumFaces) * 100)));
                 }
                 else
                 {
@@ -162,13 +162,13 @@ namespace LordaTia
 
             try
             {
-                foreach (string n in reader.Fields)
+                foreach (string fieldName in reader.Fields)
                 {
                     // Only numeric and float fields are listed because their values are converted
                     // to float.
-                    char t = reader.GetFieldType(n);
-                    if (t == 'N' || t == 'F')
-                        cbZFromAttributeName.Items.Add(n);
+                    char fieldType = reader.GetFieldType(fieldName);
+                    if (fieldType == 'N' || fieldType == 'F')
+                        cbZFromAttributeName.Items.Add(fieldName);
                 }
             }
             finally
@@ -235,8 +235,7 @@ namespace LordaTia
                 // features.
                 while (reader.MoveNext())
                 {
-                    float v = Convert.ToSingle(reader.GetValue(fieldIndex));
-                    values.Add(v);
+                    values.Add(Convert.ToSingle(reader.GetValue(fieldIndex)));
                 }
 
                 layer.AssignZValues(attrName, values);
