@@ -231,8 +231,8 @@ namespace LordaTia
         /// </summary>
         public string SerializeDataToString()
         {
-            StringWriter writer0 = new StringWriter();
-            XmlTextWriter writer = new XmlTextWriter(writer0);
+            StringWriter stringWriter = new StringWriter();
+            XmlTextWriter writer = new XmlTextWriter(stringWriter);
             writer.Formatting = Formatting.Indented;
             writer.WriteStartElement(XMLTagNames.Root);
             int i = 0;
@@ -250,7 +250,7 @@ namespace LordaTia
             writer.WriteEndElement();
             // Close flushes the XML writer before the underlying string is read.
             writer.Close();
-            return writer0.ToString();
+            return stringWriter.ToString();
         }
 
         public override void SetSymbology(Symbology2 symbology)
@@ -417,12 +417,10 @@ namespace LordaTia
                 float xmax = Math.Max(x1, Math.Max(x2, x3));
                 float ymax = Math.Max(y1, Math.Max(y2, y3));
 
-                float xi = xmax;
-                float yi = ymax;
-                int xx = Convert.ToInt32(Math.Floor(xi / this.Extent.DeltaX * GridResolution));
+                int xx = Convert.ToInt32(Math.Floor(xmax / this.Extent.DeltaX * GridResolution));
                 // Row 0 is at the top (max Y), so rows are flipped. With a grid of 4, DeltaY 100
                 // and ymax 30, floor(1.2) = 1 gives yy = 2.
-                int yy = GridResolution - 1 - Convert.ToInt32(Math.Floor(yi / this.Extent.DeltaY * GridResolution));
+                int yy = GridResolution - 1 - Convert.ToInt32(Math.Floor(ymax / this.Extent.DeltaY * GridResolution));
 
                 // A corner on the max edge gives floor(GridResolution), one past the last column,
                 // or a row of -1. Both are clamped into the grid.
@@ -464,9 +462,9 @@ namespace LordaTia
             {
                 // Once the mesh exists its vertex buffer is edited directly. Otherwise the cached
                 // array is changed so a later mesh gets the height.
-                CustomVertex.PositionTextured[] a = (CustomVertex.PositionTextured[])this.layerMesh.VertexBuffer.Lock(0, typeof(CustomVertex.PositionTextured), 0, layerMesh.NumberVertices);
-                for (int i = 0; i < a.Length; i++)
-                    a[i].Z = newZ;
+                CustomVertex.PositionTextured[] vertices = (CustomVertex.PositionTextured[])this.layerMesh.VertexBuffer.Lock(0, typeof(CustomVertex.PositionTextured), 0, layerMesh.NumberVertices);
+                for (int i = 0; i < vertices.Length; i++)
+                    vertices[i].Z = newZ;
                 this.layerMesh.VertexBuffer.Unlock();
             }
             else
@@ -485,12 +483,12 @@ namespace LordaTia
             base.AssignZValues(source);
             float z;
             // This needs the mesh to exist.
-            CustomVertex.PositionTextured[] a = (CustomVertex.PositionTextured[])this.layerMesh.VertexBuffer.Lock(0, typeof(CustomVertex.PositionTextured), 0, layerMesh.NumberVertices);
-            for (int i = 0; i < a.Length; i++)
+            CustomVertex.PositionTextured[] vertices = (CustomVertex.PositionTextured[])this.layerMesh.VertexBuffer.Lock(0, typeof(CustomVertex.PositionTextured), 0, layerMesh.NumberVertices);
+            for (int i = 0; i < vertices.Length; i++)
             {
-                if (!source.GetZValue(a[i].X, a[i].Y, out z))
+                if (!source.GetZValue(vertices[i].X, vertices[i].Y, out z))
                     z = 0; // whatever this behavior, should not happen here
-                a[i].Z = z;
+                vertices[i].Z = z;
             }
             this.layerMesh.VertexBuffer.Unlock();
         }
@@ -500,9 +498,9 @@ namespace LordaTia
             // The offset is absolute. With ZOffset 2 and offset 5, vertices move up by 3.
             float diff = offset - ZOffset;
             base.AddZOffset(offset);
-            CustomVertex.PositionTextured[] a = (CustomVertex.PositionTextured[])this.layerMesh.VertexBuffer.Lock(0, typeof(CustomVertex.PositionTextured), 0, layerMesh.NumberVertices);
-            for (int i = 0; i < a.Length; i++)
-                a[i].Z += diff;
+            CustomVertex.PositionTextured[] vertices = (CustomVertex.PositionTextured[])this.layerMesh.VertexBuffer.Lock(0, typeof(CustomVertex.PositionTextured), 0, layerMesh.NumberVertices);
+            for (int i = 0; i < vertices.Length; i++)
+                vertices[i].Z += diff;
             this.layerMesh.VertexBuffer.Unlock();
         }
 
