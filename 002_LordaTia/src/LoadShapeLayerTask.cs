@@ -54,8 +54,7 @@ namespace LordaTia
       Polyline polyline = (Polyline)reader.Current;
       for (int i = 0; i < polyline.NumPoints; ++i)
       {
-        Point point = polyline[i];
-        v = new Vector3((float)point.X, (float)polyline[i].Y, Settings.DXVertexMissingZ);
+        v = new Vector3((float)polyline[i].X, (float)polyline[i].Y, Settings.DXVertexMissingZ);
         vl.Add(v);
       }
       ((LineLayer2)Layer).AddLine(vl.ToArray(), reader.CurrentIndex);
@@ -85,12 +84,9 @@ namespace LordaTia
       // triangle. Only the first three points are used.
       if (polygon.NumPoints == 4)
       {
-        Point p1 = polygon[0];
-        v1 = new Vector3((float)p1.X, (float)polygon[0].Y, Settings.DXVertexMissingZ);
-        Point p2 = polygon[1];
-        v2 = new Vector3((float)p2.X, (float)polygon[1].Y, Settings.DXVertexMissingZ);
-        Point p3 = polygon[2];
-        v3 = new Vector3((float)p3.X, (float)polygon[2].Y, Settings.DXVertexMissingZ);
+        v1 = new Vector3((float)polygon[0].X, (float)polygon[0].Y, Settings.DXVertexMissingZ);
+        v2 = new Vector3((float)polygon[1].X, (float)polygon[1].Y, Settings.DXVertexMissingZ);
+        v3 = new Vector3((float)polygon[2].X, (float)polygon[2].Y, Settings.DXVertexMissingZ);
         // Triangles go to a PolygonLayer when the layer is one. Any other layer must be a
         // MeshLayer or the cast throws.
         if (Layer as PolygonLayer != null)
@@ -129,8 +125,7 @@ namespace LordaTia
       Multipatch mp = (Multipatch)reader.Current;
       for (int p = 0; p < mp.NumParts; ++p)
       {
-        MultipatchPartTypes pt = mp.PartTypes[p];
-        switch (pt)
+        switch (mp.PartTypes[p])
         {
           case MultipatchPartTypes.TriangleStrip:
             int last;
@@ -145,7 +140,7 @@ namespace LordaTia
             // triangles from six points.
             last -= 3;
             int pc = mp.Parts[p];
-            int o = 1;
+            int winding = 1;
             do
             {
               Vector3 v1 = new Vector3((float)mp[pc].X, (float)mp[pc].Y, (float)mp[pc].Z);
@@ -153,11 +148,11 @@ namespace LordaTia
               Vector3 v3 = new Vector3((float)mp[pc + 2].X, (float)mp[pc + 2].Y, (float)mp[pc + 2].Z);
               // Every second triangle in a strip has the opposite winding. Swapping v1 and v2 on
               // those keeps all faces oriented the same way.
-              if (o == 1)
+              if (winding == 1)
                 ((MeshLayer)Layer).AddTriangle(v1, v2, v3, reader.CurrentIndex);
               else
                 ((MeshLayer)Layer).AddTriangle(v2, v1, v3, reader.CurrentIndex);
-              o = -o;
+              winding = -winding;
               ++pc;
             } while (pc <= last);
             break;
@@ -184,7 +179,6 @@ namespace LordaTia
     /// <summary>Execute loading of layer.</summary>
     public override void Execute(BackgroundWorker bw)
     {
-      ShapeFileMainHeader smh = reader.MainHeader;
       try
       {
         //  Create appropriate layer.
@@ -220,7 +214,7 @@ namespace LordaTia
           // starts with the first record.
           case ShapeTypes.Polygon:
             reader.MoveNext();
-            Polygon p2 = (Polygon)reader.Current;
+            Polygon firstPolygon = (Polygon)reader.Current;
             reader.Reset();
             Layer = new PolygonLayer(false);
             Layer.ZValues = ZValues.UserDefined;
