@@ -230,7 +230,7 @@ namespace LordaTia
                     simplificationMesh.ReduceFaces(SimplifiedCount);
 
                     simplifiedMesh = simplificationMesh.Clone(simplificationMesh.Options.Value, VertexFormats.Normal | VertexFormats.Position | VertexFormats.Texture1, DXDevice);
-                    // Resized to the reduced face count, because the buffer is filled again at 228
+                    // Resized to the reduced face count, because the buffer is filled again below
                     // for the smaller mesh.
                     adjBuffer = new int[simplifiedMesh.NumberFaces * 3];
                 }
@@ -256,7 +256,7 @@ namespace LordaTia
             }
             #endregion
 
-            // Adjacency here treats vertices within 0.5 units as shared; the call at 207 used 0,
+            // Adjacency here treats vertices within 0.5 units as shared; the call above used 0,
             // so only exactly equal positions were shared there.
             newMesh.GenerateAdjacency(0.5f, adjBuffer);
             // Optimisation may reorder faces and vertices, which is why SetSymbology matches mesh
@@ -288,14 +288,14 @@ namespace LordaTia
             {
                 // With 5 classes, symbol 3 gives 3/5*1.1 = 0.66. From 11 classes upward, the last
                 // symbol reaches at least 1.0 and is capped.
-                retVal = ((float)symbol) / ((float)Symbology.ClassCount) * 1.1f;
+                retVal = ((float)symbol) / Symbology.ClassCount * 1.1f;
             }
             else
             {
                 float deltaDataValue;
-                float combinedValue;
-                int deltaDataValue2;
-                int combinedValue2;
+                float dataValue;
+                int intDeltaDataValue;
+                int intDataValue;
 
                 if (Symbology.RangeDataType == RampRangeDataType.Float)
                 {
@@ -303,16 +303,16 @@ namespace LordaTia
                     // ranges are ascending and ClassCount is at least 1. With ranges spanning 0 to
                     // 200, a value of 100 gives 0.5 + 0.01 = 0.51.
                     RampRange<float> lastRampRange = Symbology.rampRangeFloat[Symbology.ClassCount - 1];
-                    deltaDataValue = (float)(lastRampRange.ValueTo - Symbology.rampRangeFloat[0].ValueFrom);
-                    combinedValue = Convert.ToSingle(data);
-                    retVal = (combinedValue - Symbology.rampRangeFloat[0].ValueFrom) / (deltaDataValue) + 0.01f;
+                    deltaDataValue = lastRampRange.ValueTo - Symbology.rampRangeFloat[0].ValueFrom;
+                    dataValue = Convert.ToSingle(data);
+                    retVal = (dataValue - Symbology.rampRangeFloat[0].ValueFrom) / (deltaDataValue) + 0.01f;
                 }
                 else
                 {
                     RampRange<int> lastRampRange = Symbology.rampRangeInt[Symbology.ClassCount - 1];
-                    deltaDataValue2 = (int)(lastRampRange.ValueTo - Symbology.rampRangeInt[0].ValueFrom);
-                    combinedValue2 = Convert.ToInt32(data);
-                    retVal = (combinedValue2 - Symbology.rampRangeInt[0].ValueFrom) / ((float)deltaDataValue2) + 0.01f;
+                    intDeltaDataValue = lastRampRange.ValueTo - Symbology.rampRangeInt[0].ValueFrom;
+                    intDataValue = Convert.ToInt32(data);
+                    retVal = (intDataValue - Symbology.rampRangeInt[0].ValueFrom) / ((float)intDeltaDataValue) + 0.01f;
                 }
             }
             if (retVal >= 0.98f)
@@ -443,13 +443,13 @@ namespace LordaTia
             if (layerMesh != null)
             {
                 CustomVertex.PositionNormalTextured[] textureVertices = (CustomVertex.PositionNormalTextured[])layerMesh.VertexBuffer.Lock(0, typeof(CustomVertex.PositionNormalTextured), 0, new int[] { layerMesh.NumberVertices });
-                PositionTexturedComparer PositionTexturedComparer = new PositionTexturedComparer();
+                PositionTexturedComparer comparer = new PositionTexturedComparer();
                 // The list keeps bufferedData's order, which height edits (a negative Z scale, for
                 // one) take out of the comparer's order, so the search runs on a sorted copy that
                 // keeps each entry's list index.
                 CustomVertex.PositionTextured[] sortedVertices = positionTextured.ToArray();
                 int[] listIndices = Enumerable.Range(0, sortedVertices.Length).ToArray();
-                Array.Sort(sortedVertices, listIndices, PositionTexturedComparer);
+                Array.Sort(sortedVertices, listIndices, comparer);
                 for (int i = 0; i < textureVertices.Length; i++)
                 {
                     if (this.Symbology.Type == SymbologyType.Color)
@@ -472,7 +472,7 @@ namespace LordaTia
                             // The mesh vertex order does not follow the list, so the source entry
                             // is found by position in the sorted copy. A vertex with no exact
                             // match gives a negative index.
-                            textureVertices[i].Tu = GetTextureU(bufferedData.DataIndices[listIndices[Array.BinarySearch(sortedVertices, searchVertex, PositionTexturedComparer)]]);
+                            textureVertices[i].Tu = GetTextureU(bufferedData.DataIndices[listIndices[Array.BinarySearch(sortedVertices, searchVertex, comparer)]]);
                         }
                         if (textureVertices[i].Tu >= 0.98)
                         {
@@ -525,7 +525,7 @@ namespace LordaTia
                             for (int i = 0; i < attribBuffer.Length; i++)
                             {
                                 CustomVertex.PositionTextured textureVertex = new CustomVertex.PositionTextured(textureVertices[indexBuffer[i * 3]].X, textureVertices[indexBuffer[i * 3]].Y, textureVertices[indexBuffer[i * 3]].Z, 0, 0);
-                                attribBuffer[i] = symbToLoop.GetSymbolForData(GetDataValueForIndex(BufferedData.DataIndices[listIndices[Array.BinarySearch(sortedVertices, textureVertex, PositionTexturedComparer)]]));
+                                attribBuffer[i] = symbToLoop.GetSymbolForData(GetDataValueForIndex(BufferedData.DataIndices[listIndices[Array.BinarySearch(sortedVertices, textureVertex, comparer)]]));
                             }
                         }
                     }
@@ -869,12 +869,12 @@ namespace LordaTia
             // minimum. This relies on AllVertices and the list having the same count and order.
             for (int i = 0; i < this.bufferedData.AllVertices.Count; i++)
             {
-                Vector3 allVertices = this.bufferedData.AllVertices[i];
-                if (allVertices.Z < minZ)
+                Vector3 vertex = this.bufferedData.AllVertices[i];
+                if (vertex.Z < minZ)
                 {
-                    allVertices.Z = minZ;
+                    vertex.Z = minZ;
                 }
-                this.bufferedData.AllVertices[i] = allVertices;
+                this.bufferedData.AllVertices[i] = vertex;
                 CustomVertex.PositionTextured positionTextured = this.PositionTexturedVertices[i];
                 if (positionTextured.Z < minZ)
                 {
