@@ -288,11 +288,11 @@ namespace LordaTia
             {
                 // Full span from the first range start to the last range end, which assumes the
                 // ranges are in ascending order.
-                full = rampRangeFloat[(int)(ClassCount) -1].ValueTo - rampRangeFloat[0].ValueFrom;
+                full = rampRangeFloat[ClassCount - 1].ValueTo - rampRangeFloat[0].ValueFrom;
             }
             else if(RangeDataType == RampRangeDataType.Int)
             {
-                full = Convert.ToSingle(rampRangeInt[(int)(ClassCount) - 1].ValueTo - rampRangeInt[0].ValueFrom);
+                full = Convert.ToSingle(rampRangeInt[ClassCount - 1].ValueTo - rampRangeInt[0].ValueFrom);
             }
             else
             {
@@ -604,8 +604,7 @@ namespace LordaTia
 
             public static readonly string rampColorsTemplate = "rampColorsTemplate";
             /// <summary>
-            /// Shares the "color" tag with rampColorsItem; CreateFromXML reads the colour items
-            /// with this tag name, which works only while the two match.
+            /// Shares the "color" tag with rampColorsItem.
             /// </summary>
             public static readonly string rampColorsTemplateItem = "color";
 
@@ -635,8 +634,8 @@ namespace LordaTia
             SymbologyType type;
             // Reads the layout from SerializeToString in the same fixed order; an unknown type,
             // class or data type throws.
-            SymbologyClass _class;
-            RampRangeDataType rampTypeString;
+            SymbologyClass symbologyClass;
+            RampRangeDataType rangeDataType;
 
             StringReader sr = new StringReader(xml);
             System.Xml.XmlTextReader reader = new System.Xml.XmlTextReader(sr);
@@ -647,7 +646,7 @@ namespace LordaTia
             string symType = reader.ReadElementString(XMLTagNames.Type);
             string symClass = reader.ReadElementString(XMLTagNames.Class);
             string symDataType = reader.ReadElementString(XMLTagNames.DataType);
-            string psField = reader.ReadElementString(XMLTagNames.FieldName);
+            string fieldName = reader.ReadElementString(XMLTagNames.FieldName);
             
             if (symType == SymbologyType.Color.ToString())
             {
@@ -668,15 +667,15 @@ namespace LordaTia
             
             if (symClass == SymbologyClass.Classified.ToString())
             {
-                _class = SymbologyClass.Classified;
+                symbologyClass = SymbologyClass.Classified;
             }
             else if (symClass == SymbologyClass.Single.ToString())
             {
-                _class = SymbologyClass.Single;
+                symbologyClass = SymbologyClass.Single;
             }
             else if (symClass == SymbologyClass.UniqueValues.ToString())
             {
-                _class = SymbologyClass.UniqueValues;
+                symbologyClass = SymbologyClass.UniqueValues;
             }
             else
             {
@@ -685,15 +684,15 @@ namespace LordaTia
 
             if (symDataType == RampRangeDataType.Float.ToString())
             {
-                rampTypeString = RampRangeDataType.Float;
+                rangeDataType = RampRangeDataType.Float;
             }
             else if (symDataType == RampRangeDataType.Int.ToString())
             {
-                rampTypeString = RampRangeDataType.Int;
+                rangeDataType = RampRangeDataType.Int;
             }
             else if (symDataType == RampRangeDataType.String.ToString())
             {
-                rampTypeString = RampRangeDataType.String;
+                rangeDataType = RampRangeDataType.String;
             }
             else
             {
@@ -702,8 +701,8 @@ namespace LordaTia
             //Now start reading the ramp range elements...
             int count;
             // TextureTileLevel is not stored, so loaded texture symbology always starts at Fine.
-            Symbology2 result = new Symbology2(type, _class, rampTypeString);
-            result.FieldName = psField;
+            Symbology2 result = new Symbology2(type, symbologyClass, rangeDataType);
+            result.FieldName = fieldName;
             reader.ReadToFollowing(XMLTagNames.rampRange);
             count = int.Parse(reader.GetAttribute(XMLTagNames.rampCount));
             reader.ReadStartElement(XMLTagNames.rampRange);
@@ -714,7 +713,7 @@ namespace LordaTia
                 fromString = reader.GetAttribute(XMLTagNames.rampRangeAttrFrom);
                 toString = reader.GetAttribute(XMLTagNames.rampRangeAttrTo);
                 indexString = reader.GetAttribute(XMLTagNames.rampRangeAttrIndex);
-                switch (rampTypeString)
+                switch (rangeDataType)
                 {
                     case RampRangeDataType.Float:
                         result.rampRangeFloat.Add(new RampRange<float>(
@@ -765,7 +764,7 @@ namespace LordaTia
                     {
                         result.rampColors.Add(
                                 Color.FromArgb(
-                                    int.Parse(reader.ReadElementString(XMLTagNames.rampColorsTemplateItem))));
+                                    int.Parse(reader.ReadElementString(XMLTagNames.rampColorsItem))));
                     }
                     reader.ReadEndElement();
                     break;
