@@ -75,7 +75,7 @@ namespace LordaTia
       p.X = vector.X;
       p.Y = vector.Y;
       // Raw band value converted to height. Example: raw 120 with scale 0.5 and offset 1 gives 61.
-      p.Z = (float)(((double)val) * scale + offset);
+      p.Z = (float)(val * scale + offset);
       return p;
     }
 
@@ -99,20 +99,20 @@ namespace LordaTia
     /// </summary>
     int GeneralizeRasterZ(int x, int y)
     {
-      int val = 0;
+      int sum = 0;
       int count = 0;
 
       for (int i = x; i < x + genW; i++)
         for (int j = y; j < y + genH; j++)
         {
-          int val2 = data[i + j * width];
+          int cellValue = data[i + j * width];
           try
           {
             // Values at or below no-data, or within 10 of it, are left out. Example: 100, 102,
             // no-data and 104 average to 102.
-            if (val2 > noDataValueI && Math.Abs(val2 - noDataValueI) > 10)
+            if (cellValue > noDataValueI && Math.Abs(cellValue - noDataValueI) > 10)
             {
-              val += val2;
+              sum += cellValue;
               count++;
             }
           }
@@ -124,12 +124,11 @@ namespace LordaTia
       if (count == 0)
         return noDataValueI;
       else
-        return Convert.ToInt32(Math.Round((float)val / (float)count));
+        return Convert.ToInt32(Math.Round((float)sum / count));
     }
 
     int GeneralizeRasterColor(int x, int y)
     {
-      int color;
       int aR = 0;
       int aG = 0;
       int aB = 0;
@@ -144,8 +143,7 @@ namespace LordaTia
       aR /= genW * genH;
       aG /= genW * genH;
       aB /= genW * genH;
-      color = System.Drawing.Color.FromArgb(aR, aG, aB).ToArgb();
-      return color;
+      return System.Drawing.Color.FromArgb(aR, aG, aB).ToArgb();
     }
 
 
@@ -155,20 +153,20 @@ namespace LordaTia
       Band rasterBand = gdalDataset.GetRasterBand(1);
 
       double scale;
-      int b;
-      rasterBand.GetScale(out scale, out b);
+      int hasValue;
+      rasterBand.GetScale(out scale, out hasValue);
       // A zero flag means the band does not define the value, so a default is used instead.
-      if (b == 0)
+      if (hasValue == 0)
         scale = 1;
 
       double offset;
-      rasterBand.GetOffset(out offset, out b);
-      if (b == 0)
+      rasterBand.GetOffset(out offset, out hasValue);
+      if (hasValue == 0)
         offset = 0;
 
       double noData;
-      rasterBand.GetNoDataValue(out noData, out b);
-      if (b == 0)
+      rasterBand.GetNoDataValue(out noData, out hasValue);
+      if (hasValue == 0)
         noData = -9999;
 
 
