@@ -57,7 +57,7 @@ namespace LordaTia
         Layer.FileName = Layer.Name;
 
 
-        TerrainLayer vx = (TerrainLayer)Layer;
+        TerrainLayer terrain = (TerrainLayer)Layer;
         try
         {
           foreach (clsTriangle fc in tin.tList)
@@ -67,13 +67,13 @@ namespace LordaTia
             {
               // v2 is a 1-based index into vList. The three corners come from walking the
               // half-edge ring he, next and next-next.
-              clsVertex l1 = tin.vList[fc.he.v2 - 1];
-              clsVertex l2 = tin.vList[fc.he.nextHE.v2 - 1];
-              clsVertex l3 = tin.vList[fc.he.nextHE.nextHE.v2 - 1];
-              Vector3 p1 = new Vector3(Convert.ToSingle(l1.x), Convert.ToSingle(l1.y), l1.z);
-              Vector3 p2 = new Vector3(Convert.ToSingle(l2.x), Convert.ToSingle(l2.y), l2.z);
-              Vector3 p3 = new Vector3(Convert.ToSingle(l3.x), Convert.ToSingle(l3.y), l3.z);
-              vx.AddTriangle(p1, p2, p3);
+              clsVertex corner1 = tin.vList[fc.he.v2 - 1];
+              clsVertex corner2 = tin.vList[fc.he.nextHE.v2 - 1];
+              clsVertex corner3 = tin.vList[fc.he.nextHE.nextHE.v2 - 1];
+              Vector3 p1 = new Vector3(Convert.ToSingle(corner1.x), Convert.ToSingle(corner1.y), corner1.z);
+              Vector3 p2 = new Vector3(Convert.ToSingle(corner2.x), Convert.ToSingle(corner2.y), corner2.z);
+              Vector3 p3 = new Vector3(Convert.ToSingle(corner3.x), Convert.ToSingle(corner3.y), corner3.z);
+              terrain.AddTriangle(p1, p2, p3);
             }
           }
           Layer.Prepare();
