@@ -52,7 +52,7 @@ namespace LordaTia
             // The buffer holds 255 characters including the terminator, so longer values are cut.
             // A missing key or file gives an empty string.
             System.Text.StringBuilder temp = new System.Text.StringBuilder(255);
-            int i = GetPrivateProfileString(Section, Key, "", temp,
+            GetPrivateProfileString(Section, Key, "", temp,
                                             255, this.path);
             return temp.ToString();
 
@@ -62,7 +62,7 @@ namespace LordaTia
         {
             // defaultValue is returned when the key or file is missing.
             System.Text.StringBuilder temp = new System.Text.StringBuilder(255);
-            int i = GetPrivateProfileString(Section, Key, defaultValue, temp,
+            GetPrivateProfileString(Section, Key, defaultValue, temp,
                                             255, this.path);
             return temp.ToString();
 

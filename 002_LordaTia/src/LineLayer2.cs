@@ -100,7 +100,7 @@ namespace LordaTia {
         /// is 30 units wide.
         /// </summary>
         protected void CalcVerticesForLine(Vector3 v1, Vector3 v2, float width, out Vector3 va1, out Vector3 va2, out Vector3 vb1, out Vector3 vb2) {
-            double w = (double)(baseWidth * width * 1.5f);
+            double w = baseWidth * width * 1.5f;
             float deltaX, deltaY;
 
             double len = (v2 - v1).Length();

@@ -408,7 +408,7 @@ namespace LordaTia
             Vector3 vr;
 
             vr = target - observer;
-            return (observer = observer + vr * distance);
+            return observer + vr * distance;
 
         }
 
