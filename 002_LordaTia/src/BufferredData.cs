@@ -62,7 +62,7 @@ namespace LordaTia
             //Because of this, for the UV values, we keep them the dummy value 0 at this stage.
             CustomVertex.PositionColoredTextured vertex = new CustomVertex.PositionColoredTextured(v, Settings.DXVertexDefaultColor.ToArgb(), 0, 0);
             // This comparer is not used in AddVertex.
-            Toolbox.VectorComparer vc = new Toolbox.VectorComparer();
+            Toolbox.PositionColoredTexturedComparer vc = new Toolbox.PositionColoredTexturedComparer();
 
             //RawData class is responsible to actually maintain all vertices.
             //We are building the indices to feed the index buffer.
@@ -92,7 +92,7 @@ namespace LordaTia
         {
             //Build the indices using the sorted version of the uniqe vertices that we have built.
             int idx;
-            Toolbox.VectorComparer vc = new Toolbox.VectorComparer();
+            Toolbox.PositionColoredTexturedComparer vc = new Toolbox.PositionColoredTexturedComparer();
             //the sorting takes time.
             this.UniqueVertices.Sort(vc);
             // Heights are taken after the sort, so ZValuesStore lines up one-to-one with the
@@ -101,17 +101,15 @@ namespace LordaTia
             {
                 //For existing RawData, use the XYZ values for the shapes first.
                 //The colors will be done later when the user chooses a color palette.
-                foreach (CustomVertex.PositionColoredTextured cpt in this.UniqueVertices)
+                foreach (CustomVertex.PositionColoredTextured v in this.UniqueVertices)
                 {
-                    CustomVertex.PositionColoredTextured v = cpt;
                     ZValuesStore.Add(v.Z);
                 }
             }
             // Indices gets one entry per added vertex in insertion order; for example, adding A,
             // B, A with B sorting before A gives unique list [B, A] and indices 1, 0, 1.
-            foreach (CustomVertex.PositionColoredTextured cpt in this.AllVertices)
+            foreach (CustomVertex.PositionColoredTextured v in this.AllVertices)
             {
-                CustomVertex.PositionColoredTextured v = cpt;
                 // BinarySearch is only meaningful because UniqueVertices was just sorted with the
                 // same comparer; every vertex in AllVertices was added to UniqueVertices, so a
                 // match is expected, assuming the comparer and the dictionary agree on equality.

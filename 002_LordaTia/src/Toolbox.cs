@@ -109,7 +109,7 @@ namespace LordaTia
             }
         }
 
-        public class VectorComparer : IComparer<CustomVertex.PositionColoredTextured>
+        public class PositionColoredTexturedComparer : IComparer<CustomVertex.PositionColoredTextured>
         {
             public int Compare(CustomVertex.PositionColoredTextured x, CustomVertex.PositionColoredTextured y)
             {
