@@ -2589,9 +2589,9 @@ namespace LordaTia
         private void pDX_MouseClick(object sender, MouseEventArgs e)
         {
             if (!ManualNavigationEnabled) return;
-            Vector3 q;
+            Vector3 point;
             // A click that misses the terrain clears the coordinates form.
-            if (terrainLayer == null || !terrainLayer.IdentifyPosition(e.X, e.Y, out q))
+            if (terrainLayer == null || !terrainLayer.IdentifyPosition(e.X, e.Y, out point))
             {
                 if (frmCoordinatesInfo != null)
                     frmCoordinatesInfo.SetCoordinates(Vector3.Empty);
@@ -2618,15 +2618,15 @@ namespace LordaTia
             // A right click in the remaining tools turns the observer to face the clicked point.
             if (e.Button == MouseButtons.Right)
             {
-                Toolbox.TurnToTarget(this.spacePosition, q, out spaceAngles.Z, out spaceAngles.Y);
+                Toolbox.TurnToTarget(this.spacePosition, point, out spaceAngles.Z, out spaceAngles.Y);
             }
             if (activeTool == Tools.IdentifyElevation && e.Button == MouseButtons.Left)
             {
-                frmCoordinatesInfo.SetCoordinates(q);
+                frmCoordinatesInfo.SetCoordinates(point);
             }
             if (activeTool == Tools.GraphicsLayer && e.Button == MouseButtons.Left)
             {
-                frmGraphicsLayer.AddMarker(q);
+                frmGraphicsLayer.AddMarker(point);
             }
             RefreshScene();
         }
@@ -2638,13 +2638,13 @@ namespace LordaTia
             switch (activeTool)
             {
                 case Tools.None:
-                    Vector3 q;
-                    if (terrainLayer != null && terrainLayer.IdentifyPosition(e.X, e.Y, out q))
+                    Vector3 point;
+                    if (terrainLayer != null && terrainLayer.IdentifyPosition(e.X, e.Y, out point))
                     {
                         if (e.Button == MouseButtons.Left)
                         {
-                            spacePosition.X = q.X;
-                            spacePosition.Y = q.Y;
+                            spacePosition.X = point.X;
+                            spacePosition.Y = point.Y;
                         }
                         RefreshScene();
                     }
